@@ -8,11 +8,11 @@ Public Class Config_CIU
     Implements Lorvinix.ProtocolParse.ISerialPortClientConfig
 
     Public Property commPort As String
-    Public Property baudRate As Integer
-    Public Property parity As IO.Ports.Parity
-    Public Property dataBits As Integer
-    Public Property stopBits As System.IO.Ports.StopBits
-    Public Property flowCtrl As System.IO.Ports.Handshake
+    Public Property baudRate As Integer Implements ISerialPortClientConfig.baudRate
+    Public Property parity As IO.Ports.Parity Implements ISerialPortClientConfig.parity
+    Public Property dataBits As Integer Implements ISerialPortClientConfig.dataBits
+    Public Property stopBits As System.IO.Ports.StopBits Implements ISerialPortClientConfig.stopBits
+    Public Property flowCtrl As System.IO.Ports.Handshake Implements ISerialPortClientConfig.flowCtrl
     Public Property mDelayMSecond As UInt32
     Public Property mProtocolType As Integer
     Public Property mRemark As String
