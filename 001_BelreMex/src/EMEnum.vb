@@ -28,7 +28,7 @@ End Enum
 ''' <remarks></remarks>
 Public Enum EMModubsDataType
     ''' <summary>
-    ''' Values double from &amp;H1 to &amp;H100, one bit per type.
+    ''' Values double from &amp;H1 to &amp;H1000, one bit per type; the names without em are the same types.
     ''' </summary>
     emInt16 = &H1                 '.net :Int16
     emUInt16 = &H2
@@ -40,6 +40,25 @@ Public Enum EMModubsDataType
 
     emSwappedSingle = &H80    '交换码(byte[4]排列>> 交换第3位和第4位 >> 第2位和第1位)
     emSwappedDouble = &H100   '交换码(byte[8]排列>> 交换第7位和第8位 >> 第5位和第6位 >> 第3位和第4位 >> 第1位和第2位)
+    ' The names TorroFen uses for the same types.
+    Int16 = emInt16
+    UInt16 = emUInt16
+    Int32 = emInt32
+    UInt32 = emUInt32
+    Float = emSingle
+    [Single] = emSingle
+    [Double] = emDouble
+    DISCRET_INPUT = &H200
+    INPUT_REGISTER = &H400
+    HOLDING_REGISTER = &H800
+    PLCF = &H1000
+End Enum
+
+''' <summary>
+''' 通讯设备协议
+''' </summary>
+Public Enum EMCommDevProtocol
+    ModbusTcpServer = 1
 End Enum
 
 ''' <summary>

@@ -159,5 +159,22 @@ Public Enum EnumGaugeValueType
     totalMass = 103                     '总质量
     obsDensity = 104
     obsTem = 105
+    MultiPointTemperature1 = 106                '多点温度
+    MultiPointTemperature2 = 107
+    MultiPointTemperature3 = 108
+    MultiPointTemperature4 = 109
+    MultiPointTemperature5 = 110
+    MultiPointTemperature6 = 111
+    MultiPointTemperature7 = 112
+    MultiPointTemperature8 = 113
+    MultiPointTemperature9 = 114
+    MultiPointTemperature10 = 115
+    MultiPointTemperature11 = 116
+    MultiPointTemperature12 = 117
+    MultiPointTemperature13 = 118
+    MultiPointTemperature14 = 119
+    MultiPointTemperature15 = 120
+    MultiPointTemperature16 = 121
+    Pressure1 = 122                                '压力
 
 End Enum

@@ -175,6 +175,7 @@ namespace Lorvinix.DBProxy
             dbc.CommandText = sql;
             dbc.Connection = connection as tConnection;
             dbc.CommandType = System.Data.CommandType.Text;
+            loAgent.bindParameters(dbc);
             if (_dbTran != null)
             {
                 dbc.Transaction = _dbTran as tTransaction;
@@ -210,6 +211,7 @@ namespace Lorvinix.DBProxy
             if (mCommandTimeout > 0)
                 dbc.CommandTimeout = mCommandTimeout;
             dbc.CommandText = strReader;
+            bindParameters(dbc);
             dbc.Connection = connection as tConnection;
             dbc.CommandType = System.Data.CommandType.Text;
             if (_dbTran != null)
@@ -300,6 +302,7 @@ namespace Lorvinix.DBProxy
             if (mCommandTimeout > 0)
                 dbc.CommandTimeout = mCommandTimeout;
             dbc.CommandText = pSql;
+            bindParameters(dbc);
             dbc.Connection = connection as tConnection;
             if (_dbTran != null)
             {
@@ -322,6 +325,7 @@ namespace Lorvinix.DBProxy
             connectionBegin();
             var dbc = new tCommand();
             dbc.CommandText = sql;
+            bindParameters(dbc);
             dbc.Connection = connection as tConnection;
             if (mCommandTimeout > 0)
                 dbc.CommandTimeout = mCommandTimeout;
@@ -351,6 +355,7 @@ namespace Lorvinix.DBProxy
             connectionBegin();
             var dbc = new tCommand();
             dbc.CommandText = pSql;
+            bindParameters(dbc);
             dbc.Connection = connection as tConnection;
             if (mCommandTimeout > 0)
                 dbc.CommandTimeout = mCommandTimeout;
@@ -383,6 +388,7 @@ namespace Lorvinix.DBProxy
             connectionBegin();
             var dbc = new tCommand();
             dbc.CommandText = pSql;
+            bindParameters(dbc);
             if (mCommandTimeout > 0)
                 dbc.CommandTimeout = mCommandTimeout;
             dbc.Connection = connection as tConnection;
@@ -414,6 +420,7 @@ namespace Lorvinix.DBProxy
             connectionBegin();
             var dbc = new tCommand();
             dbc.CommandText = pSql;
+            bindParameters(dbc);
             if (mCommandTimeout > 0)
                 dbc.CommandTimeout = mCommandTimeout;
             dbc.Connection = connection as tConnection;

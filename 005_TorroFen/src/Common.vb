@@ -60,6 +60,13 @@ Public Enum EMMessageShowLocation
 
 End Enum
 
+''' <summary>
+''' Config_CIU's protocol (MyConfig's default).
+''' </summary>
+Public Enum EMProtocol
+    c_P_自有通讯协议 = 1
+End Enum
+
 Public Enum EMModbusExportDataMode
     ''' <summary>
     ''' 标准模式，导出数组 realdate ,data type

@@ -82,7 +82,7 @@ Public MustInherit Class GaugeBase
     ''' Created on first read rather than in the constructor, so the field stays Nothing until
     ''' someone asks for it.
     ''' </summary>
-    Public ReadOnly Property mRWLockWaitCommand As System.Threading.ReaderWriterLock
+    Public ReadOnly Property mRWLockWaitCommand As System.Threading.ReaderWriterLock Implements IProtocolRequest.mRWLockWaitCommand
         Get
             If _RWLockCommand Is Nothing Then
                 _RWLockCommand = New System.Threading.ReaderWriterLock
@@ -92,7 +92,7 @@ Public MustInherit Class GaugeBase
     End Property
 
     Protected _waitCommand As PacketProtocolBase
-    Public Property mWaitCommandQueue() As PacketProtocolBase
+    Public Property mWaitCommandQueue() As PacketProtocolBase Implements IProtocolRequest.mWaitCommandQueue
         Get
             Return _waitCommand
         End Get
@@ -110,7 +110,7 @@ Public MustInherit Class GaugeBase
     ''' 该编号属性不是通信过程使用的仪表编号,仪表只使用address.不要混淆了;
     ''' </summary>
     ''' <remarks></remarks>
-    Public ReadOnly Property mAddress As Integer
+    Public ReadOnly Property mAddress As Integer Implements IProtocolRequest.mAddress
         Get
             ' This is the communication address passed to the constructor and stored in mData.
             Return mData.fGaugeAddress
@@ -132,7 +132,7 @@ Public MustInherit Class GaugeBase
         End Get
     End Property
 
-    Public ReadOnly Property mHalt() As Boolean
+    Public ReadOnly Property mHalt() As Boolean Implements Lorvinix.ShareModule.ILifecycle.ISoldier.mHalt
         Get
             Return _Halt
         End Get
@@ -307,7 +307,7 @@ Public MustInherit Class GaugeBase
 #End Region
 
 
-    Public ReadOnly Property mGID() As Guid
+    Public ReadOnly Property mGID() As Guid Implements IProtocolRequest.mGID
         Get
             Return mData.mGID
         End Get

@@ -120,7 +120,7 @@ Public Class ModbusExport
     End Function
 
     Public Property mHalt As Boolean Implements ILifecycle.ISoldier.mHalt
-    Public Property mInitOK As Boolean Implements ILifecycle.ISoldier.mInitOK
+    Public Property mInitOK As Boolean
     ''' <summary>
     ''' Lower bound of a data type as a Double. Register types use the whole Double range, and
     ''' unknown types fall back to the Int16 range, -32768 to 32767.

@@ -21,7 +21,7 @@ Module MyHub
     Public mMainForm As FMShow
     Public mModbusExport As ModbusExport
     Public mModbusData As DataStore
-    Public mMellaLiaConfigData As SortedList(Of String, ConfigRalteRia)
+    Public mSanJinConfigData As SortedList(Of String, ConfigRalteRia)
     Public mConnectionManager As ConnectionManager
 
     '数据库写入线程;
@@ -100,8 +100,8 @@ Module MyHub
             mRalteRiaProtocolList.Clear()
         End If
 
-        If Not mMellaLiaConfigData Is Nothing AndAlso mMellaLiaConfigData.Count > 0 Then
-            mMellaLiaConfigData.Clear()
+        If Not mSanJinConfigData Is Nothing AndAlso mSanJinConfigData.Count > 0 Then
+            mSanJinConfigData.Clear()
         End If
 
         If mConnectionManager IsNot Nothing Then mConnectionManager.Dispose()
@@ -109,7 +109,7 @@ Module MyHub
         mModbusExport = Nothing
         mRalteRiaProtocolList = Nothing
         mModbusData = Nothing
-        mMellaLiaConfigData = Nothing
+        mSanJinConfigData = Nothing
         ' After this, mEvent and mLogHelper are Nothing, so nothing may raise events or log
         ' through them.
         mEvent = Nothing

@@ -9,6 +9,11 @@ Public Class PacketJSWResponse
 
     Public Property mRequest As IPacketStringRequest Implements IPacketStringResponse.mRequest
 
+    ''' <summary>
+    ''' The reply's values in the order of the request's items.
+    ''' </summary>
+    Public mValues As List(Of Decimal)
+
     Public Sub New(ByVal pConfig As IComBaseConfig)
         mCommConfig = pConfig
         mCommandKey = "R"

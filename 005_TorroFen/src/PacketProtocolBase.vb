@@ -51,6 +51,13 @@ Public MustInherit Class PacketProtocolBase
 
     Public MustOverride Function parse(pFrame As String) As HandleResult Implements IPacketString.parse
 
+    ''' <summary>
+    ''' Only replies arrive as bytes; PacketJSWResponse overrides this.
+    ''' </summary>
+    Public Overridable Function parse(pFrame As Byte()) As HandleResult Implements IPacket.parse
+        Throw New NotImplementedException()
+    End Function
+
 
     Public MustOverride Function pack() As HandleResult Implements IPacket.pack
 

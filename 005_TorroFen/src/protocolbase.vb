@@ -196,8 +196,8 @@ Public MustInherit Class ProtocolBase
 
   End Sub
   Public MustOverride Sub getInputMessage(ByVal pMessage() As Byte)
-  Public MustOverride Sub heartBeat() Implements Lorvinix.ShareModule.ILifecycle.ISoldier.heartBeat
-  Public MustOverride ReadOnly Property mIsRun As Boolean Implements Lorvinix.ShareModule.ILifecycle.ISoldier.mIsRun
+  Public MustOverride Sub heartBeat()
+  Public MustOverride ReadOnly Property mIsRun As Boolean
   Public mProtocolType As EMProtocolType
   Protected MustOverride Function sendCommandBase(ByVal pSendData As PacketProtocolBase) As Lorvinix.ShareModule.HandleResult
 
@@ -518,7 +518,7 @@ Public MustInherit Class ProtocolBase
     End Get
   End Property
 
-  Public ReadOnly Property mAddress As Integer Implements IProtocolRequest.mAddress, Lorvinix.ShareModule.ILifecycle.ISoldier.mAddress
+  Public ReadOnly Property mAddress As Integer Implements IProtocolRequest.mAddress
     Get
       Return Me.mCIUAddress
     End Get

@@ -434,7 +434,7 @@ namespace Lorvinix.DBProxy.DBManager
         void executeSql(string DbName, string strSql)
         {
             reportProgress(1);
-            using (var lAgent = new SqlAgent(masterConnectionString))
+            using (var lAgent = new SqlAgent(new SqlConnectionStringBuilder(mConnString) { InitialCatalog = DbName }.ConnectionString))
             {
                 try
                 {

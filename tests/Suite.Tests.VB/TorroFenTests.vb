@@ -1,0 +1,187 @@
+Imports System.Data.SqlClient
+Imports System.Diagnostics
+Imports System.Reflection
+Imports System.Threading
+Imports BelreMex
+Imports Lorvinix.ProtocolParse
+Imports Lorvinix.ShareModule
+Imports TorroFen
+
+' TorroFen's jobs as FMShow joins them. Serial lines are socat pty pairs (the process needs
+' stubs/serial/libptyserial.so in LD_PRELOAD); the database is the SQL Server stand-in.
+Public Class TorroFenTests
+    Private Shared Function item(pAddress As String, pType As EMModubsDataType, pModbusAddress As Integer, Optional pValue As Decimal? = Nothing) As ConfigRalteRiaCommItem
+        Return New ConfigRalteRiaCommItem With {.dataAddress = pAddress, .mDataType = pType, .mModbusAddress = pModbusAddress, .mValue = pValue}
+    End Function
+
+    Private Shared Function line(pPort As String, pTable As String, ParamArray pItems() As ConfigRalteRiaCommItem) As ConfigRalteRia
+        Dim c = New ConfigRalteRia With {.lineCode = "1#", .mCommPort = pPort, .mTableName = pTable, .baudRate = 9600, .dataBits = 8, .stopBits = IO.Ports.StopBits.One, .mDelayMSecond = 500}
+        c.mDataConfig.AddRange(pItems)
+        Return c
+    End Function
+
+    Private Shared Function values(pLine As ConfigRalteRia) As Decimal?()
+        Return pLine.mDataConfig.Select(Function(i) i.mValue).ToArray()
+    End Function
+
+    Private Shared Function waitUntil(pDone As Func(Of Boolean), Optional pMilliseconds As Integer = 5000) As Boolean
+        Dim sw = Stopwatch.StartNew()
+        Do Until pDone()
+            If sw.ElapsedMilliseconds > pMilliseconds Then Return False
+            Thread.Sleep(20)
+        Loop
+        Return True
+    End Function
+
+    ' A socat pty pair: pLine is the program's end, pDev the device's.
+    Private Shared Function ptyPair(ByRef pLine As String, ByRef pDev As String) As Process
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "pty" & Guid.NewGuid().ToString("N"))
+        IO.Directory.CreateDirectory(dir)
+        Dim lineEnd = IO.Path.Combine(dir, "line"), devEnd = IO.Path.Combine(dir, "dev")
+        pLine = lineEnd : pDev = devEnd
+        Dim socat = Process.Start(New ProcessStartInfo("socat", $"pty,raw,echo=0,link={lineEnd} pty,raw,echo=0,link={devEnd}") With {.UseShellExecute = False})
+        waitUntil(Function() IO.File.Exists(lineEnd) AndAlso IO.File.Exists(devEnd))
+        Return socat
+    End Function
+
+    Private Shared Sub [stop](p As Process)
+        If Not p.HasExited Then p.Kill()
+        p.WaitForExit()
+    End Sub
+
+    Private Shared Function frame(pText As String) As Byte()
+        Return Text.Encoding.ASCII.GetBytes(ChrW(2) & pText & ChrW(3))
+    End Function
+
+    <Fact>
+    Public Sub PollFillsTheLineItemsFromTheMeter()
+        Dim lineEnd As String = Nothing, devEnd As String = Nothing
+        Dim socat = ptyPair(lineEnd, devEnd)
+        Dim dir = New IO.DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory)
+        Do Until IO.Directory.Exists(IO.Path.Combine(dir.FullName, "stubs", "Meter"))
+            dir = dir.Parent
+        Loop
+        Dim meterDll = IO.Directory.GetFiles(IO.Path.Combine(dir.FullName, "stubs", "Meter", "bin"), "Meter.dll", IO.SearchOption.AllDirectories).First()
+        Dim meter = Process.Start(New ProcessStartInfo("dotnet", $"{meterDll} {devEnd} 0340=215.5 0342=1200 0344=-70000") With {.UseShellExecute = False})
+        Dim cfg = line(lineEnd, Nothing, item("0340", EMModubsDataType.Float, 1), item("0342", EMModubsDataType.UInt16, 3), item("0344", EMModubsDataType.Int32, 5))
+        Dim protocol As New ProtocolJSW(cfg)
+        Try
+            protocol.init()
+            Assert.Equal(EMHandleResult.ok, protocol.run().mResult)
+            Assert.True(waitUntil(Function() values(cfg).All(Function(v) v.HasValue), 15000))
+            Assert.Equal(New Decimal?() {215.5D, 1200D, -70000D}, values(cfg))
+        Finally
+            protocol.Dispose()
+            [stop](meter)
+            [stop](socat)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReplyThatDoesNotParseOrAnswersNoRequestLeavesTheValues()
+        Dim lineEnd As String = Nothing, devEnd As String = Nothing
+        Dim socat = ptyPair(lineEnd, devEnd)
+        Dim cfg = line(lineEnd, Nothing, item("0340", EMModubsDataType.Float, 1), item("0342", EMModubsDataType.UInt16, 3))
+        Dim protocol As New ProtocolJSW(cfg)
+        Dim requested As Integer = 0
+        Dim device As New ComAdapterBase(line(devEnd, Nothing), Sub(b) Interlocked.Add(requested, b.Count(Function(x) x = 13)))
+        Try
+            protocol.init() : protocol.run()
+            device.init() : device.run()
+            Assert.True(waitUntil(Function() requested > 0))
+            device.sendData(frame("D9,x"))
+            Thread.Sleep(300)
+            Assert.Equal(New Decimal?() {Nothing, Nothing}, values(cfg))
+            ' The first reply answers the pending request; the second finds none pending.
+            device.sendData(frame("D1.5,2").Concat(frame("D7,8")).ToArray())
+            Assert.True(waitUntil(Function() values(cfg).All(Function(v) v.HasValue)))
+            Thread.Sleep(300)
+            Assert.Equal(New Decimal?() {1.5D, 2D}, values(cfg))
+        Finally
+            protocol.Dispose()
+            device.Dispose()
+            [stop](socat)
+        End Try
+    End Sub
+
+    ' The words of the register table from pAddress read back in the item's type.
+    Private Shared Function readBack(pAddress As Integer, pType As EMModubsDataType) As Decimal
+        Dim b = MyHub.mModbusData.HoldingRegisters.Skip(pAddress).Take(4).SelectMany(Function(w) BitConverter.GetBytes(w)).ToArray()
+        Select Case pType
+            Case EMModubsDataType.Int16 : Return BitConverter.ToInt16(b, 0)
+            Case EMModubsDataType.UInt16 : Return BitConverter.ToUInt16(b, 0)
+            Case EMModubsDataType.Int32 : Return BitConverter.ToInt32(b, 0)
+            Case EMModubsDataType.UInt32 : Return BitConverter.ToUInt32(b, 0)
+            Case EMModubsDataType.Float : Return CDec(BitConverter.ToSingle(b, 0))
+            Case Else : Return CDec(BitConverter.ToDouble(b, 0))
+        End Select
+    End Function
+
+    <Fact>
+    Public Sub RegistersHoldEachItemInItsTypeAtItsModbusAddress()
+        Dim cfg = line("", Nothing, item("1", EMModubsDataType.Int16, 1, -12), item("2", EMModubsDataType.UInt16, 3, 1200),
+                       item("3", EMModubsDataType.Int32, 5, -70000), item("4", EMModubsDataType.UInt32, 7, 4000000000D),
+                       item("5", EMModubsDataType.Float, 9, 98.5D), item("6", EMModubsDataType.Double, 11, 2.25D))
+        MyHub.mSanJinConfigData = New SortedList(Of String, ConfigRalteRia) From {{"1#", cfg}}
+        MyHub.mModbusData = New Modbus.Data.DataStore
+        Using form As New FMShow
+            GetType(FMShow).GetMethod("initModbusData", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, Nothing)
+            Assert.Equal(values(cfg).Select(Function(v) v.Value), cfg.mDataConfig.Select(Function(i) readBack(i.mModbusAddress, i.mDataType)))
+            ' A reading from the line rewrites the same registers.
+            Dim reading = {-7D, 65000D, 123456D, 5D, -0.25D, -1.5D}
+            For i = 0 To reading.Length - 1
+                cfg.mDataConfig(i).mValue = reading(i)
+            Next
+            GetType(FMShow).GetMethod("updateModbusData", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(form, {"1#"})
+            Assert.Equal(values(cfg).Select(Function(v) v.Value), cfg.mDataConfig.Select(Function(i) readBack(i.mModbusAddress, i.mDataType)))
+        End Using
+    End Sub
+
+    Private Shared Sub execute(pConnection As String, pSql As String, ParamArray pTimes() As Date)
+        Using c As New SqlConnection(pConnection), cmd As New SqlCommand(pSql, c)
+            For i = 0 To pTimes.Length - 1
+                cmd.Parameters.AddWithValue("@t" & i, pTimes(i))
+            Next
+            c.Open()
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    Private Shared Function rows(pConnection As String, pTable As String) As List(Of String)
+        Dim xRows As New List(Of String)
+        Using c As New SqlConnection(pConnection), cmd As New SqlCommand("SELECT f0340, f0342 FROM " & pTable & " ORDER BY fID", c)
+            c.Open()
+            Using r = cmd.ExecuteReader()
+                Do While r.Read()
+                    xRows.Add(Convert.ToString(r(0)) & "," & Convert.ToString(r(1)))
+                Loop
+            End Using
+        End Using
+        Return xRows
+    End Function
+
+    <Fact>
+    Public Sub WriterAddsARowPerLineAndPurgesRowsOlderThan85Hours()
+        Dim cs = If(Environment.GetEnvironmentVariable("SUITE_SQL_CONNECTION"), "Data Source=127.0.0.1,14330;Initial Catalog=master;User ID=sa;Password=Suite#Test1")
+        Dim tables = {"tTorroFen" & Guid.NewGuid().ToString("N").Substring(0, 8), "tTorroFen" & Guid.NewGuid().ToString("N").Substring(0, 8)}
+        For Each t In tables
+            execute(cs, "CREATE TABLE " & t & " (fID int IDENTITY(1,1) NOT NULL PRIMARY KEY, fSaveTime datetime NOT NULL DEFAULT getdate(), f0340 float NULL, f0342 float NULL)")
+            execute(cs, "INSERT INTO " & t & " (fSaveTime, f0340) VALUES (@t0, 1); INSERT INTO " & t & " (fSaveTime, f0340) VALUES (@t1, 2)", Date.Now.AddHours(-86), Date.Now.AddHours(-84))
+        Next
+        IO.File.Delete(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigDBConnection.cFileName))
+        MyHub.mConnectionManager = New ConnectionManager
+        Assert.Equal(EMHandleResult.ok, MyHub.mConnectionManager.init(cs).mResult)
+        MyHub.mSanJinConfigData = New SortedList(Of String, ConfigRalteRia) From {
+            {"1#", line("", tables(0), item("0340", EMModubsDataType.Float, 1, 215.5D), item("0342", EMModubsDataType.UInt16, 3, 1200))},
+            {"2#", line("", tables(1), item("0340", EMModubsDataType.Float, 1, 3.5D), item("0342", EMModubsDataType.UInt16, 3, 7))}}
+        Using writer As New DBWriter
+            Assert.Equal(EMHandleResult.ok, writer.init().mResult)
+            writer.run()
+            ' The first tick purges.
+            Assert.True(waitUntil(Function() rows(cs, tables(1)).Count = 1))
+            Assert.Equal(EMHandleResult.ok, writer.write().mResult)
+        End Using
+        Assert.Equal({"2,", "215.5,1200"}, rows(cs, tables(0)))
+        Assert.Equal({"2,", "3.5,7"}, rows(cs, tables(1)))
+    End Sub
+End Class
