@@ -4,11 +4,11 @@ set -eu
 cd "$(dirname "$0")"
 # The serial cable's stand-in: Mono's SerialPort needs this shim to open a pty (stubs/serial).
 gcc -shared -fPIC -o stubs/serial/libptyserial.so stubs/serial/ptyserial.c -ldl
-# SQL Server's stand-in (stubs/SqlServer), started before the tests on port 14330.
+# SQL Server's stand-in (stubs/SqlServer) with the lines' tables, started before the tests on port 14330.
 dotnet build -nologo -v q stubs/SqlServer/SqlServerStandIn.csproj
 sqldata="$(mktemp -d)"
 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServerStandIn.dll --port 14330 --data "$sqldata" \
-  --sa-password 'Suite#Test1' &
+  --sa-password 'Suite#Test1' --script 005_TorroFen/src/CommDataCache.sql &
 sqlpid=$!
 trap 'kill $sqlpid 2>/dev/null || true; rm -rf "$sqldata"' EXIT
 for i in $(seq 150); do (echo > /dev/tcp/127.0.0.1/14330) 2>/dev/null && break; sleep 0.2; done

@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.Data.SqlClient;
 using System.IO;
 using Lorvinix.DBProxy.Common;
@@ -12,7 +11,7 @@ namespace Lorvinix.DBProxy.Example
     [DBTable("LineMeter", "meter reading of a line")]
     public class LineMeter : EntityBase
     {
-        [DBField, DBKey]
+        [DBField(mAutoDefaultValue = true), DBKey]
         public int Id { get; set; }
         [DBField("LineName", 20), DBUnique]
         public string LineName { get; set; }
@@ -33,6 +32,11 @@ namespace Lorvinix.DBProxy.Example
     /// </summary>
     static class Program
     {
+        static string text(Lorvinix.ShareModule.HandleResult<string> pResult)
+        {
+            return pResult.mResult + " " + pResult.mValue;
+        }
+
         static void Main(string[] args)
         {
             string tConn = args.Length > 0 ? args[0] : Environment.GetEnvironmentVariable("SUITE_SQL_CONNECTION");
@@ -45,7 +49,7 @@ namespace Lorvinix.DBProxy.Example
 
             // table script from the entity's attributes, run in the new database
             TableClass tTable = new TableClass(typeof(LineMeter), (DBTableAttribute)Attribute.GetCustomAttribute(typeof(LineMeter), typeof(DBTableAttribute)));
-            Console.WriteLine("create database {0}: {1}", tDb, tManager.createDB(tDb, new TableCreate(tTable).getCreateSql(true)).mResult);
+            Console.WriteLine("create database {0}: {1}", tDb, text(tManager.createDB(tDb, new TableCreate(tTable).getCreateSql(true))));
             Console.WriteLine("databases: " + string.Join(", ", tManager.getDatabaseList().ToArray()));
 
             string tDbConn = new SqlConnectionStringBuilder(tConn) { InitialCatalog = tDb }.ConnectionString;
@@ -76,8 +80,10 @@ namespace Lorvinix.DBProxy.Example
             }
 
             string tBackup = Path.Combine(Path.GetTempPath(), tDb + ".bak");
-            Console.WriteLine("backup to {0}: {1}", tBackup, tManager.backUpDatabase(tDb, tBackup).mResult);
-            Console.WriteLine("detach {0}: {1}", tDb, tManager.detachDatabase(tDb).mResult);
+            Console.WriteLine("backup to {0}: {1}", tBackup, text(tManager.backUpDatabase(tDb, tBackup)));
+            // pooled connections keep sessions in the database, which a detach refuses
+            SqlConnection.ClearAllPools();
+            Console.WriteLine("detach {0}: {1}", tDb, text(tManager.detachDatabase(tDb)));
             Console.WriteLine("databases: " + string.Join(", ", tManager.getDatabaseList().ToArray()));
         }
     }

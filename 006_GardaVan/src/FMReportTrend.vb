@@ -35,7 +35,7 @@ Public Class FMReportTrend
 
         ' Each panel picks, on its own load, the next default-view item that no panel shows yet.
         For Each xLine In mSanJinConfigData.Values
-            For Each xItem In xLine.mDataConfig.FindAll(Function(p) p.mDefaultView = True)
+            For Each xItem In xLine.mDataConfig.FindAll(Function(p) p.mDefaultView.GetValueOrDefault)
                 Dim xTrend As New UCOneTrend With {.Dock = DockStyle.Top}
                 Controls.Add(xTrend)
                 xTrend.BringToFront()

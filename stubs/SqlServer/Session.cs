@@ -479,6 +479,9 @@ sealed class Session : ISqlContext, IDisposable
         {
             int fo = s.FindLastIndex(x => x.Is("FOR"));
             var expr = "(" + Sql.Translate(s.GetRange(def + 1, fo - def - 1), this) + ")";
+            // A default that does not parse would leave a schema that SQLite can no longer read.
+            try { Cat("SELECT " + expr); }
+            catch (Microsoft.Data.Sqlite.SqliteException) { throw new SqlError(102, $"Incorrect syntax near the default of '{s[fo + 1].Text}'."); }
             var create = Cat("SELECT sql FROM main.sqlite_master WHERE type = 'table' AND name = $0", table);
             if (create.Count == 0) throw new SqlError(4902, $"Cannot find the object \"{table}\" because it does not exist or you do not have permissions.");
             var sql = Sql.AddDefault((string)create[0][0], s[fo + 1].Text, expr);

@@ -24,9 +24,9 @@ namespace Lorvinix.Tests
             public int Id { get; set; }
             [DBField("Code", 20), DBUnique]
             public string Code { get; set; }
-            [DBField(mAutoDefaultValue = true), DBIndex(false)]
+            [DBField(mAutoDefaultValue = true, mAllowNull = false), DBIndex(false)]
             public DateTime Made { get; set; }
-            [DBField(mDefaultValue = "5")]
+            [DBField(mDefaultValue = "5", mAllowNull = false)]
             public int Qty { get; set; }
             [DBField("Note", int.MaxValue, mAllowNull = true)]
             public string Note { get; set; }
@@ -49,7 +49,7 @@ namespace Lorvinix.Tests
         [DBTable("ArmorRow")]
         public class ArmorRow : EntityBase
         {
-            [DBField, DBKey]
+            [DBField(mAutoDefaultValue = true), DBKey]
             public int Id { get; set; }
             [DBField("Name", 20)]
             public string Name { get; set; }

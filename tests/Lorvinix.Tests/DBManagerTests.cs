@@ -24,7 +24,7 @@ namespace Lorvinix.Tests
         [DBTable("ArmorXsdRow")]
         public class XsdRow : EntityBase
         {
-            [DBField, DBKey]
+            [DBField(mAutoDefaultValue = true), DBKey]
             public int Id { get; set; }
             [DBField("Name", 20, mAllowNull = true)]
             public string Name { get; set; }
@@ -35,18 +35,23 @@ namespace Lorvinix.Tests
         {
             var tManager = new SQLDBManager(Conn);
             string tDb = unique("LxMgr");
-            Assert.Equal(EMHandleResult.sucessful, tManager.createDB(tDb, "CREATE TABLE [Kept]([Id] [int] NOT NULL)\r\nINSERT INTO [Kept]([Id]) VALUES (7)").mResult);
+            var tCreated = tManager.createDB(tDb, "CREATE TABLE [Kept]([Id] [int] NOT NULL)\r\nINSERT INTO [Kept]([Id]) VALUES (7)");
+            Assert.True(tCreated.mResult == EMHandleResult.sucessful, tCreated.mValue);
             Assert.Contains(tDb, tManager.getDatabaseList().Cast<string>());
             Assert.Equal(EMHandleResult.faile, tManager.createDB(tDb, null).mResult);
 
             string tBackup = Path.Combine(Path.GetTempPath(), tDb + ".bak");
-            Assert.Equal(EMHandleResult.sucessful, tManager.backUpDatabase(tDb, tBackup).mResult);
+            var tBackedUp = tManager.backUpDatabase(tDb, tBackup);
+            Assert.True(tBackedUp.mResult == EMHandleResult.sucessful, tBackedUp.mValue);
             Assert.True(File.Exists(tBackup));
 
-            Assert.Equal(EMHandleResult.sucessful, tManager.detachDatabase(tDb).mResult);
+            SqlConnection.ClearAllPools(); // pooled sessions in the database would refuse the detach
+            var tDetached = tManager.detachDatabase(tDb);
+            Assert.True(tDetached.mResult == EMHandleResult.sucessful, tDetached.mValue);
             Assert.DoesNotContain(tDb, tManager.getDatabaseList().Cast<string>());
             string tFile = tManager.getDefaultDBPath() + "\\" + tDb;
-            Assert.Equal(EMHandleResult.sucessful, tManager.attachDatabase(tDb, tFile + ".MDF", tFile + "_Log.LDF").mResult);
+            var tAttached = tManager.attachDatabase(tDb, tFile + ".MDF", tFile + "_Log.LDF");
+            Assert.True(tAttached.mResult == EMHandleResult.sucessful, tAttached.mValue);
             // the script ran in the new database, and its row came back with the attach
             using (var tAgent = new SqlAgent(new SqlConnectionStringBuilder(Conn) { InitialCatalog = tDb }.ConnectionString))
             {

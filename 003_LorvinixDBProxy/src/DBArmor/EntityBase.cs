@@ -28,7 +28,7 @@ namespace Lorvinix.DBProxy.DBArmor
             }
         }
 
-        /// <summary>raised by setInsert, setUpdate and setDelete (not by the NotEvent forms)</summary>
+        /// <summary>raised by setInsert and setUpdate (not by the NotEvent forms)</summary>
         public event EventHandler<DADataManualChangedEventArgs> eRowStateChanged;
 
         /// <summary>
@@ -71,12 +71,6 @@ namespace Lorvinix.DBProxy.DBArmor
         public void setUpdate(bool pForce)
         {
             setUpdateNotEvent(pForce);
-            raiseRowStateChanged();
-        }
-
-        public void setDelete()
-        {
-            setDeleteNotEvent();
             raiseRowStateChanged();
         }
 
