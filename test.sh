@@ -12,5 +12,7 @@ dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServerStandIn.dll --port 14330 --dat
 sqlpid=$!
 trap 'kill $sqlpid 2>/dev/null || true; rm -rf "$sqldata"' EXIT
 for i in $(seq 150); do (echo > /dev/tcp/127.0.0.1/14330) 2>/dev/null && break; sleep 0.2; done
+# The meter stand-in, which the serial-line tests start (stubs/Meter).
+dotnet build -nologo -v q stubs/Meter/Meter.csproj
 export LD_PRELOAD="$PWD/stubs/serial/libptyserial.so"
 xvfb-run -a dotnet test Suite.sln
