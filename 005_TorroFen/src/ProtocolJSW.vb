@@ -74,7 +74,7 @@ Public Class ProtocolJSW
 #Region "创建通讯适配器IOAdapter"
 
     Private _CommunicationAdapter As IOAdapterBase
-    Public Property mIOAdapter As IOAdapterBase
+    Public Overrides Property mIOAdapter As IOAdapterBase
         Set(value As IOAdapterBase)
             _CommunicationAdapter = value
         End Set

@@ -202,7 +202,7 @@ Public MustInherit Class ProtocolBase
   Protected MustOverride Function sendCommandBase(ByVal pSendData As PacketProtocolBase) As Lorvinix.ShareModule.HandleResult
 
   Protected MustOverride Sub createIOAdapter()
-  Public Property mIOAdapter As Lorvinix.ProtocolParse.IOAdapterBase
+  Public Overridable Property mIOAdapter As Lorvinix.ProtocolParse.IOAdapterBase
 
   '在气象仪打开以后可以会重置的仪表，所以只好参照发送。
   Public mGaugeList As New Dictionary(Of Integer, GaugeBase)
