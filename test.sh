@@ -1,6 +1,6 @@
 #!/usr/bin/env bash
 # Builds the whole suite and runs every test (README: "Build and test").
-set -eu
+set -eu -o pipefail
 cd "$(dirname "$0")"
 # The serial cable's stand-in: Mono's SerialPort needs this shim to open a pty (stubs/serial).
 gcc -shared -fPIC -o stubs/serial/libptyserial.so stubs/serial/ptyserial.c -ldl
@@ -15,4 +15,11 @@ for i in $(seq 150); do (echo > /dev/tcp/127.0.0.1/14330) 2>/dev/null && break; 
 # The meter stand-in, which the serial-line tests start (stubs/Meter).
 dotnet build -nologo -v q stubs/Meter/Meter.csproj
 export LD_PRELOAD="$PWD/stubs/serial/libptyserial.so"
-xvfb-run -a dotnet test Suite.sln
+out="$(mktemp)"
+status=0
+xvfb-run -a dotnet test Suite.sln 2>&1 | tee "$out" || status=$?
+# One closing line for both test projects.
+sed -nE 's/.*Failed: +([0-9]+), Passed: +([0-9]+).*/\1 \2/p' "$out" |
+  awk '{ f += $1; p += $2 } END { printf "%d passed, %d failed\n", p, f }'
+rm -f "$out"
+exit $status
