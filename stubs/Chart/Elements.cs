@@ -78,7 +78,7 @@ namespace System.Windows.Forms.DataVisualization.Charting
 
     public class DataPoint
     {
-        public double XValue { get; set; }
+        internal double XValue;
         public double[] YValues { get; set; }
     }
 
@@ -95,16 +95,15 @@ namespace System.Windows.Forms.DataVisualization.Charting
             return Count - 1;
         }
 
-        /// <summary>valueName "X", "Y" or "Y1", "Y2"...; null when there are no points.</summary>
+        /// <summary>valueName "Y" or "Y1", "Y2"...; null when there are no points.</summary>
         public DataPoint FindMaxByValue(string valueName) => Find(valueName, 1);
         public DataPoint FindMinByValue(string valueName) => Find(valueName, -1);
 
         DataPoint Find(string valueName, int sign)
         {
-            Func<DataPoint, double> value = valueName == "X" ? (Func<DataPoint, double>)(p => p.XValue)
-                : p => p.YValues[valueName.Length > 1 ? int.Parse(valueName.Substring(1)) - 1 : 0];
+            int y = valueName.Length > 1 ? int.Parse(valueName.Substring(1)) - 1 : 0;
             DataPoint best = null;
-            foreach (var p in this) if (best == null || sign * value(p).CompareTo(value(best)) > 0) best = p;
+            foreach (var p in this) if (best == null || sign * p.YValues[y].CompareTo(best.YValues[y]) > 0) best = p;
             return best;
         }
 

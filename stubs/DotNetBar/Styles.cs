@@ -1,5 +1,6 @@
 // Stand-in for DevComponents DotNetBar: the enumerations and style objects the designers set.
-// They only pick the real library's drawing, so here they are kept and change nothing.
+// Most only pick the real library's drawing and change nothing here; eBorderType, eOrientation and
+// eItemAlignment give a label's border and the items' layout.
 namespace DevComponents.DotNetBar
 {
     public enum eCornerType { Square }

@@ -274,7 +274,7 @@ sealed class Session : ISqlContext, IDisposable
         Result res = null;
         switch (a)
         {
-            case "SET": case "PRINT": break;
+            case "SET": break;
             case "USE":
                 {
                     var old = Db; UseDb(Text(s[1], p));
@@ -286,20 +286,6 @@ sealed class Session : ISqlContext, IDisposable
             case "BEGIN": case "END": throw new SqlError(50000, "BEGIN...END blocks are not supported by this server.");
             case "COMMIT": Commit(w); break;
             case "ROLLBACK": Rollback(w); break;
-            case "IF":
-                {
-                    int body = 1, d = 0;
-                    for (; body < s.Count; body++)
-                    {
-                        if (s[body].IsSym("(")) d++;
-                        if (s[body].IsSym(")")) d--;
-                        if (d == 0 && body > 1 && s[body].Kind == K.Word && s[body].Up is "SELECT" or "INSERT" or "UPDATE" or "DELETE" or "CREATE" or "ALTER" or "DROP" or "TRUNCATE" or "USE" or "EXEC" or "EXECUTE" or "BACKUP" or "KILL" or "SET" or "BEGIN" or "COMMIT" or "ROLLBACK" or "PRINT"
-                            && !s[body - 1].Is("EXISTS")) break;
-                    }
-                    var cond = RunSql("SELECT CASE WHEN " + Sql.Translate(s.GetRange(1, body - 1), this) + " THEN 1 ELSE 0 END", p, false);
-                    if (body < s.Count && Tds.ToLong(cond.Rows[0][0]) == 1) { Exec(s.GetRange(body, s.Count - body), p, w, tok); return; }
-                    break;
-                }
             case "KILL":
                 {
                     int id = (int)Tds.ToLong(Text(s[1], p));
@@ -385,14 +371,6 @@ sealed class Session : ISqlContext, IDisposable
                         foreach (var x in new[] { f, f + "-wal", f + "-shm" }) File.Delete(x);
                     break;
                 }
-            case "DROP" when b == "INDEX":
-                {
-                    // DROP INDEX ix ON t / DROP INDEX t.ix
-                    int on = s.FindIndex(x => x.Is("ON"));
-                    var ix = on > 0 ? s[on - 1] : s.Last(x => x.IsName);
-                    RunSql("DROP INDEX " + Sql.Emit(new[] { new Tok(K.Quoted, ix.Text) }), p, false);
-                    break;
-                }
             case "CREATE" when b == "TABLE":
                 {
                     var (sql, table, identity) = Sql.CreateTable(s, this);
@@ -405,7 +383,7 @@ sealed class Session : ISqlContext, IDisposable
                     break;
                 }
             case "ALTER" when b == "TABLE" && s.Any(x => x.Is("ADD")) && s.Any(x => x.Is("CONSTRAINT")):
-                AlterAddConstraint(s, p);
+                AlterAddConstraint(s);
                 break;
             default:
                 {
@@ -451,30 +429,26 @@ sealed class Session : ISqlContext, IDisposable
                     RemoveDatabase(name);
                     break;
                 }
-            case "sp_addrolemember": case "sp_droprolemember":
+            case "sp_addrolemember":
                 {
                     string role = Arg(0), member = Arg(1);
                     if (!Regex.IsMatch(role, "^db_(owner|datareader|datawriter|ddladmin|securityadmin|accessadmin|backupoperator|denydatareader|denydatawriter)$", RegexOptions.IgnoreCase))
                         throw new SqlError(15014, $"The role '{role}' does not exist in the current database.");
                     if (Cat($"SELECT 1 FROM {M}.sysusers WHERE dbname = $0 AND name = $1", Db, member).Count == 0)
                         throw new SqlError(15410, $"User or role '{member}' does not exist in this database.");
-                    Cat(proc.StartsWith("sp_add", StringComparison.OrdinalIgnoreCase)
-                        ? $"INSERT OR IGNORE INTO {M}.sysrolemembers VALUES ($0, $1, $2)"
-                        : $"DELETE FROM {M}.sysrolemembers WHERE dbname = $0 AND role = $1 AND member = $2", Db, role.ToLowerInvariant(), member);
+                    Cat($"INSERT OR IGNORE INTO {M}.sysrolemembers VALUES ($0, $1, $2)", Db, role.ToLowerInvariant(), member);
                     break;
                 }
             default: throw new SqlError(2812, $"Could not find stored procedure '{proc}'.");
         }
     }
 
-    /// <summary>ALTER TABLE t ADD CONSTRAINT c DEFAULT (v) FOR col | UNIQUE/PRIMARY KEY (cols).</summary>
-    void AlterAddConstraint(List<Tok> s, Dictionary<string, object> p)
+    /// <summary>ALTER TABLE t ADD CONSTRAINT c DEFAULT (v) FOR col, written into the table's stored CREATE text.</summary>
+    void AlterAddConstraint(List<Tok> s)
     {
         int add = s.FindIndex(x => x.Is("ADD"));
         string table = s.Take(add).Last(x => x.IsName).Text;
-        int ci = s.FindIndex(x => x.Is("CONSTRAINT"));
-        string cname = s[ci + 1].Text;
-        int def = s.FindIndex(x => x.Is("DEFAULT")), open = s.FindIndex(ci, x => x.IsSym("("));
+        int def = s.FindIndex(x => x.Is("DEFAULT"));
         if (def > 0)
         {
             int fo = s.FindLastIndex(x => x.Is("FOR"));
@@ -491,12 +465,7 @@ sealed class Session : ISqlContext, IDisposable
             Cat($"PRAGMA schema_version = {version + 1}");
             Cat("PRAGMA writable_schema = OFF");
         }
-        else if ((s.Any(x => x.Is("UNIQUE")) || s.Any(x => x.Is("PRIMARY"))) && open > 0)
-        {
-            var cols = Sql.Emit(s.GetRange(open, Sql.Close(s, open) - open + 1));
-            RunSql($"CREATE UNIQUE INDEX \"{cname.Replace("\"", "")}\" ON \"{table.Replace("\"", "\"\"")}\" {cols}", p, false);
-        }
-        // FOREIGN KEY and CHECK constraints added later are not enforced by this server.
+        // Other constraints added later (the project adds none) are not enforced by this server.
     }
 
     // ---------------------------------------------------------------- catalogue

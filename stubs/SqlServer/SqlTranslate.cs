@@ -22,7 +22,6 @@ interface ISqlContext
     string Db { get; }
     string Login { get; }
     int Spid { get; }
-    bool InTran { get; }
 }
 
 static class Sql
@@ -38,7 +37,7 @@ static class Sql
     static readonly HashSet<string> StatementWords = new(StringComparer.OrdinalIgnoreCase)
     {
         "SELECT", "INSERT", "UPDATE", "DELETE", "CREATE", "ALTER", "DROP", "TRUNCATE", "USE", "EXEC", "EXECUTE",
-        "BACKUP", "KILL", "SET", "BEGIN", "COMMIT", "ROLLBACK", "IF", "PRINT"
+        "BACKUP", "KILL", "SET", "BEGIN", "COMMIT", "ROLLBACK"
     };
 
     public static List<Tok> Tokenize(string s)
@@ -97,29 +96,24 @@ static class Sql
         foreach (var part in Regex.Split(batch, @"^\s*GO\s*;?\s*$", RegexOptions.Multiline | RegexOptions.IgnoreCase))
         {
             var cur = new List<Tok>();
-            int depth = 0, head = 0; // head: index of the statement's own keyword (after IF's condition)
-            bool ifBody = false;
+            int depth = 0;
             foreach (var t in Tokenize(part))
             {
                 if (t.IsSym("(")) depth++;
                 if (t.IsSym(")")) depth--;
                 if (t.IsSym(";") && depth == 0) { Flush(); continue; }
-                if (depth == 0 && t.Kind == K.Word && StatementWords.Contains(t.Text) && cur.Count > 0)
-                {
-                    if (cur[0].Is("IF") && !ifBody) { ifBody = true; head = cur.Count; cur.Add(t); continue; }
-                    if (StartsNew(cur, head, t)) Flush();
-                }
+                if (depth == 0 && t.Kind == K.Word && StatementWords.Contains(t.Text) && cur.Count > 0 && StartsNew(cur, t)) Flush();
                 cur.Add(t);
             }
             Flush();
-            void Flush() { if (cur.Count > 0) result.Add(cur); cur = new List<Tok>(); head = 0; ifBody = false; }
+            void Flush() { if (cur.Count > 0) result.Add(cur); cur = new List<Tok>(); }
         }
         return result;
     }
 
-    static bool StartsNew(List<Tok> cur, int head, Tok t)
+    static bool StartsNew(List<Tok> cur, Tok t)
     {
-        var first = cur[head].Up;
+        var first = cur[0].Up;
         var prev = cur[^1];
         string w = t.Up;
         if (w == "SELECT")
@@ -129,7 +123,7 @@ static class Sql
             return !(prev.Is("ON") || prev.Is("FOR") || prev.Is("AFTER") || prev.Is("OF") || prev.IsSym(","));
         if (w == "SET") return !(first == "UPDATE" || first == "ALTER" || prev.Is("DELETE") || prev.Is("UPDATE"));
         if (w == "DROP") return first != "ALTER";
-        if (w == "BEGIN" || w == "IF") return first != "CREATE";
+        if (w == "BEGIN") return first != "CREATE";
         return true;
     }
 
@@ -199,7 +193,6 @@ static class Sql
     }
 
     const string Now = "(strftime('%Y-%m-%d %H:%M:%f','now','localtime'))";
-    const string UtcNow = "(strftime('%Y-%m-%d %H:%M:%f','now'))";
 
     /// <summary>Rewrites one T-SQL statement (or expression) into SQLite's dialect.</summary>
     public static string Translate(List<Tok> t, ISqlContext c) => Emit(Rewrite(t, c));
@@ -240,9 +233,7 @@ static class Sql
                 bool call = At(i + 1).IsSym("(");
                 if (u is "CLUSTERED" or "NONCLUSTERED") continue;
                 if (u == "WITH" && call) { i = Close(t, i + 1); continue; }
-                if (u == "INCLUDE" && call) { i = Close(t, i + 1); continue; }
-                if ((u == "ON" || u == "TEXTIMAGE_ON") && At(i + 1).IsName && At(i + 1).Text.Equals("PRIMARY", StringComparison.OrdinalIgnoreCase)) { i++; continue; }
-                if (u == "COLLATE") { o.Add(x); o.Add(new Tok(K.Word, At(i + 1).Text.Contains("_CS_", StringComparison.OrdinalIgnoreCase) ? "BINARY" : "NOCASE")); i++; continue; }
+                if (u == "ON" && At(i + 1).IsName && At(i + 1).Text.Equals("PRIMARY", StringComparison.OrdinalIgnoreCase)) { i++; continue; }
                 if (TypeNames.Contains(u) && call && At(i + 2).Is("MAX") && At(i + 3).IsSym(")"))
                 {
                     o.Add(x); o.Add(new Tok(K.Sym, "(")); o.Add(new Tok(K.Num, "2147483647")); o.Add(new Tok(K.Sym, ")")); i += 3; continue;
@@ -252,8 +243,6 @@ static class Sql
                     List<Tok> n;
                     if (call) { int e = Close(t, i + 1); n = Rewrite(t.GetRange(i + 1, e - i), c); i = e; }
                     else { n = new List<Tok> { At(i + 1) }; i++; }
-                    if (At(i + 1).Is("PERCENT")) i++;
-                    if (At(i + 1).Is("WITH") && At(i + 2).Is("TIES")) i += 2;
                     limits.Push((depth, n));
                     continue;
                 }
@@ -276,25 +265,16 @@ static class Sql
                     o.Add(new Tok(K.Word, "OFFSET")); o.AddRange(Rewrite(skip, c));
                     i = j; continue;
                 }
-                if (u is "CURRENT_TIMESTAMP") { o.AddRange(Tokenize(Now)); continue; }
-                if (u is "SYSTEM_USER" or "SESSION_USER" or "CURRENT_USER") { o.Add(new Tok(K.Str, c.Login)); continue; }
+                if (u == "SYSTEM_USER") { o.Add(new Tok(K.Str, c.Login)); continue; }
                 if (call && (i == 0 || !t[i - 1].IsSym(".")))
                 {
                     int e = Close(t, i + 1);
                     var args = Args(t, i + 1, e);
-                    bool none = args.Count == 1 && args[0].Count == 0;
                     string repl = null;
                     switch (u)
                     {
-                        case "GETDATE": case "SYSDATETIME": repl = Now; break;
-                        case "GETUTCDATE": case "SYSUTCDATETIME": repl = UtcNow; break;
+                        case "GETDATE": repl = Now; break;
                         case "SCOPE_IDENTITY": repl = "CAST(NULLIF(last_insert_rowid(),0) AS numeric(38,0))"; break;
-                        case "SUSER_SNAME": case "SUSER_NAME": case "USER_NAME": case "ORIGINAL_LOGIN":
-                            o.Add(new Tok(K.Str, c.Login)); i = e; continue;
-                        case "DB_NAME" when none: o.Add(new Tok(K.Str, c.Db)); i = e; continue;
-                        case "DB_ID" when none: repl = $"(SELECT dbid FROM {master}.sysdatabases WHERE name = '{c.Db.Replace("'", "''")}')"; break;
-                        case "DB_ID": repl = $"(SELECT dbid FROM {master}.sysdatabases WHERE name = {Translate(args[0], c)})"; break;
-                        case "DB_NAME": repl = $"(SELECT name FROM {master}.sysdatabases WHERE dbid = {Translate(args[0], c)})"; break;
                         case "OBJECT_ID":
                             {
                                 var a = args[0].Count == 1 && args[0][0].Kind == K.Str ? "'" + BareName(args[0][0].Text).Replace("'", "''") + "'" : Translate(args[0], c);
@@ -316,29 +296,14 @@ static class Sql
                                 if (asAt > 0) repl = Cast(args[0].GetRange(0, asAt), args[0].GetRange(asAt + 1, args[0].Count - asAt - 1), c);
                                 break;
                             }
-                        case "ISNULL": x = new Tok(K.Word, "IFNULL"); break;
-                        case "LEN": x = new Tok(K.Word, "LENGTH"); break;
-                        case "SUBSTRING": x = new Tok(K.Word, "SUBSTR"); break;
-                        case "COUNT_BIG": x = new Tok(K.Word, "COUNT"); break;
-                        case "NEWID": x = new Tok(K.Word, "newid"); break;
                     }
                     if (repl != null) { o.AddRange(Tokenize(repl)); i = e; continue; }
                 }
             }
             if (x.Kind == K.Var && x.Text.StartsWith("@@"))
             {
-                string repl = x.Up switch
-                {
-                    "@@SPID" => $"CAST({c.Spid} AS smallint)",
-                    "@@IDENTITY" => "CAST(NULLIF(last_insert_rowid(),0) AS numeric(38,0))",
-                    "@@ROWCOUNT" => "changes()",
-                    "@@TRANCOUNT" => c.InTran ? "1" : "0",
-                    "@@ERROR" => "0",
-                    "@@VERSION" => "'Microsoft SQL Server (SqlServerStandIn over SQLite ' || sqlite_version() || ')'",
-                    "@@SERVERNAME" => "'SqlServerStandIn'",
-                    _ => throw new SqlError(137, $"Must declare the scalar variable \"{x.Text}\".", 15)
-                };
-                o.AddRange(Tokenize(repl)); continue;
+                if (x.Up != "@@SPID") throw new SqlError(137, $"Must declare the scalar variable \"{x.Text}\".", 15);
+                o.AddRange(Tokenize($"CAST({c.Spid} AS smallint)")); continue;
             }
             o.Add(x);
         }

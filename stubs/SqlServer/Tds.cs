@@ -260,24 +260,15 @@ sealed class TdsReader
     public string BVarChar() => Chars(U8());
     public void SkipAllHeaders() { if (b.Length >= 4) Pos += BitConverter.ToInt32(b, Pos); }
 
-    /// <summary>Reads TYPE_INFO then the value of one RPC parameter, as a value SQLite binds.</summary>
+    /// <summary>
+    /// Reads TYPE_INFO then the value of one RPC parameter, as a value SQLite binds. SqlClient sends
+    /// the nullable (length-prefixed) types only, and the project sends no text, ntext, image or xml.
+    /// </summary>
     public object TypedValue()
     {
         int type = U8();
         switch (type)
         {
-            case 0x1F: return DBNull.Value;
-            case 0x30: return (long)U8();
-            case 0x32: return (long)U8();
-            case 0x34: return (long)(short)U16();
-            case 0x38: return (long)I32();
-            case 0x7F: return I64();
-            case 0x3B: return (double)BitConverter.ToSingle(Bytes(4));
-            case 0x3E: return BitConverter.ToDouble(Bytes(8));
-            case 0x3C: { long hi = I32(); long lo = (uint)I32(); return (double)(((hi << 32) | lo) / 10000m); }
-            case 0x7A: return (double)(I32() / 10000m);
-            case 0x3D: return Tds.DateText(OldDateTime(8));
-            case 0x3A: return Tds.DateText(OldDateTime(4));
             case 0x26: case 0x68: case 0x6D: case 0x6E: case 0x6F: case 0x24:
                 {
                     U8(); int n = U8();
@@ -325,20 +316,6 @@ sealed class TdsReader
                     if (data == null) return DBNull.Value;
                     if (!chars) return data;
                     return type == 0xE7 || type == 0xEF ? Encoding.Unicode.GetString(data) : Encoding.Latin1.GetString(data);
-                }
-            case 0x23: case 0x63: case 0x22:
-                {
-                    I32(); if (type != 0x22) Bytes(5);
-                    int n = I32();
-                    if (n == -1) return DBNull.Value;
-                    var data = Bytes(n);
-                    return type == 0x22 ? data : type == 0x63 ? Encoding.Unicode.GetString(data) : Encoding.Latin1.GetString(data);
-                }
-            case 0xF1:
-                {
-                    if (U8() != 0) { BVarChar(); BVarChar(); Chars(U16()); }
-                    var data = Plp();
-                    return data == null ? DBNull.Value : Encoding.Unicode.GetString(data);
                 }
             default: throw new SqlError(8009, $"The parameter type 0x{type:X2} is not supported by this server.");
         }

@@ -23,7 +23,7 @@ namespace Lorvinix.DBProxy
         public string connectionString = string.Empty;
         public SupportDb currrentDBType = SupportDb.sqlServer;
         public string info = string.Empty;
-        /// <summary>rows touched by the last statement (executeSqlString adds up its batch)</summary>
+        /// <summary>rows touched by the last statement; executeSqlString adds its batch's rows to it</summary>
         public int affectedRecord;
         public int mCommandTimeout;
         /// <summary>identity value of the last insert run with pReturnIdentity</summary>
@@ -200,29 +200,29 @@ namespace Lorvinix.DBProxy
 
         public void addConditionB2(string pField, CompareType pCompare, object pValue, LogicType pLogic, string pInfo = "")
         {
-            conditions.Add(new DBCondition { mField = pField, mCompare = pCompare, mValue = pValue, mLogic = pLogic, mInfo = pInfo });
+            conditions.Add(new DBCondition { mField = pField, mCompare = pCompare, mValue = pValue });
         }
 
         /// <summary>pDBExpression is SQL (a function or column), written into the text as is</summary>
         public void addDBCondition2(string pField, CompareType pCompare, string pDBExpression, string pInfo = "")
         {
-            conditions.Add(new DBCondition { mField = pField, mCompare = pCompare, mValue = pDBExpression, mLogic = LogicType.And, mKind = 1, mInfo = pInfo });
+            conditions.Add(new DBCondition { mField = pField, mCompare = pCompare, mValue = pDBExpression, mKind = 1 });
         }
 
         public void addBetweenCondition3(string pField, object pLow, object pHigh, LogicType pLogic, bool pNotBetween)
         {
-            conditions.Add(new DBCondition { mField = pField, mCompare = pNotBetween ? CompareType.NotBetween : CompareType.Between, mValue = pLow, mValue2 = pHigh, mLogic = pLogic, mKind = 2 });
+            conditions.Add(new DBCondition { mField = pField, mCompare = pNotBetween ? CompareType.NotBetween : CompareType.Between, mValue = pLow, mValue2 = pHigh, mKind = 2 });
         }
 
         /// <summary>pField modulo pDivisor equals pRemainder</summary>
         public void addModCondition(string pField, object pDivisor, object pRemainder, LogicType pLogic, string pInfo = "")
         {
-            conditions.Add(new DBCondition { mField = pField, mValue = pDivisor, mValue2 = pRemainder, mLogic = pLogic, mKind = 3, mInfo = pInfo });
+            conditions.Add(new DBCondition { mField = pField, mValue = pDivisor, mValue2 = pRemainder, mKind = 3 });
         }
 
         public void addParameterNumber(string pName, object pValue, string pInfo = "")
         {
-            setParameter(pName, pValue, ParameterType.normal, pInfo);
+            setParameter(pName, pValue, ParameterType.normal);
         }
 
         /// <summary>pNotNull: the field takes no null, so a null value is refused</summary>
@@ -230,18 +230,18 @@ namespace Lorvinix.DBProxy
         {
             if (pNotNull && (pValue == null || pValue is DBNull))
                 throw new DBProxyException(pName + "不能为空");
-            setParameter(pName, pValue, ParameterType.normal, pInfo);
+            setParameter(pName, pValue, ParameterType.normal);
         }
 
         /// <summary>ParameterType.DBFunction: pValue is an SQL expression written as is</summary>
         public void addValueParamterWithInternal(string pFieldName, object pValue, Type pValueType, DBArmor.DBFieldAttribute pFieldAttribute, ParameterType pParameterType)
         {
-            setParameter(pFieldName, pValue, pParameterType, pFieldAttribute == null ? "" : pFieldAttribute.mInfo);
+            setParameter(pFieldName, pValue, pParameterType);
         }
 
-        private void setParameter(string pName, object pValue, ParameterType pType, string pInfo)
+        private void setParameter(string pName, object pValue, ParameterType pType)
         {
-            parameters[pName] = new DBParameter { mField = pName, mValue = pValue, mType = pType, mInfo = pInfo };
+            parameters[pName] = new DBParameter { mField = pName, mValue = pValue, mType = pType };
         }
 
         public void clearSelect()
@@ -589,7 +589,7 @@ namespace Lorvinix.DBProxy
         #region paging
         /// <summary>rows per page; 0 means one page of all rows</summary>
         public int pageSize;
-        /// <summary>zero-based page to read; the caller reads it with OFFSET/FETCH</summary>
+        /// <summary>zero-based page to read</summary>
         public int pageNow;
         /// <summary>pages of the rows the current conditions give</summary>
         public int pageCount

@@ -39,9 +39,7 @@ namespace Lorvinix.DBProxy
         public CompareType mCompare;
         public object mValue;
         public object mValue2;
-        public LogicType mLogic;
         public int mKind;
-        public string mInfo;
     }
 
     /// <summary>one value to write to a field by insert or update</summary>
@@ -50,7 +48,6 @@ namespace Lorvinix.DBProxy
         public string mField;
         public object mValue;
         public Common.ParameterType mType;
-        public string mInfo;
     }
 
     public class DBProxyException : Exception
@@ -81,7 +78,6 @@ namespace Lorvinix.DBProxy
     {
         public ODBCAgent() : base(SupportDb.sqlServer) { }
         public ODBCAgent(SupportDb pDBType) : base(pDBType) { }
-        public ODBCAgent(string pConnectionString, SupportDb pDBType) : base(pConnectionString, pDBType) { }
     }
 
     public static class DBAgentFactory

@@ -7,7 +7,7 @@ namespace Lorvinix.DBProxy.DBArmor
 {
     /// <summary>
     /// Entity list submitted as a whole: entities marked Added, Modified or Deleted are written,
-    /// and recycle then drops the entities whose delete was committed.
+    /// and recycle then drops the deleted ones.
     /// </summary>
     public class DBList<T> : List<T>, IDisposable where T : EntityBase, new()
     {
@@ -37,10 +37,13 @@ namespace Lorvinix.DBProxy.DBArmor
             return tState;
         }
 
-        /// <summary>removes the entities whose delete the database took (Detached)</summary>
+        /// <summary>
+        /// removes the entities submitted for delete: the list submit leaves them Deleted, a
+        /// single committed delete Detached
+        /// </summary>
         public void recycle()
         {
-            RemoveAll(p => p.mRowState == DataRowState.Detached);
+            RemoveAll(p => p.mRowState == DataRowState.Deleted || p.mRowState == DataRowState.Detached);
         }
 
         public void Dispose()

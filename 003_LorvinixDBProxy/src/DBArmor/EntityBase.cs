@@ -39,22 +39,21 @@ namespace Lorvinix.DBProxy.DBArmor
             mRowState = mRowIndex >= 0 ? DataRowState.Modified : DataRowState.Added;
         }
 
-        /// <summary>marks for insert; without pForce only an Unchanged or Detached entity changes</summary>
+        /// <summary>
+        /// marks for insert; without pForce only an Unchanged or Detached entity changes, and one
+        /// that keeps its state keeps it through rollbackChanged too
+        /// </summary>
         public void setInsertNotEvent(bool pForce)
         {
-            if (pForce || _RowState == DataRowState.Unchanged || _RowState == DataRowState.Detached)
-            {
-                mRowState = DataRowState.Added;
-            }
+            bool tChange = pForce || _RowState == DataRowState.Unchanged || _RowState == DataRowState.Detached;
+            mRowState = tChange ? DataRowState.Added : _RowState;
         }
 
-        /// <summary>marks for update; without pForce an entity already Added or Deleted keeps its state</summary>
+        /// <summary>marks for update; without pForce an entity already Added or Deleted keeps its state, through rollbackChanged too</summary>
         public void setUpdateNotEvent(bool pForce)
         {
-            if (pForce || _RowState == DataRowState.Unchanged || _RowState == DataRowState.Detached)
-            {
-                mRowState = DataRowState.Modified;
-            }
+            bool tChange = pForce || _RowState == DataRowState.Unchanged || _RowState == DataRowState.Detached;
+            mRowState = tChange ? DataRowState.Modified : _RowState;
         }
 
         public void setDeleteNotEvent()

@@ -15,6 +15,7 @@ namespace Lorvinix.DBProxy.DBArmor
 
         public override List<T> getPageListByOuterCondition(string pSubsetName = "")
         {
+            if (mMgr.mDBAgent.pageSize <= 0) return getListByCondition("", pSubsetName);
             mMgr.addSelectFromData(pSubsetName);
             int tSkip = mMgr.mDBAgent.pageNow * mMgr.mDBAgent.pageSize;
             int tTop = mMgr.mDBAgent.mTopAmount;

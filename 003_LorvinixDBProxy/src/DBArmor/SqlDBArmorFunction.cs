@@ -52,10 +52,11 @@ namespace Lorvinix.DBProxy.DBArmor
 
         /// <summary>
         /// Page pageNow (zero-based) of pageSize rows: the agent's select with OFFSET/FETCH, ordered
-        /// by the first key column when the entity declares no order.
+        /// by the first key column when the entity declares no order. pageSize 0: all rows.
         /// </summary>
         public override List<T> getPageListByOuterCondition(string pSubsetName = "")
         {
+            if (mMgr.mDBAgent.pageSize <= 0) return getListByCondition("", pSubsetName);
             mMgr.addSelectFromData(pSubsetName);
             int tSkip = mMgr.mDBAgent.pageNow * mMgr.mDBAgent.pageSize;
             string tSql = mMgr.mDBAgent.createSelect();
@@ -112,7 +113,10 @@ namespace Lorvinix.DBProxy.DBArmor
             return tList;
         }
 
-        /// <summary>column name of the first DBKey property; "1" (the first selected column) when there is none</summary>
+        /// <summary>
+        /// column name of the first DBKey property, in join mode qualified with the table (both
+        /// tables hold it); "1" (the first selected column) when there is none
+        /// </summary>
         protected string getOrderField()
         {
             foreach (PropertyInfo pinfo in typeof(T).GetProperties())
@@ -120,7 +124,8 @@ namespace Lorvinix.DBProxy.DBArmor
                 DBFieldAttribute fa = Attribute.GetCustomAttribute(pinfo, typeof(DBFieldAttribute)) as DBFieldAttribute;
                 if (fa != null && pinfo.IsDefined(typeof(DBKeyAttribute), true))
                 {
-                    return "[" + (string.IsNullOrEmpty(fa.mDBFiledName) ? pinfo.Name : fa.mDBFiledName) + "]";
+                    string tField = "[" + (string.IsNullOrEmpty(fa.mDBFiledName) ? pinfo.Name : fa.mDBFiledName) + "]";
+                    return mMgr.mDBAgent.mJoinParent ? mMgr.mTableName + "." + tField : tField;
                 }
             }
             return "1";
