@@ -1,8 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.IO
-Imports BelreMex
-Imports Lorvinix.ShareModule
-
 Public Class BelreMexTests
     <Fact>
     Public Sub ConfigJSONBase_RoundTripsTwoLines()

@@ -1,7 +1,3 @@
-Imports System.Threading
-Imports BelreMex
-Imports Lorvinix.ProtocolParse
-
 ' The serial adapter over a socat pty pair (PtyLine).
 Public Class ComAdapterTests
     Private Shared Function config(pPort As String) As ConfigRalteRia

@@ -1,9 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.IO
-Imports BelreMex
-Imports GardaVan
-Imports Lorvinix.ShareModule
-
 ' The VB tests share files beside them (DBConnection.js) and the programs' Shared state, so they
 ' run one at a time.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>

@@ -1,6 +1,3 @@
-Imports Lorvinix.ProtocolParse
-Imports Lorvinix.ShareModule
-
 Public Class ProtocolParseTests
     Private Shared ReadOnly Frame1 As Byte() = {2, 82, 68, 49, 46, 53, 44, 50, 3}   'STX "RD1.5,2" ETX
     Private Shared ReadOnly Frame2 As Byte() = {2, 82, 68, 55, 46, 50, 53, 3}       'STX "RD7.25" ETX

@@ -1,6 +1,3 @@
-Imports System.Diagnostics
-Imports System.Threading
-
 ' Serial lines for the tests: socat pty pairs (the process needs stubs/serial/libptyserial.so in
 ' LD_PRELOAD, which test.sh sets).
 Public Module PtyLine

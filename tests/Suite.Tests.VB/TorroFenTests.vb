@@ -1,12 +1,3 @@
-Imports System.Data.SqlClient
-Imports System.Diagnostics
-Imports System.Reflection
-Imports System.Threading
-Imports BelreMex
-Imports Lorvinix.ProtocolParse
-Imports Lorvinix.ShareModule
-Imports TorroFen
-
 ' TorroFen's jobs as FMShow joins them. Serial lines are socat pty pairs (the process needs
 ' stubs/serial/libptyserial.so in LD_PRELOAD); the database is the SQL Server stand-in.
 Public Class TorroFenTests

@@ -1,8 +1,5 @@
-Imports System.Reflection
-Imports System.Runtime.CompilerServices
-
-<Assembly: AssemblyTitle("TorroFen")>
-<Assembly: AssemblyProduct("TorroFen")>
-<Assembly: AssemblyVersion("1.0.0.0")>
+<Assembly: System.Reflection.AssemblyTitle("TorroFen")>
+<Assembly: System.Reflection.AssemblyProduct("TorroFen")>
+<Assembly: System.Reflection.AssemblyVersion("1.0.0.0")>
 'MyHub is a module (Friend); the VB tests reach it.
-<Assembly: InternalsVisibleTo("Suite.Tests.VB")>
+<Assembly: System.Runtime.CompilerServices.InternalsVisibleTo("Suite.Tests.VB")>
