@@ -1,6 +1,3 @@
-Option Strict On
-Option Explicit On
-
 Namespace My
 
     'The application framework's settings: TorroFen starts with FMShow as its main form.

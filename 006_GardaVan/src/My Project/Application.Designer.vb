@@ -1,6 +1,3 @@
-Option Strict On
-Option Explicit On
-
 Namespace My
 
     'The application framework's settings: GardaVan starts with FMReportTrend as its main form.
