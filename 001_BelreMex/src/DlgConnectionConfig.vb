@@ -228,11 +228,12 @@ Public Class DlgConnectionConfig
             End Try
         Finally
             setButtonEnabled(True)
+            oSelectFile.Dispose()
         End Try
 
     End Sub
 
-    Private Sub checkControl(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtDBFile.TextChanged, txtPwd.TextChanged, txtDataSource.TextChanged, txtUser.TextChanged, chkUserInstance.TextChanged
+    Private Sub checkControl(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtDBFile.TextChanged, txtPwd.TextChanged, txtDataSource.TextChanged, txtUser.TextChanged, chkUserInstance.CheckedChanged
         If rdoWindow.Checked Then
             txtUser.Enabled = False
             txtPwd.Enabled = False

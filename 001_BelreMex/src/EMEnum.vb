@@ -19,7 +19,7 @@ Public Enum EMModbusFunction
     cReadHoldingRegister = &H3
     cReadInputRegister = &H4
     cWriteSingleCoil = &H5
-    cWriteMultipleCoils = &H6
+    cWriteMultipleCoils = &HF
 End Enum
 
 ''' <summary>

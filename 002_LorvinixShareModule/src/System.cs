@@ -248,9 +248,13 @@ namespace Lorvinix.ShareModule
             }
 
             System.Reflection.PropertyInfo myPropertyInfo = pInfo;
-            // Nullable targets are matched too, so a null pValue becomes 0 or false here rather
-            // than null.
-            if (pInfo.PropertyType == typeof(double) || pInfo.PropertyType == typeof(double?))
+            // A null pValue clears a nullable target; the conversions below would make it 0 or
+            // false.
+            if (pValue == null && Nullable.GetUnderlyingType(pInfo.PropertyType) != null)
+            {
+                myPropertyInfo.SetValue(pDataObject, null, myIndex);
+            }
+            else if (pInfo.PropertyType == typeof(double) || pInfo.PropertyType == typeof(double?))
             {
                 // Convert honours the current culture for strings, so "1,5" may read as 1.5 or 15;
                 // a failed parse throws FormatException.
@@ -392,10 +396,6 @@ namespace Lorvinix.ShareModule
             }
         }
 
-        /// <summary>
-        /// Equals is overridden but GetHashCode is not, so hashed collections will not treat equal
-        /// values alike.
-        /// </summary>
         public override bool Equals(object obj)
         {
             int iEqual = CompareTo(obj);
@@ -403,6 +403,16 @@ namespace Lorvinix.ShareModule
                 return true;
             else
                 return false;
+        }
+
+        /// <summary>
+        /// Equal values hash alike: numbers by their value, anything else by its text.
+        /// </summary>
+        public override int GetHashCode()
+        {
+            if (Microsoft.VisualBasic.CompilerServices.Versioned.IsNumeric(theValue))
+                return Conversion.Val(theValue).GetHashCode();
+            return theValue?.ToString().GetHashCode() ?? 0;
         }
 
         public ValueObject(String text1, object value1)
@@ -429,10 +439,8 @@ namespace Lorvinix.ShareModule
                         return 0;
                     else if (Microsoft.VisualBasic.CompilerServices.Versioned.IsNumeric(theValue) && Microsoft.VisualBasic.CompilerServices.Versioned.IsNumeric(compareValue.theValue))
                     {
-                        // Numeric values compare by rounded difference: 1.4 against 1 gives
-                        // round(0.4) = 0, so they count as equal. A difference past int range
-                        // throws OverflowException.
-                        return checked((int)Math.Round(Conversion.Val(theValue) - Conversion.Val(compareValue.theValue)));
+                        // Numeric values compare by value, so 1.4 sorts after 1.
+                        return Conversion.Val(theValue).CompareTo(Conversion.Val(compareValue.theValue));
                     }
                     else
                     {
@@ -531,9 +539,8 @@ namespace Lorvinix.ShareModule
                     return 0;
                 else if (Microsoft.VisualBasic.CompilerServices.Versioned.IsNumeric(mValue) && Microsoft.VisualBasic.CompilerServices.Versioned.IsNumeric(pOther.mValue))
                 {
-                    // Same rounded-difference rule as the non-generic CompareTo, with the same
-                    // overflow.
-                    return checked((int)Math.Round(Conversion.Val(mValue) - Conversion.Val(pOther.mValue)));
+                    // Numeric values compare by value, as in the non-generic CompareTo.
+                    return Conversion.Val(mValue).CompareTo(Conversion.Val(pOther.mValue));
                 }
                 else
                 {

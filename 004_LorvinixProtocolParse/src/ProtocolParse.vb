@@ -917,12 +917,13 @@ Public Class ProtocolParse
 
     ''' <summary>
     ''' Sum of all bytes, returned high byte first because BitConverter's low-first order is
-    ''' reversed. For {0x01, 0x02, 0xFF} the sum is 0x0102, returned as {0x01, 0x02}.
+    ''' reversed. For {0x01, 0x02, 0xFF} the sum is 0x0102, returned as {0x01, 0x02}. A sum past
+    ''' 0xFFFF keeps its low 16 bits.
     ''' </summary>
     Public Shared Function getAndCode(pBytes As Byte()) As Byte()
         Dim _result As UShort
         For Each _bt In pBytes
-            _result = _result + _bt
+            _result = CUShort((CInt(_result) + _bt) And &HFFFF)
         Next
 
         Dim _resulBytes = BitConverter.GetBytes(_result)

@@ -93,7 +93,7 @@ Public Class ValueObject
     Public Property text As String
     Public Property theValue() As Object
     ''' <summary>
-    ''' Equality follows CompareTo, so "5" and 5 are equal, and so are 2.4 and 2.
+    ''' Equality follows CompareTo, so "5" and 5 are equal, while 2.4 and 2 are not.
     ''' </summary>
     Public Overrides Function Equals(obj As Object) As Boolean
         Return Me.CompareTo(obj) = 0
@@ -117,14 +117,14 @@ Public Class ValueObject
                 End If
 
                 If IsNumeric(Me.theValue) AndAlso IsNumeric(other.theValue) Then
-                    ' The Double difference is rounded to Integer on return. For example, 10 vs 7
-                    ' gives 3, while 2.4 vs 2 gives 0.
-                    Return (Val(Me.theValue) - Val(other.theValue))
+                    ' Numbers compare by value, so 2.4 sorts after 2.
+                    Return Val(Me.theValue).CompareTo(Val(other.theValue))
                 End If
 
                 ' This is reached when either value is non-numeric. It compares the text of both
-                ' values with String.CompareTo, which depends on the current culture.
-                Return (Me.theValue.ToString.CompareTo(other.theValue.ToString))
+                ' values with String.Compare, which depends on the current culture; Nothing sorts
+                ' first.
+                Return String.Compare(Me.theValue?.ToString, other.theValue?.ToString)
             Else
                 Return -1
             End If

@@ -138,14 +138,19 @@ Public Class DBWriter
         Try
             ' Cached mode only stores the batch. The next executing write adds the stored batches
             ' after its own statements.
+            ' Ticks run on pool threads, so the cache is only touched under its own lock.
             If pOnlyCached Then
-                _CachedSQL.Add(mSqlAgent.getSqlString())
+                SyncLock _CachedSQL
+                    _CachedSQL.Add(mSqlAgent.getSqlString())
+                End SyncLock
             Else
                 If _CachedSQL IsNot Nothing AndAlso _CachedSQL.Count > 0 Then
-                    For Each sqlS As String In _CachedSQL
-                        mSqlAgent.addSqlString(sqlS, True)
-                    Next
-                    _CachedSQL.Clear()
+                    SyncLock _CachedSQL
+                        For Each sqlS As String In _CachedSQL
+                            mSqlAgent.addSqlString(sqlS, True)
+                        Next
+                        _CachedSQL.Clear()
+                    End SyncLock
                 End If
                 mSqlAgent.executeSqlString(True, True)
             End If

@@ -37,10 +37,9 @@ Public Class FMShow
                             Dim pUIntDatas() As UShort = getUintsByDataType(pRow)
                             If pUIntDatas.Count > 0 Then
                                 For i As Integer = 0 To pUIntDatas.Count - 1
-                                    ' Insert puts each word before the entry already at that
-                                    ' index, so the table grows by one per word and later
-                                    ' registers shift up.
-                                    MyHub.mModbusData.HoldingRegisters.Insert(pRow.mModbusAddress + i, pUIntDatas(i))
+                                    ' Each word replaces the zero at its address, as in
+                                    ' updateModbusData, so rows in any order keep their places.
+                                    MyHub.mModbusData.HoldingRegisters(pRow.mModbusAddress + i) = pUIntDatas(i)
 
                                 Next
                             End If
@@ -180,6 +179,8 @@ Public Class FMShow
             pHandle = pProtocol.run()
             If pHandle.mResult <> EMHandleResult.mOK Then
                 MyHub.mLogHelper.writerDebug(pHandle.mValue, TraceEventType.Warning)
+                ' Its port and event handlers are released with it.
+                pProtocol.Dispose()
                 Continue For
             End If
             pHandle = Nothing
@@ -372,9 +373,9 @@ Public Class FMShow
         pHandleRun = Nothing
 
         For Each pConfig As ConfigModbusServer In pModbusExport.mCommConfigList
-            If pConfig.mDisableTestValue Then
-                xSwitchUseTest.Visible = False
-            End If
+            ' The switch, hidden until the server's settings are read, shows unless they disable
+            ' test values.
+            xSwitchUseTest.Visible = Not pConfig.mDisableTestValue
             ' Find returns Nothing when no protocol has this GID; the panel then gets no protocol.
             createModbusUC(pConfig, pModbusExport.mProtocolList.Find(Function(p) p.mGID = pConfig.mGID))
         Next

@@ -80,12 +80,12 @@ Public MustInherit Class GaugeBase
     Protected _RWLockCommand As System.Threading.ReaderWriterLock
     ''' <summary>
     ''' Created on first read rather than in the constructor, so the field stays Nothing until
-    ''' someone asks for it.
+    ''' someone asks for it. Two first readers get the same lock: only one of them sets it.
     ''' </summary>
     Public ReadOnly Property mRWLockWaitCommand As System.Threading.ReaderWriterLock Implements IProtocolRequest.mRWLockWaitCommand
         Get
             If _RWLockCommand Is Nothing Then
-                _RWLockCommand = New System.Threading.ReaderWriterLock
+                System.Threading.Interlocked.CompareExchange(_RWLockCommand, New System.Threading.ReaderWriterLock, Nothing)
             End If
             Return _RWLockCommand
         End Get

@@ -188,13 +188,13 @@ Public Class ModbusBinaryConverter
 
 #Region "  big endian  "
     ''' <summary>
-    ''' 得到Word
+    ''' 得到Word: the high byte at pStart, the low byte after it.
     ''' </summary>
     ''' <param name="pByte"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
     Public Shared Function ToInt16(pByte As Byte(), pStart As Int32) As Int16
-        Return BitConverter.ToInt16(pByte.Skip(pStart + 1), 0)
+        Return BitConverter.ToInt16({pByte(pStart + 1), pByte(pStart)}, 0)
     End Function
     ''' <summary>
     ''' 将uint16

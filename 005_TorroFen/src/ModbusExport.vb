@@ -84,13 +84,15 @@ Public Class ModbusExport
         End If
         '只能使用一个modbus配置
         mCommConfigList = New List(Of ConfigModbusServer) From {modbustcpconfig.mValue}
+        ' Dispose drops the protocol list, so an init after it starts a new one.
+        If _ProtocolList Is Nothing Then _ProtocolList = New List(Of ModbusProtocolBase)
 
         Dim mProtocolFactory As New ModbusProtocolFactory
         For Each Item In mCommConfigList
             ' Disabled channels get no protocol, so mProtocolList can stay empty and run then
             ' starts nothing.
             If Item.mDisable Then Continue For '此通道设置为不可用 
-            ' A factory failure is skipped without logging, and init still returns OK.
+            ' A factory failure is logged and skipped, and init still returns OK.
             Dim lRes = mProtocolFactory.make(Me, Item)
             If lRes.mResult = EMHandleResult.OK Then
                 Dim nProtocol = lRes.mValue
@@ -101,6 +103,8 @@ Public Class ModbusExport
                 nProtocol.init()
                 '加入工厂
                 Me.mProtocolList.Add(nProtocol)
+            Else
+                MyHub.mLogHelper.writerDebug("Modbus输出通道创建失败:" & lRes.mInfo, TraceEventType.Warning)
             End If
         Next
         mHalt = False

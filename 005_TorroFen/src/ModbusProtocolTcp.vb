@@ -32,6 +32,8 @@ Public Class ModbusProtocolTcp
     Protected Overrides Sub Dispose(disposing As Boolean)
         If disposing Then
             If Not mSlave Is Nothing Then
+                ' The data store is MyHub's and outlives this channel.
+                RemoveHandler mSlave.DataStore.DataStoreReadFrom, AddressOf modbusRead
                 mSlave.Dispose()
             End If
             If Not mTcpListener Is Nothing Then
@@ -113,8 +115,9 @@ Public Class ModbusProtocolTcp
         Catch ex As ThreadAbortException
             MyHub.mLogHelper.writerDebug("Modbus Tcp服务退出!", Diagnostics.TraceEventType.Stop)
         Catch ex As Exception
-            ' Any other failure shows a message box and ends the thread, leaving the slave without
-            ' a worker.
+            ' Any other failure, such as a port already in use, is logged and shown in a message
+            ' box, and ends the thread, leaving the slave without a worker.
+            MyHub.mLogHelper.writerDebug("Modbus Tcp服务启动失败:" & ex.Message, Diagnostics.TraceEventType.Error)
             MsgBox(ex.Message)
         End Try
     End Sub

@@ -43,8 +43,8 @@ Public Class MyConfig
             mConfigComm = New Config_CIU(True)
             With mConfigComm
                 .baudRate = 9600
-                ' Uses the first port name Windows reports.
-                .commPort = My.Computer.Ports.SerialPortNames(0)
+                ' Uses the first port name Windows reports, or none when it reports none.
+                .commPort = My.Computer.Ports.SerialPortNames.FirstOrDefault()
                 ' 7 data bits, even parity and one stop bit (7E1) at 9600 baud.
                 .dataBits = 7
                 .fCIUAddress = 0

@@ -25,9 +25,9 @@ Public Class PacketJSWRequest
             Return HandleResult.createNotOKResult(EMHandleResult.exception, "命令信息为空")
         End If
         Try
-            ' The key is taken from index 2. A frame shorter than three characters throws here,
-            ' and the catch returns that as an exception result.
-            mCommandKey = pFrame.Substring(2, 1)
+            ' The key follows the start byte, at index 1. A frame shorter than two characters
+            ' throws here, and the catch returns that as an exception result.
+            mCommandKey = pFrame.Substring(1, 1)
             mBuffer = System.Text.Encoding.ASCII.GetBytes(pFrame)
             Return HandleResult.mOKResult
         Catch ex As Exception

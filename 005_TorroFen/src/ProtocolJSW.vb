@@ -118,6 +118,8 @@ Public Class ProtocolJSW
         clearSentCommand()
         _LastTime = DateTime.Now
 
+        ' The parser is ready before the adapter can deliver bytes to getInputMessage.
+        initProtocolParse()
         ' The first run creates the adapter; later runs restart it.
         If (mIOAdapter Is Nothing) Then
             createIOAdapter()
@@ -125,7 +127,6 @@ Public Class ProtocolJSW
         Else
             restartIOAdapter()
         End If
-        initProtocolParse()
 
         ' The command is built once and cached. Config changes after the first successful run do
         ' not alter it.
@@ -296,6 +297,8 @@ Public Class ProtocolJSW
             Exit Do
         Loop While _restartCounter <= 60
         _restartCounter = 0
+        ' Ticks stay paused only when the adapter could not be restarted.
+        Return If(_pause, HandleResult.mFailResult, HandleResult.mOKResult)
     End Function
 #End Region
 

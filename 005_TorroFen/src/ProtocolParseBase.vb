@@ -30,7 +30,7 @@ Public MustInherit Class ProtocolParseBase
             lNumberMessage = lNumberMessage.Replace("..", ".")
         Loop
         Do While lNumberMessage.Contains("-+")
-            lNumberMessage = lNumberMessage.Replace("-+", "+")
+            lNumberMessage = lNumberMessage.Replace("-+", "-")
         Loop
         Do While lNumberMessage.Contains("+-")
             lNumberMessage = lNumberMessage.Replace("+-", "-")

@@ -89,9 +89,11 @@ Public Class UCModbusComm
                 xReceive.BackColor = Color.Red
             End If
 
-            ' Only one reset is queued at a time. Lamps lit while it waits are greyed by that same
-            ' reset, so a lamp can go grey less than 500 ms after its own event.
+            ' Only one reset is queued at a time: closeBusy is set before it is queued. Lamps lit
+            ' while it waits are greyed by that same reset, so a lamp can go grey less than 500 ms
+            ' after its own event.
             If closeBusy = False Then
+                closeBusy = True
                 ThreadPool.QueueUserWorkItem(Sub()
                                                  '关闭指示灯
                                                  closeLight()
@@ -102,13 +104,15 @@ Public Class UCModbusComm
 
     Private closeBusy As Boolean = False
     Private Sub closeLight()
-        closeBusy = True
-
         ' The wait runs on a pool thread so the UI stays responsive. 500 ms is the time a lamp
         ' stays lit.
         Thread.Sleep(500)
-        ' The colours must be changed on the UI thread.
-        BeginInvoke(New Action(AddressOf closeLight2))
+        ' The colours must be changed on the UI thread. A control closed in the meantime has no
+        ' lamps left to grey.
+        Try
+            BeginInvoke(New Action(AddressOf closeLight2))
+        Catch ex As InvalidOperationException
+        End Try
     End Sub
 
     Private Sub closeLight2()

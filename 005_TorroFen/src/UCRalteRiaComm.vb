@@ -94,21 +94,24 @@ Public Class UCRalteRiaComm
             Exit Sub
         End If
 
-        ' Only one reset runs at a time. A light set while a reset is pending goes off with it, so
-        ' it may show for less than 500 ms.
+        ' Only one reset runs at a time: closeBusy is set before it is queued. A light set while a
+        ' reset is pending goes off with it, so it may show for less than 500 ms.
         If closeBusy = False Then
+            closeBusy = True
             ThreadPool.QueueUserWorkItem(Sub(a) closeLight())
         End If
 
     End Sub
     Dim closeBusy As Boolean = False
     Private Sub closeLight()
-        closeBusy = True
         Thread.Sleep(500)
 
         ' Colors are reset on the UI thread, and closeBusy is cleared there so the next packet
-        ' schedules a new reset.
-        Me.BeginInvoke(New Action(AddressOf closeLight2))
+        ' schedules a new reset. A control closed in the meantime has no lights left to reset.
+        Try
+            Me.BeginInvoke(New Action(AddressOf closeLight2))
+        Catch ex As InvalidOperationException
+        End Try
 
     End Sub
     Private Sub closeLight2()

@@ -277,6 +277,9 @@ Public MustInherit Class ProtocolBase
         Finally
           Me._MutexPatrol.ReleaseMutex()
         End Try
+      Else
+        ' Halted after the tick looked: the mutex is handed straight back.
+        Me._MutexPatrol.ReleaseMutex()
       End If
     End If
   End Sub
@@ -569,7 +572,8 @@ Public MustInherit Class ProtocolBase
     Loop While _restartCounter <= 60
 
     _restartCounter = 0
-
+    ' Ticks stay paused only when the adapter could not be restarted.
+    Return If(Me._pause, Lorvinix.ShareModule.HandleResult.mFailResult, Lorvinix.ShareModule.HandleResult.mOKResult)
   End Function
   Protected _restartCounter As Integer = 0
   Protected Sub raiseSendDataEvents(ByVal pPacket As PacketProtocolBase)

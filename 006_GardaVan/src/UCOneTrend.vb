@@ -169,9 +169,9 @@ Public Class UCOneTrend
 
             If xData.Items.Count > 0 Then
                 Try
-                    ' FindLastIndex gives -1 when no item is default-view and not yet showing. An
-                    ' index the combo rejects falls back to the first item.
-                    xData.SelectedIndex = mLine.mDataConfig.FindLastIndex(Function(p1) p1.mDefaultView = True AndAlso p1.mShowing = False)
+                    ' FindLastIndex gives -1 when no item is default-view and not yet showing; the
+                    ' first item is taken then, as it is when the search throws.
+                    xData.SelectedIndex = Math.Max(0, mLine.mDataConfig.FindLastIndex(Function(p1) p1.mDefaultView = True AndAlso p1.mShowing = False))
                 Catch ex As Exception
                     xData.SelectedIndex = 0
                 End Try
@@ -189,6 +189,8 @@ Public Class UCOneTrend
                     ' Matches on mShowIndex, so with duplicate indexes the first matching item is
                     ' used.
                     Dim xData As ConfigRalteRiaCommItem = FMReportTrend.mSanJinConfigData(xLine).mDataConfig.Find(Function(p) p.mShowIndex = xDataSet.mValue)
+                    ' The item this panel leaves is free again for the other panels' defaults.
+                    If mDataItem IsNot Nothing Then mDataItem.mShowing = False
                     mDataItem = xData
                     ' Marks the item as shown in the shared config. The default search at 511
                     ' skips it, so another panel built from the same config picks a different

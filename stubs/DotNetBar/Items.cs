@@ -114,13 +114,13 @@ namespace DevComponents.DotNetBar
         public string DisplayMember { get => Combo.DisplayMember; set => Combo.DisplayMember = value; }
         public object SelectedItem => Combo.SelectedItem;
 
-        /// <summary>Selects an item; an index that names no item throws.</summary>
+        /// <summary>Selects an item, or none with -1; any other index that names no item throws.</summary>
         public int SelectedIndex
         {
             get => Combo.SelectedIndex;
             set
             {
-                if (value < 0 || value >= Combo.Items.Count)
+                if (value < -1 || value >= Combo.Items.Count)
                     throw new ArgumentOutOfRangeException(nameof(SelectedIndex), value, "No item at this index.");
                 Combo.SelectedIndex = value;
             }

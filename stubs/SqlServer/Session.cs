@@ -503,7 +503,7 @@ sealed class Session : ISqlContext, IDisposable
             using (Server.Open(file)) { }
         }
         if (!File.Exists(logFile)) File.WriteAllBytes(logFile, Array.Empty<byte>());
-        Cat($"INSERT INTO {M}.sysdatabases VALUES ($0, (SELECT max(ifnull(max(dbid), 0), 6) + 1 FROM {M}.sysdatabases), $1, $2, $3)",
+        Cat($"INSERT INTO {M}.sysdatabases VALUES ($0, (SELECT max(ifnull(max(dbid), 0), 4) + 1 FROM {M}.sysdatabases), $1, $2, $3)",
             name, Server.SqlPath(file), Server.SqlPath(logFile), Tds.DateText(DateTime.Now));
     }
 

@@ -34,6 +34,9 @@ static class Sql
     };
     static readonly HashSet<string> TextTypes = new(StringComparer.OrdinalIgnoreCase)
     { "nvarchar", "varchar", "nchar", "char", "ntext", "text", "sysname", "uniqueidentifier" };
+    /// <summary>Types that take no width, such as money: SQL Server refuses money(18,2).</summary>
+    static readonly HashSet<string> NoWidthTypes = new(StringComparer.OrdinalIgnoreCase)
+    { "int", "bigint", "smallint", "tinyint", "bit", "money", "smallmoney", "datetime", "smalldatetime", "date", "uniqueidentifier", "text", "ntext", "image", "xml" };
     static readonly HashSet<string> StatementWords = new(StringComparer.OrdinalIgnoreCase)
     {
         "SELECT", "INSERT", "UPDATE", "DELETE", "CREATE", "ALTER", "DROP", "TRUNCATE", "USE", "EXEC", "EXECUTE",
@@ -344,6 +347,8 @@ static class Sql
             bool isColumn = def.Count > 1 && def[0].IsName && !(def[0].Kind == K.Word && (def[0].Is("CONSTRAINT") || def[0].Is("PRIMARY") || def[0].Is("UNIQUE") || def[0].Is("CHECK") || def[0].Is("FOREIGN") || def[0].Is("INDEX")));
             if (isColumn)
             {
+                if (def.Count > 2 && def[2].IsSym("(") && NoWidthTypes.Contains(def[1].Text))
+                    throw new SqlError(2716, $"Column, parameter, or variable #{d + 1}: Cannot specify a column width on data type {def[1].Text}.");
                 int idAt = def.FindIndex(x => x.Is("IDENTITY"));
                 if (idAt >= 0)
                 {

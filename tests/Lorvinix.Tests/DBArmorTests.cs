@@ -30,6 +30,8 @@ namespace Lorvinix.Tests
             public int Qty { get; set; }
             [DBField("Note", int.MaxValue, mAllowNull = true)]
             public string Note { get; set; }
+            [DBField("Price", 10, mDecimalPlace = 2, mAllowNull = false)]
+            public decimal Price { get; set; }
         }
 
         [DBTable("ArmorMaxKey")]
@@ -55,6 +57,22 @@ namespace Lorvinix.Tests
             public string Name { get; set; }
             [DBField, DBCondition("fast", CompareType.Big)]
             public double Speed { get; set; }
+        }
+
+        [DBTable("ArmorJoinBase")]
+        public class JoinBase : EntityBase
+        {
+            [DBField(mAutoDefaultValue = true), DBKey]
+            public int Id { get; set; }
+            [DBField("Title", 20, mAllowNull = true)]
+            public string Title { get; set; }
+        }
+
+        [DBTable("ArmorJoinChild", mJoinParent = true, mUseOriginalValue = true)]
+        public class JoinChild : JoinBase
+        {
+            [DBField("Note", 20, mAllowNull = true)]
+            public string Note { get; set; }
         }
 
         static string script<TEntity>(bool pExecute)
@@ -86,6 +104,13 @@ namespace Lorvinix.Tests
             Assert.Contains("DEFAULT (N'') FOR [Code]", tScript);
             Assert.Contains("DEFAULT (getdate()) FOR [Made]", tScript);
             Assert.Contains("DEFAULT (5) FOR [Qty]", tScript);
+            // a plain decimal gets its precision and scale, and with no default value set the
+            // default of its type
+            Assert.Contains("[decimal](10,2)", tScript);
+            Assert.Contains("DEFAULT (0.0) FOR [Price]", tScript);
+            // GO stands on a line of its own after the index too
+            Assert.DoesNotContain("]GO", tScript);
+
             Assert.DoesNotContain("FOR [Id]", tScript);
             Assert.DoesNotContain("FOR [Note]", tScript);
             Assert.Contains("[Made] DESC", tScript);
@@ -133,6 +158,67 @@ namespace Lorvinix.Tests
                 Assert.Equal(new[] { 1, 2 }, tArmor.mFunctions.getFirstPage().Select(p => p.Id));
                 Assert.Equal(new[] { 4, 5 }, tArmor.mFunctions.getNextPage().Select(p => p.Id));
                 Assert.Equal(2, tArmor.mFunctions.pageCount);
+            }
+        }
+
+        [Fact]
+        public void DeleteAllClearsEarlierConditionsAndHonoursDisabledDelete()
+        {
+            using (var tArmor = freshTable<ArmorRow>())
+            {
+                for (int i = 1; i <= 3; i++)
+                {
+                    tArmor.insertAndSubmit(new ArmorRow() { Id = i, Name = "R" + i, Speed = i * 10 });
+                }
+                tArmor.mDisableDelete = true;
+                Assert.Equal(EMHandleResult.Error, tArmor.mFunctions.deleteAll(true).mResult);
+                Assert.Equal(3, tArmor.mFunctions.getAllList().Count);
+                tArmor.mDisableDelete = false;
+
+                tArmor.mCondition.Speed = 20;
+                Assert.Single(tArmor.mFunctions.getListByCondition("fast"));
+                Assert.Equal(EMHandleResult.Success, tArmor.mFunctions.deleteAll().mResult);
+                Assert.Empty(tArmor.mFunctions.getAllList());
+                Assert.Equal(EMHandleResult.Fail, tArmor.mFunctions.deleteAll().mResult);
+            }
+        }
+
+        [Fact]
+        public void FailedWritesAreReportedAndRolledBack()
+        {
+            using (var tArmor = freshTable<ArmorRow>())
+            {
+                tArmor.insertAndSubmit(new ArmorRow() { Id = 1, Name = "one" });
+                // the batch insert meets the existing key in the database
+                var tList = new DBList<ArmorRow>();
+                tList.Add(new ArmorRow() { Id = 1, Name = "again" });
+                tList.ForEach(p => p.setInsertNotEvent(true));
+                Assert.Equal(EMHandleResult.Fail, tArmor.submit(tList).mResult);
+
+                Assert.Throws<DBProxyException>(() => tArmor.insertAndCallLink(new ArmorRow() { Id = 1, Name = "again" }));
+                Assert.Throws<DBProxyException>(() => tArmor.insertAllAndCallLink(new System.Collections.Generic.List<ArmorRow>() { new ArmorRow() { Id = 1, Name = "again" } }));
+                Assert.Throws<DBProxyException>(() => tArmor.updateAndCallLink(new ArmorRow() { Id = 9, Name = "none" }));
+                Assert.Equal(new[] { "one" }, tArmor.mFunctions.getAllList().Select(p => p.Name));
+            }
+        }
+
+        [Fact]
+        public void JoinedEntityUpdateWritesAChangeOfTheParentTableAlone()
+        {
+            using (freshTable<JoinBase>())
+            using (var tArmor = new DbArmorBase<JoinChild>(SupportDb.sqlServer, Conn))
+            {
+                if (tArmor.tableExist())
+                {
+                    tArmor.execSql("DROP TABLE [ArmorJoinChild]");
+                }
+                tArmor.execSql("CREATE TABLE [ArmorJoinChild]([Id] [int] NOT NULL PRIMARY KEY, [Note] [nvarchar](20) NULL)");
+                Assert.Equal(EMHandleResult.Success, tArmor.insertAndSubmit(new JoinChild() { Id = 1, Title = "old", Note = "n" }).mResult);
+                tArmor.mCondition.Id = 1;
+                JoinChild tRow = tArmor.mFunctions.getOneByKey();
+                tRow.Title = "new";
+                Assert.Equal(EMHandleResult.Success, tArmor.updateAndSubmit(tRow).mResult);
+                Assert.Equal("new", tArmor.mFunctions.getOneByKey().Title);
             }
         }
     }

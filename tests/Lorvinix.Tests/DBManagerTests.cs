@@ -38,6 +38,9 @@ namespace Lorvinix.Tests
             var tCreated = tManager.createDB(tDb, "CREATE TABLE [Kept]([Id] [int] NOT NULL)\r\nINSERT INTO [Kept]([Id]) VALUES (7)");
             Assert.True(tCreated.mResult == EMHandleResult.sucessful, tCreated.mValue);
             Assert.Contains(tDb, tManager.getDatabaseList().Cast<string>());
+            // test.sh's script creates CommDataCache before any other, so it has id 5, the first
+            // a user database gets
+            Assert.Contains("CommDataCache", tManager.getDatabaseList().Cast<string>());
             Assert.Equal(EMHandleResult.faile, tManager.createDB(tDb, null).mResult);
 
             string tBackup = Path.Combine(Path.GetTempPath(), tDb + ".bak");
@@ -79,6 +82,26 @@ namespace Lorvinix.Tests
         }
 
 #pragma warning disable 618 // SqlManager is marked obsolete in favour of SQLDBManager
+        [Fact]
+        public void KillDBProcessEndsTheOneOtherSessionInTheDatabase()
+        {
+            var tManager = new SQLDBManager(Conn);
+            string tDb = unique("LxKill");
+            Assert.Equal(EMHandleResult.sucessful, tManager.createDB(tDb, "CREATE TABLE [Kept]([Id] [int] NOT NULL)").mResult);
+            SqlConnection.ClearAllPools(); // createDB's pooled session would be a second one
+            string tInDb = new SqlConnectionStringBuilder(Conn) { InitialCatalog = tDb, Pooling = false }.ConnectionString;
+            foreach (Action tKill in new Action[] { () => tManager.killDBProcess(tDb), () => SqlManager.getOne.killDBProcess(Conn, tDb) })
+            {
+                using (var tOther = new SqlConnection(tInDb))
+                {
+                    tOther.Open();
+                    tKill();
+                    Assert.ThrowsAny<Exception>(() => new SqlCommand("SELECT 1", tOther).ExecuteScalar());
+                }
+            }
+        }
+
+
         [Fact]
         public void SqlManagerReadsSpidAndProcessCount()
         {

@@ -28,6 +28,9 @@ namespace Lorvinix.Tests
             Assert.Equal("abc", myTarget.mText);
             Assert.Throws<System.OverflowException>(() =>
                 PropertyInfoHelper.writePropertyValue(typeof(Target).GetProperty("mShort"), myTarget, 70000, null));
+            // null clears a nullable property
+            PropertyInfoHelper.writePropertyValue(typeof(Target).GetProperty("mShort"), myTarget, null, null);
+            Assert.Null(myTarget.mShort);
         }
 
         [Fact]
@@ -36,9 +39,14 @@ namespace Lorvinix.Tests
             var myList = new List<ValueObject> { new ValueObject("b", 10), new ValueObject("a", 2), new ValueObject("c", 1.4) };
             myList.Sort();
             Assert.Equal(new[] { "c", "a", "b" }, myList.ConvertAll(x => x.text).ToArray());
-            Assert.Equal(new ValueObject("x", 1), new ValueObject("y", 1.4));
+            Assert.Equal(new ValueObject("x", 1), new ValueObject("y", "1"));
+            Assert.NotEqual(new ValueObject("x", 1), new ValueObject("y", 1.4));
+            Assert.True(new ValueObject("x", 0).CompareTo(new ValueObject("y", 3e9)) < 0);
             Assert.True(new ValueObject("x", "abc").CompareTo(new ValueObject("y", "abd")) < 0);
+            Assert.True(new ValueObject<double>("x", 1).CompareTo(new ValueObject<double>("y", 1.4)) < 0);
+            Assert.True(new ValueObject<double>("x", 3e9).CompareTo(new ValueObject<double>("y", 0)) > 0);
         }
+
 
         [Fact]
         public void ResultNamesShareTheirOutcome()

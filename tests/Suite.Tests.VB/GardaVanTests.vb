@@ -68,4 +68,14 @@ Public Class GardaVanTests
             Assert.Equal("请选持要显示的数据项", xTrend.getNewData().mInfo)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub PanelTakesTheFirstItemWhenEveryDefaultIsShowing()
+        Dim xLine = lineWithRows()
+        xLine.mDataConfig(0).mShowing = True ' another panel shows it
+        xLine.mDataConfig.Add(New ConfigRalteRiaCommItem With {.dataAddress = "0342", .mShowIndex = 2, .mDefaultView = False})
+        Using xTrend = startTrend(xLine)
+            Assert.Same(xLine.mDataConfig(0), xTrend.mDataItem)
+        End Using
+    End Sub
 End Class

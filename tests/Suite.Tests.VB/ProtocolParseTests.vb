@@ -44,4 +44,19 @@ Public Class ProtocolParseTests
         Assert.Equal(good, res(0).mValue)
         Assert.Equal(EMHandleResult.parseError, res(1).mResult)
     End Sub
+
+    <Fact>
+    Public Sub ModbusRequestWithAGoodCrcIsTaken()
+        ' Read ten holding registers from 0 at unit 1, CRC C5 CD.
+        Dim request As Byte() = {1, 3, 0, 0, 0, 10, &HC5, &HCD}
+        Dim res = New ProtocolParse(EMParseType.modbusRequest).handleMessage(request)
+        Assert.Equal(EMHandleResult.ok, Assert.Single(res).mResult)
+        Assert.Equal(request, res(0).mValue)
+    End Sub
+
+    <Fact>
+    Public Sub SumCheckKeepsTheLow16BitsOfALargeSum()
+        ' 300 bytes of 0xFF add up to 76500, 0x12AD4.
+        Assert.Equal(New Byte() {&H2A, &HD4}, ProtocolParse.getAndCode(Enumerable.Repeat(CByte(&HFF), 300).ToArray()))
+    End Sub
 End Class

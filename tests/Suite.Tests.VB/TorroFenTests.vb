@@ -150,4 +150,97 @@ Public Class TorroFenTests
         Assert.Equal({"2,", "215.5,1200"}, rows(cs, tables(0)))
         Assert.Equal({"2,", "3.5,7"}, rows(cs, tables(1)))
     End Sub
+
+    <Fact>
+    Public Sub ValueObjectWithoutAValueComparesWithOneThatHasIt()
+        Dim xEmpty As New TorroFen.ValueObject("a", Nothing), xSet As New TorroFen.ValueObject("b", 5)
+        Assert.True(xEmpty.CompareTo(xSet) < 0)
+        Assert.False(xSet.Equals(xEmpty))
+    End Sub
+
+    <Fact>
+    Public Sub BigEndianWordAndRequestKeyAreReadFromTheirPlaces()
+        Assert.Equal(CShort(&H1234), ModbusBinaryConverter.ToInt16({0, &H12, &H34}, 1))
+        Assert.Equal(CShort(-2), ModbusBinaryConverter.ToInt16({&HFF, &HFE}, 0))
+        Dim xRequest As New PacketJSWRequest("R", "4,0340")
+        xRequest.pack()
+        Dim xParsed As New PacketJSWRequest
+        Assert.Equal(EMHandleResult.ok, xParsed.parse(Text.Encoding.ASCII.GetString(xRequest.mBuffer)).mResult)
+        Assert.Equal("R", xParsed.mCommandKey)
+    End Sub
+
+    ' The lamp reset that a packet queues finds the panel closed.
+    <Fact>
+    Public Sub LampResetAfterThePanelClosedIsDropped()
+        For Each xPanel As Windows.Forms.Control In {New UCRalteRiaComm, New UCModbusComm}
+            xPanel.CreateControl()
+            xPanel.Dispose()
+            xPanel.GetType().GetMethod("closeLight", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(xPanel, Nothing)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub HaltedHeartbeatHandsThePatrolMutexBack()
+        Dim protocol As New ProtocolJSW(line("", Nothing))
+        protocol.mHalt = True
+        protocol.heartBeatBegin()
+        Dim xSent As Boolean
+        Dim xOther As New Thread(Sub() xSent = protocol.sendWaitCommand(Nothing))
+        xOther.Start()
+        xOther.Join()
+        Assert.True(xSent)
+        protocol.Dispose()
+    End Sub
+
+    ' Reads holding register pAddress from a Modbus TCP slave on 127.0.0.1:pPort.
+    Private Shared Function readRegister(pPort As Integer, pAddress As Integer) As Integer
+        Using c As New Net.Sockets.TcpClient("127.0.0.1", pPort), s = c.GetStream()
+            s.Write({0, 1, 0, 0, 0, 6, 1, 3, 0, CByte(pAddress), 0, 1}, 0, 12)
+            Dim b(10) As Byte, n As Integer
+            Do While n < 11
+                Dim r = s.Read(b, n, 11 - n)
+                If r = 0 Then Throw New IO.IOException("The slave closed the connection.")
+                n += r
+            Loop
+            Return b(9) * 256 + b(10)
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub ModbusChannelServesTheRegistersAndADisposedOneRaisesNoMoreEvents()
+        MyHub.mModbusData = New Modbus.Data.DataStore
+        For Each w As UShort In {0, 0, 1234}
+            MyHub.mModbusData.HoldingRegisters.Add(w)
+        Next
+        Dim xSends As New Concurrent.ConcurrentBag(Of Guid)
+        Dim xCount As CommIOEventHandler = Sub(sender, e) If e.mCommMessageClass = EMCommMessageClass.send Then xSends.Add(e.mPacket.mCommConfig.mGID)
+        AddHandler MyHub.mEvent.eCommIO, xCount
+        Dim xChannels As New List(Of ModbusProtocolTcp)
+        Try
+            For i = 0 To 1
+                Dim xFree As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+                xFree.Start()
+                Dim xConfig As New ConfigModbusTcpServer With {.mDeviceAddress = "127.0.0.1", .mCommPort = CType(xFree.LocalEndpoint, Net.IPEndPoint).Port, .mCellAddress = 1}
+                xFree.Stop()
+                Dim xChannel As New ModbusProtocolTcp(Nothing, xConfig)
+                xChannels.Add(xChannel)
+                Assert.Equal(EMHandleResult.ok, xChannel.init().mResult)
+                xChannel.run()
+                Assert.True(waitUntil(Function()
+                                          Try
+                                              Return readRegister(xConfig.mCommPort, 1) = 1234
+                                          Catch ex As Net.Sockets.SocketException
+                                              Return False
+                                          End Try
+                                      End Function))
+                If i = 0 Then xChannel.Dispose()
+            Next
+            Assert.True(waitUntil(Function() xSends.Contains(xChannels(1).mGID)))
+            Thread.Sleep(200)
+            Assert.Equal(1, xSends.Where(Function(g) g = xChannels(0).mGID).Count())
+        Finally
+            RemoveHandler MyHub.mEvent.eCommIO, xCount
+            xChannels.ForEach(Sub(c) c.Dispose())
+        End Try
+    End Sub
 End Class

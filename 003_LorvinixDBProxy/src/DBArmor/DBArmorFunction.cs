@@ -586,24 +586,23 @@ namespace Lorvinix.DBProxy.DBArmor
             if (mMgr.mDBAgent.mJoinParent)
             {
                 mMgr.mDBAgent.clearParameter();
-                // The child table is updated first. If it has no changed columns, the method
-                // returns before the parent is touched.
-                if (mMgr.createParameterFromDataForSubClass(pEntity, false).mResult == EMHandleResult.OK)
+                // The child table is updated first, then the parent. Only when neither has a
+                // changed column does the method return false without updating.
+                bool tChildChanged = mMgr.createParameterFromDataForSubClass(pEntity, false).mResult == EMHandleResult.OK;
+                if (tChildChanged)
                 {
                     mMgr.mDBAgent.update();
                 }
-                else
-                {
-                    mMgr.info = "无更改内容,不需要执行修改";
-                    return false;
-                }
 
                 mMgr.mDBAgent.clearParameter();
-                // Parent parameters that are not OK are skipped without setting info or returning
-                // false.
                 if (mMgr.createParameterFromDataForParentClass(pEntity, false).mResult == EMHandleResult.OK)
                 {
                     mMgr.mDBAgent.updateSecond();
+                }
+                else if (!tChildChanged)
+                {
+                    mMgr.info = "无更改内容,不需要执行修改";
+                    return false;
                 }
                 if (pRaiseEvent)
                 { mMgr.raiseAutoDataChangedEvent(System.Data.DataRowState.Modified, pEntity); }
@@ -769,6 +768,7 @@ namespace Lorvinix.DBProxy.DBArmor
         {
             try
             {
+                if (mMgr.mIsDBView || mMgr.mDisableDelete) { throw new DBProxyException("Delete is disable"); }
                 // Truncate goes straight to the agent, is fast and cannot be rolled back.
                 if (pTruncate)
                 {
@@ -776,9 +776,10 @@ namespace Lorvinix.DBProxy.DBArmor
                 }
                 else
                 {
-                    // This deletes every row only when no conditions remain on the agent. A false
-                    // result is not checked, so Success is returned even when nothing was deleted.
-                    deleteByCondition(null);
+                    // Conditions left on the agent by an earlier query are cleared first, so every
+                    // row is deleted; a table with no rows gives Fail with info.
+                    mMgr.mDBAgent.clearCondition();
+                    if (!deleteByCondition(null)) { return new HandleResult<string>(EMHandleResult.Fail, mMgr.info); }
                 }
                 return new HandleResult<string>(EMHandleResult.Success);
             }

@@ -831,10 +831,14 @@ namespace Lorvinix.DBProxy.DBArmor
             // reset the DBList contents.
             List<T> pList = pEntitys.getSubmitList();
             DataRowState pState = pEntitys.getComprehensiveDataRowState();
-            // The result of the batch submit is discarded, so this always reports Success. With
-            // pRaiseEvent true, listeners are notified twice: once by the inner submit and once
-            // here.
-            submit(pList);
+            // A failed batch is returned as it is, with the list untouched and no event raised
+            // here. With pRaiseEvent true, listeners are notified twice: once by the inner submit
+            // and once here.
+            HandleInfoResult<int> tResult = submit(pList);
+            if (tResult.mResult != EMHandleResult.Success)
+            {
+                return tResult;
+            }
             pEntitys.recycle();
             if (pRaiseEvent)
             {
@@ -1094,7 +1098,7 @@ namespace Lorvinix.DBProxy.DBArmor
             }
             return false;
         }
-        public void autoUpdateOrInsert(T pData)
+        public HandleInfoResult<int> autoUpdateOrInsert(T pData)
         {
             // Existence is checked by key first. That is why the submit below passes true to skip
             // the key-exists check.
@@ -1106,9 +1110,7 @@ namespace Lorvinix.DBProxy.DBArmor
             {
                 pData.setInsert(true);
             }
-             // The result is discarded, so a failed insert or update is not reported to the
-             // caller.
-             submitInternal(pData, true, true);
+             return submitInternal(pData, true, true);
         }
         /// <summary>
         /// roll back data state
@@ -2431,10 +2433,17 @@ namespace Lorvinix.DBProxy.DBArmor
                 // Link insert hooks run before this entity's own insert, inside the same
                 // transaction.
                 callLinkInsert(pData, mTran);
-                this.insertAndSubmitInternal(pData, false, pNotCheckKeyExist);
+                // A failed insert throws, so the catch below rolls back the link inserts.
+                HandleInfoResult<int> tResult = this.insertAndSubmitInternal(pData, false, pNotCheckKeyExist);
+                if (tResult.mResult != EMHandleResult.Success)
+                {
+                    throw new DBProxyException(tResult.mInfo);
+                }
                 if (pTran == null)
                 {
-                    commitTran();
+                    // The agent commits directly: commitTran would add its own Added event to the
+                    // one raised below.
+                    mDBAgent.commitTransaction(true);
                 }
                 if (eAutoDataChanged != null)
                 {
@@ -2472,14 +2481,18 @@ namespace Lorvinix.DBProxy.DBArmor
                 }
                 // Here links run after the batch insert, unlike the single insert where they run
                 // before.
-                insertAllAndSubmit(pEntitys);
+                HandleInfoResult<int> tResult = insertAllAndSubmit(pEntitys);
+                if (tResult.mResult != EMHandleResult.Success)
+                {
+                    throw new DBProxyException(tResult.mInfo);
+                }
                 foreach (T item in pEntitys)
                 {
                     callLinkInsert(item, mTran);
                 }
                 if (pTran == null)
                 {
-                    commitTran();
+                    mDBAgent.commitTransaction(true);
                 }
                 if (eAutoDataChanged != null)
                 {
@@ -2514,10 +2527,14 @@ namespace Lorvinix.DBProxy.DBArmor
                     mTran = pTran;
                 }
                 callLinkUpdate(pData, mTran);
-                updateAndSubmitInternal(pData,false);
+                HandleInfoResult<int> tResult = updateAndSubmitInternal(pData, false);
+                if (tResult.mResult != EMHandleResult.Success)
+                {
+                    throw new DBProxyException(tResult.mInfo);
+                }
                 if (pTran == null)
                 {
-                    commitTran();
+                    mDBAgent.commitTransaction(true);
                 }
                 if (eAutoDataChanged != null)
                 {
@@ -2567,7 +2584,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 {
                     if (pTran == null)
                     {
-                        commitTran();
+                        mDBAgent.commitTransaction(true);
                         if (eAutoDataChanged != null)
                         {
                             eAutoDataChanged(this, new DADataAutoChangedEventArgs(DataRowState.Deleted));

@@ -323,9 +323,9 @@ namespace Lorvinix.DBProxy.DBManager
                     }
                     dataReader.Close();
                     lDbCmd.Parameters.Clear();
-                    // With one session or none, nothing is killed. That single session may not be
-                    // this connection, because this connection sits in master.
-                    if (spidLst.Count <= 1)
+                    // With no session, nothing is killed. A single session is another one's,
+                    // because this connection sits in master.
+                    if (spidLst.Count == 0)
                     {
                         return;
                     }
@@ -463,9 +463,9 @@ namespace Lorvinix.DBProxy.DBManager
                 {
                     reportProgress(1);
                     lAgent.addSelect("name");
-                    // Only databases with dbid above 6 are listed, which leaves out the
-                    // lowest-numbered system databases.
-                    lAgent.addConditionB2("dbid", CompareType.Big, 6, LogicType.none, "数据库ID");
+                    // Only databases with dbid above 4 are listed, which leaves out the system
+                    // databases master, tempdb, model and msdb.
+                    lAgent.addConditionB2("dbid", CompareType.Big, 4, LogicType.none, "数据库ID");
                     var lDataReader = lAgent.read("sysdatabases");
                     if (lDataReader.HasRows)
                     {

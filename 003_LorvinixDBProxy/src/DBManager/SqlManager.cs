@@ -121,9 +121,9 @@ namespace Lorvinix.DBProxy.DBManager
                     // KILL statements.
                     execRead.Close();
                     command.Parameters.Clear();
-                    // With zero or one matching session nothing is killed and the method returns
-                    // at once.
-                    if (closeList.Count <= 1)
+                    // With no matching session nothing is killed and the method returns at once.
+                    // A single one is another session's, as this one sits in master.
+                    if (closeList.Count == 0)
                     {
                         return;
                     }

@@ -237,7 +237,7 @@ namespace Lorvinix.DBProxy.DBManager
                 }
                 indexSQL.AppendFormat(")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, SORT_IN_TEMPDB = OFF, IGNORE_DUP_KEY = OFF, DROP_EXISTING = OFF, ONLINE = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY]");
                 if (pExecute == false)
-                    indexSQL.AppendLine("GO");
+                    indexSQL.AppendLine().AppendLine("GO");
                 else
                     indexSQL.AppendLine();
                 createSQL.AppendLine(indexSQL.ToString());
@@ -252,12 +252,12 @@ namespace Lorvinix.DBProxy.DBManager
         private string getDefaultValueByDataType(FieldEntity pField)
         {
             //检查是否要AutoDefault
-            if (pField.mFieldAttr.mAutoDefaultValue)
+            if (pField.mFieldAttr.mAutoDefaultValue || pField.mFieldAttr.mDefaultValue == null)
             {
                 if (pField.mFieldInfo.PropertyType == typeof(String))
                 {
-                    // Without AutoDefault, these types get a fixed default: an empty string, 0,
-                    // the current date or a new GUID.
+                    // With AutoDefault, or with no default value set, these types get a fixed
+                    // default: an empty string, 0, the current date or a new GUID.
                     return "N''";
                 }
                 else if (pField.mFieldInfo.PropertyType.IsEnum)
@@ -418,7 +418,8 @@ namespace Lorvinix.DBProxy.DBManager
             if (pField.mFieldInfo.PropertyType == typeof(Nullable<Decimal>))
             {
                 pField.mFieldAttr._AllowNull = true;
-                return getSqlFieldByType(typeof(Decimal), false);
+                // money, since only a plain decimal column is given its precision and scale
+                return getSqlFieldByType(typeof(Decimal), true);
             }
             if (pField.mFieldAttr.mNeedPrecision)
             {
@@ -486,8 +487,9 @@ namespace Lorvinix.DBProxy.DBManager
             }
             if (pType == typeof(Decimal))
             {
-                // Decimal always maps to money, whatever the value of pUseBeta.
-                return "money";
+                // decimal takes the precision and scale the column definition adds; pUseBeta
+                // gives money, which takes none.
+                return pUseBeta ? "money" : "decimal";
             }
             // Any type not listed above falls back to nvarchar.
             return "nvarchar";
