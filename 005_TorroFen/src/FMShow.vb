@@ -119,8 +119,7 @@ Public Class FMShow
                     Dim pUIntDatas() As UShort = getUintsByDataType(pRow)
                     If pUIntDatas.Count > 0 Then
                         For i As Integer = 0 To pUIntDatas.Count - 1
-                            ' Unlike initModbusData, words past the end of the table are dropped
-                            ' instead of growing it.
+                            ' Words past the end of the table are dropped.
                             If pRow.mModbusAddress + i < MyHub.mModbusData.HoldingRegisters.Count Then
                                 MyHub.mModbusData.HoldingRegisters(pRow.mModbusAddress + i) = pUIntDatas(i)
                             End If

@@ -243,4 +243,17 @@ Public Class TorroFenTests
             xChannels.ForEach(Sub(c) c.Dispose())
         End Try
     End Sub
+
+    <Fact>
+    Public Sub ModbusExportInitialisesAgainAfterDispose()
+        Dim xExport As New ModbusExport
+        Try
+            Assert.Equal(EMHandleResult.ok, xExport.init().mResult)
+            xExport.Dispose()
+            Assert.Equal(EMHandleResult.ok, xExport.init().mResult)
+            Assert.Single(xExport.mProtocolList)
+        Finally
+            xExport.Dispose()
+        End Try
+    End Sub
 End Class

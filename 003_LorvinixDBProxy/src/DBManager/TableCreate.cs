@@ -322,8 +322,8 @@ namespace Lorvinix.DBProxy.DBManager
                     return string.Format("{0}", pField.mFieldAttr.mDefaultValue);
                 }
             }
-            // Reached only for AutoDefault types not listed above; the raw mDefaultValue is
-            // returned and may be null.
+            // Reached only for types not listed above, with AutoDefault or with no default value;
+            // the raw mDefaultValue is returned and may be null.
             return pField.mFieldAttr.mDefaultValue;
         }
         /// <summary>
