@@ -110,7 +110,6 @@ namespace Lorvinix.Tests
             Assert.Contains("DEFAULT (0.0) FOR [Price]", tScript);
             // GO stands on a line of its own after the index too
             Assert.DoesNotContain("]GO", tScript);
-
             Assert.DoesNotContain("FOR [Id]", tScript);
             Assert.DoesNotContain("FOR [Note]", tScript);
             Assert.Contains("[Made] DESC", tScript);

@@ -101,7 +101,6 @@ namespace Lorvinix.Tests
             }
         }
 
-
         [Fact]
         public void SqlManagerReadsSpidAndProcessCount()
         {

@@ -47,7 +47,6 @@ namespace Lorvinix.Tests
             Assert.True(new ValueObject<double>("x", 3e9).CompareTo(new ValueObject<double>("y", 0)) > 0);
         }
 
-
         [Fact]
         public void ResultNamesShareTheirOutcome()
         {
