@@ -441,6 +441,8 @@ Public Class UCOneTrend
     Private Sub UCOneTrend_Disposed(sender As Object, e As System.EventArgs) Handles MyBase.Disposed
         ' Stopped first so no tick runs against the agent disposed below.
         xTimer1.Stop()
+        ' The item shown here is free again for the other panels' defaults.
+        If mDataItem IsNot Nothing Then mDataItem.mShowing = False
         If _DA IsNot Nothing Then
             _DA.Dispose()
         End If
