@@ -7,10 +7,10 @@ Public Class ConfigJSONBase(Of T As Class)
     Public Shared Function read(pFile As String) As HandleInfoResult(Of T)
         Try
             Dim xValue As T = JsonConvert.DeserializeObject(Of T)(File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, pFile)))
-            If xValue Is Nothing Then Return HandleInfoResult(Of T).createNotOKResult(EMHandleResult.Failure, "配置文件为空:" & pFile)
+            If xValue Is Nothing Then Return HandleInfoResult(Of T).createNotOKResult(EMHandleResult.handleFail, "配置文件为空:" & pFile)
             Return HandleInfoResult(Of T).createOKResult(xValue)
         Catch ex As Exception
-            Return HandleInfoResult(Of T).createNotOKResult(EMHandleResult.Failure, "读取配置文件失败:" & ex.Message)
+            Return HandleInfoResult(Of T).createNotOKResult(EMHandleResult.handleFail, "读取配置文件失败:" & ex.Message)
         End Try
     End Function
 
@@ -19,7 +19,7 @@ Public Class ConfigJSONBase(Of T As Class)
             File.WriteAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, pFile), JsonConvert.SerializeObject(pValue, Newtonsoft.Json.Formatting.Indented))
             Return HandleResult(Of String).mOKResult
         Catch ex As Exception
-            Return HandleResult(Of String).createNotOKResult(EMHandleResult.Failure, "写入配置文件失败:" & ex.Message)
+            Return HandleResult(Of String).createNotOKResult(EMHandleResult.handleFail, "写入配置文件失败:" & ex.Message)
         End Try
     End Function
 

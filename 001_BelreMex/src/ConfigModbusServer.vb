@@ -36,7 +36,7 @@ Public Class ConfigModbusTcpServer
     Public Function getIPByte() As HandleInfoResult(Of Byte())
         Dim xAddress As IPAddress = Nothing
         If Not IPAddress.TryParse(mDeviceAddress, xAddress) Then
-            Return HandleInfoResult(Of Byte()).createNotOKResult(EMHandleResult.Failure, "无效的IP地址:" & mDeviceAddress)
+            Return HandleInfoResult(Of Byte()).createNotOKResult(EMHandleResult.handleFail, "无效的IP地址:" & mDeviceAddress)
         End If
         Return HandleInfoResult(Of Byte()).createOKResult(xAddress.GetAddressBytes)
     End Function

@@ -29,7 +29,7 @@ Public Class ConnectionManager
       ' If reading the config fails, the old string is set empty. That way any working string,
       ' including the default, is written back at the end.
       Dim resultConfig = ConfigDBConnection.read()
-      If resultConfig.mResult = EMHandleResult.OK Then
+      If resultConfig.mResult = EMHandleResult.handleOK Then
          Me._DBConfig = resultConfig.mValue
          Me._DBConfig.mOldConnectionString = Me._DBConfig.mConnectionString
       Else
@@ -71,7 +71,7 @@ Public Class ConnectionManager
                      Continue While
                   Else
                      ' Cancelling returns Failure without writing the config and leaves mOK False.
-                     Return HandleResult.createNotOKResult(EMHandleResult.Failure, "用户取消数据库连接配置!")
+                     Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "用户取消数据库连接配置!")
                   End If
                End Using
             End If

@@ -610,20 +610,6 @@ namespace Lorvinix.ShareModule
 
         handleFail = 4,
 
-        handleOK = 8,
-
-        // Names the parts use for the same outcomes. VB binds names without regard to case, so OK
-        // also serves the VB spelling ok.
-        OK = handleOK, mOK = handleOK, sucessful = handleOK, Success = handleOK, Valid = handleOK,
-        EM_OK = handleOK, parseOK = handleOK,
-
-        Fail = handleFail, faile = handleFail, Failure = handleFail, failureCommon = handleFail,
-        EM_Fail = handleFail, Invalid = handleFail, Error = handleFail, exception = handleFail,
-        argumentError = handleFail, halt = handleFail, mRunConditionNG = handleFail,
-        unknownError = handleFail, mDBException = handleFail, Parse_Failed = handleFail,
-        parseError = handleFail,
-
-        // A frame not complete yet: neither OK nor a failure.
-        partOK = handleContinue
+        handleOK = 8
     }
 }

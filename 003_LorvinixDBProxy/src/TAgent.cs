@@ -102,7 +102,7 @@ namespace Lorvinix.DBProxy
                     {
                         RawsqlText = sqlString;
                         var lresult = executeSqlStringInternel(sqlString, dbCommand);
-                        if (lresult.mResult == EMHandleResult.sucessful)
+                        if (lresult.mResult == EMHandleResult.handleOK)
                         {
                             // Counts add up across the batch and are never reset here, so a caller
                             // reading affectedRecord after several calls sees the running total.
@@ -254,7 +254,7 @@ namespace Lorvinix.DBProxy
             try
             {
                 var lo = executeSqlStringInternel(strSql, dbc);
-                if (lo.mResult == EMHandleResult.sucessful)
+                if (lo.mResult == EMHandleResult.handleOK)
                     affectedRecord = lo.mValue;
                 info = "执行成功,影响语句为" + affectedRecord.ToString() + "条";
             }

@@ -245,7 +245,7 @@ Public Class ProtocolParse
             ' of it is dropped and a single parseError is returned.
             If _ReceivedBuffer.Count > mReceiveBufferSize Then
                 _ReceivedBuffer.Clear()
-                _result.Add(HandleInfoResult(Of Byte()).createNotOKResult(EMHandleResult.parseError, "通讯接收缓冲溢出"))
+                _result.Add(HandleInfoResult(Of Byte()).createNotOKResult(EMHandleResult.handleFail, "通讯接收缓冲溢出"))
                 Return _result
             End If
 
@@ -268,7 +268,7 @@ Public Class ProtocolParse
                     ' Error patterns are matched only at the start of the buffer. On a match
                     ' the whole buffer, not just one frame, is reported as parseError with its
                     ' ASCII text in mInfo, and then cleared.
-                    Dim _handleInfoResult = New HandleInfoResult(Of Byte())(EMHandleResult.parseError)
+                    Dim _handleInfoResult = New HandleInfoResult(Of Byte())(EMHandleResult.handleFail)
                     _handleInfoResult.mInfo = System.Text.Encoding.ASCII.GetString(_ReceivedBuffer.ToArray())
                     _ReceivedBuffer.Clear()
                     _result.Add(_handleInfoResult)
@@ -278,13 +278,13 @@ Public Class ProtocolParse
                 'result check
                 If Not mResultBytesList Is Nothing AndAlso mResultBytesList.Count > 0 Then
                     Dim _handleResult = searchResult()
-                    If _handleResult.mResult = EMHandleResult.parseOK Then
+                    If _handleResult.mResult = EMHandleResult.handleOK Then
                         If _ReceivedBuffer.Count < mMessageMinLength Then Exit Do
 
                         ' A result pattern also matches only at the buffer start. The whole
-                        ' buffer is cleared and reported as parseOK. mInfo holds it as ASCII,
+                        ' buffer is cleared and reported as handleOK. mInfo holds it as ASCII,
                         ' and mValue holds the matched pattern, not the frame bytes.
-                        Dim _infoResult = New HandleInfoResult(Of Byte())(EMHandleResult.parseOK)
+                        Dim _infoResult = New HandleInfoResult(Of Byte())(EMHandleResult.handleOK)
                         _infoResult.mInfo = System.Text.Encoding.ASCII.GetString(_ReceivedBuffer.ToArray())
                         _infoResult.mValue = _handleResult.mValue
                         _ReceivedBuffer.Clear()
@@ -328,10 +328,10 @@ Public Class ProtocolParse
                         Continue Do
                     End If
                     Dim _handleResult = parseModbusTcpResponse()
-                    ' Any result other than parseOK ends the loop, so complete frames still
+                    ' Any result other than handleOK ends the loop, so complete frames still
                     ' queued behind a failure wait for the next call.
                     _result.Add(_handleResult)
-                    If _handleResult.mResult = EMHandleResult.parseOK Then
+                    If _handleResult.mResult = EMHandleResult.handleOK Then
                         Continue Do
                     Else
                         Exit Do
@@ -346,7 +346,7 @@ Public Class ProtocolParse
 
                     Dim _handleResult = parseModbusTcpRequest()
                     _result.Add(_handleResult)
-                    If _handleResult.mResult = EMHandleResult.parseOK Then
+                    If _handleResult.mResult = EMHandleResult.handleOK Then
                         Continue Do
                     Else
                         Exit Do
@@ -354,7 +354,7 @@ Public Class ProtocolParse
                 ElseIf _parseType = EMParseType.modbusRequest Then
                     Dim _handleResult = parseModbusRequest()
                     _result.Add(_handleResult)
-                    If _handleResult.mResult = EMHandleResult.parseOK Then
+                    If _handleResult.mResult = EMHandleResult.handleOK Then
                         Continue Do
                     Else
                         Exit Do
@@ -390,7 +390,7 @@ Public Class ProtocolParse
 
                     Dim _handleResult = parseEnrafResponse(_receiveCount)
                     _result.Add(_handleResult)
-                    If _handleResult.mResult = EMHandleResult.parseOK Then
+                    If _handleResult.mResult = EMHandleResult.handleOK Then
                         Continue Do
                     Else
                         Exit Do
@@ -416,7 +416,7 @@ Public Class ProtocolParse
 
                     Dim _handleResult = parseCommon(_receiveCount)
                     _result.Add(_handleResult)
-                    If _handleResult.mResult = EMHandleResult.parseOK Then
+                    If _handleResult.mResult = EMHandleResult.handleOK Then
                         Continue Do
                     Else
                         Exit Do
@@ -611,12 +611,12 @@ Public Class ProtocolParse
                 _index = searcResultSecond(_resultBytes, pOffset)
 
                 If _index >= 0 Then
-                    Return New HandleResult(Of Byte())(EMHandleResult.parseOK, _resultBytes)
+                    Return New HandleResult(Of Byte())(EMHandleResult.handleOK, _resultBytes)
                 End If
             Next
         End If
 
-        Return New HandleResult(Of Byte())(EMHandleResult.parseError)
+        Return New HandleResult(Of Byte())(EMHandleResult.handleFail)
     End Function
 
     '/// <summary>
@@ -644,28 +644,28 @@ Public Class ProtocolParse
     End Function
 
     Private Function parseModbusTcpResponse() As HandleInfoResult(Of Byte())
-        Dim _result As New HandleInfoResult(Of Byte())(EMHandleResult.partOK)
+        Dim _result As New HandleInfoResult(Of Byte())(EMHandleResult.handleContinue)
 
         ' Bytes 4 and 5 are the big-endian MBAP length field, which counts the unit id and the
         ' PDU. Byte 4 was already checked to be zero, so the whole frame is the six header
         ' bytes plus byte 5. A length of 6 gives a 12-byte frame.
         Dim _len As Integer = _ReceivedBuffer(5) + 6
 
-        ' Too few bytes: the result stays partOK and nothing is removed. The caller gets a
-        ' partOK entry meaning "wait for more data".
+        ' Too few bytes: the result stays handleContinue and nothing is removed. The caller gets a
+        ' handleContinue entry meaning "wait for more data".
         If _ReceivedBuffer.Count < _len Then
             Return _result
         Else
             _result.mValue = _ReceivedBuffer.GetRange(0, _len).ToArray()
             _ReceivedBuffer.RemoveRange(0, _len)
 
-            _result.mResult = EMHandleResult.parseOK
+            _result.mResult = EMHandleResult.handleOK
             Return _result
         End If
     End Function
 
     Private Function parseModbusTcpRequest() As HandleInfoResult(Of Byte())
-        Dim _result As New HandleInfoResult(Of Byte())(EMHandleResult.partOK)
+        Dim _result As New HandleInfoResult(Of Byte())(EMHandleResult.handleContinue)
 
         Dim _len As Integer = _ReceivedBuffer(5) + 6
 
@@ -675,13 +675,13 @@ Public Class ProtocolParse
             _result.mValue = _ReceivedBuffer.GetRange(0, _len).ToArray()
             _ReceivedBuffer.RemoveRange(0, _len)
 
-            _result.mResult = EMHandleResult.parseOK
+            _result.mResult = EMHandleResult.handleOK
             Return _result
         End If
     End Function
 
     Private Function parseModbusRequest() As HandleInfoResult(Of Byte())
-        Dim _result As New HandleInfoResult(Of Byte())(EMHandleResult.partOK)
+        Dim _result As New HandleInfoResult(Of Byte())(EMHandleResult.handleContinue)
 
         ' A request is always taken as 8 bytes: 6 data bytes followed by the CRC. GetRange
         ' stays inside the buffer only while mMessageMinLength is at least 8, the value this
@@ -698,10 +698,10 @@ Public Class ProtocolParse
         If BinaryHelper.Equals(_crc, _orc) Then
             _ReceivedBuffer.RemoveRange(0, 8)
 
-            _result.mResult = EMHandleResult.parseOK
+            _result.mResult = EMHandleResult.handleOK
             Return _result
         Else
-            _result.mResult = EMHandleResult.parseError
+            _result.mResult = EMHandleResult.handleFail
             _result.mInfo = "CRC check error"
             _ReceivedBuffer.RemoveRange(0, 1)
             Return _result
@@ -711,7 +711,7 @@ Public Class ProtocolParse
 
     '---------------
     Private Function parseEnrafResponse(pMessageLength As Int32) As HandleInfoResult(Of Byte())
-        Dim _result As New HandleInfoResult(Of Byte())(EMHandleResult.partOK)
+        Dim _result As New HandleInfoResult(Of Byte())(EMHandleResult.handleContinue)
 
         Dim _tmpBytes As List(Of Byte) = _ReceivedBuffer.GetRange(0, pMessageLength)
         ' The frame leaves the buffer before it is checked. A frame that fails its check is
@@ -721,47 +721,47 @@ Public Class ProtocolParse
 
         If mCheckByteLength > 0 Then
             Dim _handleResult = verificationCheckCode(_tmpBytes)
-            If _handleResult.mResult = EMHandleResult.parseError Then
-                _result.mResult = EMHandleResult.parseError
+            If _handleResult.mResult = EMHandleResult.handleFail Then
+                _result.mResult = EMHandleResult.handleFail
                 _result.mInfo = _handleResult.mValue
                 Return _result
             End If
         End If
 
         _result.mValue = _tmpBytes.ToArray()
-        _result.mResult = EMHandleResult.parseOK
+        _result.mResult = EMHandleResult.handleOK
         Return _result
     End Function
 
     Private Function parseCommon(pMessageLength As Int32) As HandleInfoResult(Of Byte())
-        Dim _result As New HandleInfoResult(Of Byte())(EMHandleResult.partOK)
+        Dim _result As New HandleInfoResult(Of Byte())(EMHandleResult.handleContinue)
 
         Dim _tmpBytes As List(Of Byte) = _ReceivedBuffer.GetRange(0, pMessageLength)
         _ReceivedBuffer.RemoveRange(0, pMessageLength)
 
         If mCheckByteLength > 0 Then
             Dim _handleResult = verificationCheckCode(_tmpBytes)
-            If _handleResult.mResult = EMHandleResult.parseError Then
-                _result.mResult = EMHandleResult.parseError
+            If _handleResult.mResult = EMHandleResult.handleFail Then
+                _result.mResult = EMHandleResult.handleFail
                 _result.mInfo = _handleResult.mValue
                 Return _result
             End If
         End If
 
         _result.mValue = _tmpBytes.ToArray()
-        _result.mResult = EMHandleResult.parseOK
+        _result.mResult = EMHandleResult.handleOK
         Return _result
     End Function
 
     Private Function verificationCheckCode(pFrame As List(Of Byte)) As HandleResult(Of String)
-        Dim _result As New HandleResult(Of String)(EMHandleResult.parseOK)
+        Dim _result As New HandleResult(Of String)(EMHandleResult.handleOK)
         If mCheckByteLength <= 0 Then
-            _result.mResult = EMHandleResult.parseOK
+            _result.mResult = EMHandleResult.handleOK
             Return _result
         End If
 
         If pFrame.Count < mCheckByteLength Then
-            _result.mResult = EMHandleResult.parseError
+            _result.mResult = EMHandleResult.handleFail
             _result.mValue = "命令帧长度太短"
             Return _result
         End If
@@ -777,9 +777,9 @@ Public Class ProtocolParse
             'CRC检查出现错误
             Dim _crc = getCRCCode(_data.ToArray())
             If BinaryHelper.isEqual(_res.ToArray(), _crc) = True Then
-                _result.mResult = EMHandleResult.parseOK
+                _result.mResult = EMHandleResult.handleOK
             Else
-                _result.mResult = EMHandleResult.parseError
+                _result.mResult = EMHandleResult.handleFail
                 _result.mValue = "CRC check error"
             End If
 
@@ -787,18 +787,18 @@ Public Class ProtocolParse
             'and检查出现错误
             Dim _enrafcrc = getAndCode(_data.ToArray())
             If BinaryHelper.isEqual(_res.ToArray(), _enrafcrc) = True Then
-                _result.mResult = EMHandleResult.parseOK
+                _result.mResult = EMHandleResult.handleOK
             Else
-                _result.mResult = EMHandleResult.parseError
+                _result.mResult = EMHandleResult.handleFail
                 _result.mValue = "And check error"
             End If
         ElseIf mCheckType = EMCheckType.enrafCheck Then
             'Enr@f
             Dim _enrafcrc = getEnrafCCode(_data.ToArray())
             If BinaryHelper.isEqual(_res.ToArray(), _enrafcrc) = True Then
-                _result.mResult = EMHandleResult.parseOK
+                _result.mResult = EMHandleResult.handleOK
             Else
-                _result.mResult = EMHandleResult.parseError
+                _result.mResult = EMHandleResult.handleFail
                 _result.mValue = "enraf check error"
             End If
 

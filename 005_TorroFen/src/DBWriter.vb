@@ -70,7 +70,7 @@ Public Class DBWriter
                     _BeginCounter = 0
                 End If
                 Dim tStr = write()
-                If tStr.mResult <> EMHandleResult.mOK Then
+                If tStr.mResult <> EMHandleResult.handleOK Then
                     mLogHelper.writerDebug(tStr.mValue, TraceEventType.Warning)
                     If _errorCounter >= 0 Then
                         _errorCounter -= 1
@@ -88,7 +88,7 @@ Public Class DBWriter
         ' After 100 such ticks without a lock-holding tick, further readings are not recorded.
         If _cacheCounter > 0 Then
             Dim tStr As HandleResult = write(True)
-            If tStr.mResult <> EMHandleResult.mOK Then
+            If tStr.mResult <> EMHandleResult.handleOK Then
                 mLogHelper.writerDebug(tStr.mValue, TraceEventType.Warning)
                 If _errorCounter >= 0 Then
                     _errorCounter -= 1
@@ -156,7 +156,7 @@ Public Class DBWriter
             End If
 
         Catch ex As Exception
-            Return HandleResult.createNotOKResult(EMHandleResult.mDBException, "写入数据库出现异常：" & ex.Message)
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "写入数据库出现异常：" & ex.Message)
         End Try
         Return HandleResult.mOKResult
     End Function
@@ -182,7 +182,7 @@ Public Class DBWriter
         Try
             mSqlAgent.executeSqlString(True, True)
         Catch ex As Exception
-            Return HandleResult.createNotOKResult(EMHandleResult.mDBException, "执行数据清理出现异常：" & ex.Message)
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "执行数据清理出现异常：" & ex.Message)
         End Try
         Return HandleResult.mOKResult
     End Function

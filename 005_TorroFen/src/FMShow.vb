@@ -13,11 +13,11 @@ Public Class FMShow
 
     Private Function initModbusData() As HandleResult
         If MyHub.mSanJinConfigData Is Nothing OrElse MyHub.mSanJinConfigData.Count <= 0 Then
-            Return HandleResult.createNotOKResult(EMHandleResult.mRunConditionNG, "未初始化华远配置数据，无法初始化Modbus")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "未初始化华远配置数据，无法初始化Modbus")
         End If
 
         If MyHub.mModbusData Is Nothing Then
-            Return HandleResult.createNotOKResult(EMHandleResult.mRunConditionNG, "未初始化Modbus对像，无法初始化Modbus数据表")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "未初始化Modbus对像，无法初始化Modbus数据表")
         End If
         For Each pRalteRia As KeyValuePair(Of String, ConfigRalteRia) In MyHub.mSanJinConfigData
             Dim pConfig As ConfigRalteRia = pRalteRia.Value
@@ -91,11 +91,11 @@ Public Class FMShow
     Private Function updateModbusData(pUpdateKey As String) As HandleResult
 
         If MyHub.mSanJinConfigData Is Nothing OrElse MyHub.mSanJinConfigData.Count <= 0 Then
-            Return HandleResult.createNotOKResult(EMHandleResult.mRunConditionNG, "华远配置数据丢失，无法更新Modbus")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "华远配置数据丢失，无法更新Modbus")
         End If
 
         If MyHub.mModbusData Is Nothing Then
-            Return HandleResult.createNotOKResult(EMHandleResult.mRunConditionNG, "Modbus对像丢失，无法更新Modbus数据表")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "Modbus对像丢失，无法更新Modbus数据表")
         End If
 
         ' The indexer throws if the key is not in the list, so callers must pass a key taken from
@@ -139,7 +139,7 @@ Public Class FMShow
     End Function
     Private Function startTorroFen() As HandleResult
         If MyHub.mSanJinConfigData Is Nothing OrElse MyHub.mSanJinConfigData.Count <= 0 Then
-            Return HandleResult.createNotOKResult(EMHandleResult.mRunConditionNG, "未初始化华远配置数据，无法初始化Modbus")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "未初始化华远配置数据，无法初始化Modbus")
         End If
 
 
@@ -164,7 +164,7 @@ Public Class FMShow
             Dim pHandle As HandleResult = pProtocol.init()
             ' A line whose protocol fails init or run is logged and skipped; it gets no panel and
             ' no list entry, and startup still succeeds.
-            If pHandle.mResult <> EMHandleResult.mOK Then
+            If pHandle.mResult <> EMHandleResult.handleOK Then
                 MyHub.mLogHelper.writerDebug(pHandle.mValue, TraceEventType.Warning)
                 Continue For
             End If
@@ -176,7 +176,7 @@ Public Class FMShow
             AddHandler pProtocol.eMessage, AddressOf protocolMessage
 
             pHandle = pProtocol.run()
-            If pHandle.mResult <> EMHandleResult.mOK Then
+            If pHandle.mResult <> EMHandleResult.handleOK Then
                 MyHub.mLogHelper.writerDebug(pHandle.mValue, TraceEventType.Warning)
                 ' Its port and event handlers are released with it.
                 pProtocol.Dispose()
@@ -291,7 +291,7 @@ Public Class FMShow
         ' The sample line is keyed by its lineCode, as the config file expects. The float at
         ' register 1 takes two words, so the next row starts at 3.
         Dim pHandle As HandleResult(Of String) = ConfigJSONBase(Of ConfigRalteRia).writeSortedList(New SortedList(Of String, ConfigRalteRia) From {{pRalteRia.lineCode, pRalteRia}}, "ComListConfig.js")
-        If pHandle.mResult = EMHandleResult.mOK Then
+        If pHandle.mResult = EMHandleResult.handleOK Then
             MsgBox("成功写入文件")
         Else
             MsgBox(pHandle.mValue)
@@ -300,7 +300,7 @@ Public Class FMShow
 
     Private Sub xTestRead_Click(sender As Object, e As EventArgs)
         Dim pHandle As HandleInfoResult(Of SortedList(Of String, ConfigRalteRia)) = ConfigJSONBase(Of ConfigRalteRia).readSortedList("ComListConfig.js")
-        If pHandle.mResult = EMHandleResult.mOK Then
+        If pHandle.mResult = EMHandleResult.handleOK Then
             ' Throws if the file has no "2#" line or that line has no rows.
             MsgBox("第一个数据位" & pHandle.mValue("2#").mDataConfig(0).dataAddress)
         Else
@@ -325,7 +325,7 @@ Public Class FMShow
 
         Dim pHandle As HandleResult = run()
 
-        If pHandle.mResult <> EMHandleResult.mOK Then
+        If pHandle.mResult <> EMHandleResult.handleOK Then
             MyHub.mLogHelper.writerDebug("系统启动失败:" & pHandle.mValue, TraceEventType.Warning)
             showHelp("系统启动失败:" & pHandle.mValue)
             MsgBox("系统启动失败:" & pHandle.mValue)
@@ -347,26 +347,26 @@ Public Class FMShow
     Private Function run() As HandleResult
         xSwitchUseTest.Visible = False
         Dim pHandle As HandleResult = MyHub.init
-        If pHandle.mResult <> EMHandleResult.mOK Then
+        If pHandle.mResult <> EMHandleResult.handleOK Then
             Return pHandle.getSelf
         End If
         pHandle = Nothing
 
         pModbusExport = New ModbusExport
         Dim pHandleModbus As HandleResult = pModbusExport.init
-        If pHandleModbus.mResult <> EMHandleResult.mOK Then
+        If pHandleModbus.mResult <> EMHandleResult.handleOK Then
             Return pHandleModbus.getSelf
         End If
         pHandleModbus = Nothing
 
         Dim pHandleCreate As HandleResult = createData()
-        If pHandleCreate.mResult <> EMHandleResult.mOK Then
+        If pHandleCreate.mResult <> EMHandleResult.handleOK Then
             Return pHandleCreate.getSelf
         End If
         pHandleCreate = Nothing
 
         Dim pHandleRun As HandleResult = pModbusExport.run
-        If pHandleRun.mResult <> EMHandleResult.mOK Then
+        If pHandleRun.mResult <> EMHandleResult.handleOK Then
             Return pHandleRun.getSelf
         End If
         pHandleRun = Nothing
@@ -382,13 +382,13 @@ Public Class FMShow
         MyHub.mModbusExport = pModbusExport
 
         Dim pHandleR As HandleResult = startTorroFen()
-        If pHandleR.mResult <> EMHandleResult.mOK Then
+        If pHandleR.mResult <> EMHandleResult.handleOK Then
             Return pHandleR.getSelf
         End If
         pHandleR = Nothing
 
         Dim pHandleMy As HandleResult = MyHub.run
-        If pHandleMy.mResult <> EMHandleResult.mOK Then
+        If pHandleMy.mResult <> EMHandleResult.handleOK Then
             Return pHandleMy.getSelf
         End If
         pHandleMy = Nothing
@@ -441,7 +441,7 @@ Public Class FMShow
         MyHub.mModbusData = New Modbus.Data.DataStore
 
         Dim pHandle As HandleInfoResult(Of SortedList(Of String, ConfigRalteRia)) = ConfigJSONBase(Of ConfigRalteRia).readSortedList("ComListConfig.js")
-        If pHandle.mResult = EMHandleResult.mOK Then
+        If pHandle.mResult = EMHandleResult.handleOK Then
             MyHub.mSanJinConfigData = pHandle.mValue
         Else
             Return HandleResult.createNotOKResult(pHandle.mResult, pHandle.mInfo)

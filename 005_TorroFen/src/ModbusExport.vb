@@ -77,7 +77,7 @@ Public Class ModbusExport
     End Sub
     Public Function init() As lorvinix.ShareModule.HandleResult Implements lorvinix.ShareModule.ILifecycle.ISoldier.init
         Dim modbustcpconfig = ConfigModbusTcpServer.read
-        If modbustcpconfig.mResult <> EMHandleResult.OK Then
+        If modbustcpconfig.mResult <> EMHandleResult.handleOK Then
             ' A failed configuration read is passed up with its own code and message, and no
             ' protocol is created.
             Return HandleResult.createNotOKResult(modbustcpconfig.mResult, modbustcpconfig.mInfo)
@@ -94,7 +94,7 @@ Public Class ModbusExport
             If Item.mDisable Then Continue For '此通道设置为不可用 
             ' A factory failure is logged and skipped, and init still returns OK.
             Dim lRes = mProtocolFactory.make(Me, Item)
-            If lRes.mResult = EMHandleResult.OK Then
+            If lRes.mResult = EMHandleResult.handleOK Then
                 Dim nProtocol = lRes.mValue
                 ' Manager and configuration are assigned before init, because the TCP init reads
                 ' mCommConfig to build its listener.

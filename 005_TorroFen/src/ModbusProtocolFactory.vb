@@ -13,9 +13,9 @@ Public Class ModbusProtocolFactory
         ' Only ModbusTcpServer is supported, and any other type returns Failure, which init skips.
         ' The CType throws if the configuration object is not a ConfigModbusTcpServer.
         If pConfig.mProtocolType = EMCommDevProtocol.ModbusTcpServer Then
-            Return New HandleInfoResult(Of ModbusProtocolBase)(EMHandleResult.OK, New ModbusProtocolTcp(pParent, CType(pConfig, ConfigModbusTcpServer)))
+            Return New HandleInfoResult(Of ModbusProtocolBase)(EMHandleResult.handleOK, New ModbusProtocolTcp(pParent, CType(pConfig, ConfigModbusTcpServer)))
         Else
-            Return New HandleInfoResult(Of ModbusProtocolBase)(EMHandleResult.Failure, "未配置的协议类型")
+            Return New HandleInfoResult(Of ModbusProtocolBase)(EMHandleResult.handleFail, "未配置的协议类型")
         End If
 
     End Function

@@ -73,11 +73,11 @@ Public Class ModbusProtocolTcp
     Public Overrides Function init() As HandleResult
         Dim lRet As HandleResult
         If mCommConfig Is Nothing Then
-            lRet = lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.Failure, "ModbusTcp配置无效")
+            lRet = lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.handleFail, "ModbusTcp配置无效")
         Else
             ' When the configuration or address is invalid, mTcpListener stays Nothing.
             Dim localIP As HandleInfoResult(Of Byte()) = pTCPConfig.getIPByte
-            If localIP.mResult <> EMHandleResult.OK Then
+            If localIP.mResult <> EMHandleResult.handleOK Then
                 lRet = lorvinix.ShareModule.HandleResult.createNotOKResult(localIP.mResult, localIP.mInfo)
             Else
 

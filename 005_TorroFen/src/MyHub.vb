@@ -37,7 +37,7 @@ Module MyHub
             Dim lHR As Lorvinix.ShareModule.HandleResult
 
             lHR = mConnectionManager.init(My.Settings.myConnectionString1)
-            If lHR.mResult <> EMHandleResult.ok Then
+            If lHR.mResult <> EMHandleResult.handleOK Then
                 Return lHR.getSelf()
             Else
                 lHR = Nothing
@@ -45,14 +45,14 @@ Module MyHub
 
             mDBWriter = New DBWriter
             lHR = mDBWriter.init()
-            If lHR.mResult <> EMHandleResult.ok Then
+            If lHR.mResult <> EMHandleResult.handleOK Then
                 Return lHR.getSelf()
             Else
                 lHR = Nothing
             End If
         Catch mExcep As Exception
             ' Exceptions become an unknownError result, so init does not throw.
-            Return Lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.unknownError, "初始化错误：" & mExcep.Message)
+            Return Lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.handleFail, "初始化错误：" & mExcep.Message)
         End Try
 
         Return HandleResult.mOKResult
@@ -71,13 +71,13 @@ Module MyHub
 
             lHR = mDBWriter.run()
 
-            If lHR.mResult <> EMHandleResult.ok Then
+            If lHR.mResult <> EMHandleResult.handleOK Then
                 Return lHR.getSelf()
             End If
             lHR = Nothing
 
         Catch mExcep As Exception
-            Return Lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.unknownError, "运行启动错误：" & mExcep.Message)
+            Return Lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.handleFail, "运行启动错误：" & mExcep.Message)
         End Try
 
         Return Lorvinix.ShareModule.HandleResult.mOKResult

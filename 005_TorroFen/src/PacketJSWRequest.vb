@@ -22,7 +22,7 @@ Public Class PacketJSWRequest
     ''' </summary>
     Public Overrides Function parse(pFrame As String) As HandleResult
         If String.IsNullOrEmpty(pFrame) Then
-            Return HandleResult.createNotOKResult(EMHandleResult.exception, "命令信息为空")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "命令信息为空")
         End If
         Try
             ' The key follows the start byte, at index 1. A frame shorter than two characters
@@ -31,7 +31,7 @@ Public Class PacketJSWRequest
             mBuffer = System.Text.Encoding.ASCII.GetBytes(pFrame)
             Return HandleResult.mOKResult
         Catch ex As Exception
-            Return HandleResult.createNotOKResult(EMHandleResult.exception, ex.Message)
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, ex.Message)
         End Try
     End Function
 

@@ -22,7 +22,7 @@ Public Class PacketJSWResponse
 
     Public Overrides Function parse(ByVal pFrame As String) As Lorvinix.ShareModule.HandleResult
         If String.IsNullOrEmpty(pFrame) Then
-            Return Lorvinix.ShareModule.HandleResult.createNotOKResult(Lorvinix.ShareModule.EMHandleResult.Parse_Failed, "接收命令为空")
+            Return Lorvinix.ShareModule.HandleResult.createNotOKResult(Lorvinix.ShareModule.EMHandleResult.handleFail, "接收命令为空")
         End If
 
         Try
@@ -34,14 +34,14 @@ Public Class PacketJSWResponse
 
             Dim lValues As String() = mResultValue.Split(","c)
             For Each Value As String In lValues
-                ' A non-decimal field throws and becomes Parse_Failed; fields converted before it
+                ' A non-decimal field throws and becomes handleFail; fields converted before it
                 ' remain in mValues.
                 mValues.Add(Convert.ToDecimal(Value))
             Next
 
             Return Lorvinix.ShareModule.HandleResult.mOKResult
         Catch ex As Exception
-            Return Lorvinix.ShareModule.HandleResult.createNotOKResult(Lorvinix.ShareModule.EMHandleResult.Parse_Failed, ex.Message)
+            Return Lorvinix.ShareModule.HandleResult.createNotOKResult(Lorvinix.ShareModule.EMHandleResult.handleFail, ex.Message)
         End Try
     End Function
 

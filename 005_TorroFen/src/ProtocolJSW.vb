@@ -132,7 +132,7 @@ Public Class ProtocolJSW
         ' not alter it.
         If String.IsNullOrEmpty(mMyCommand) Then
             Dim aResult = createCommandByConfig()
-            If aResult.mResult = EMHandleResult.ok Then
+            If aResult.mResult = EMHandleResult.handleOK Then
                 mMyCommand = aResult.mValue
             Else
                 Return HandleResult.createNotOKResult(aResult.mResult, aResult.mInfo)
@@ -151,10 +151,10 @@ Public Class ProtocolJSW
     Public Function createCommandByConfig() As HandleInfoResult(Of String)
         '将数据配置逐个转化到命令中，格式：0x42,0,0,0;0x43,0,0,1;
         If mRalteRiaConfig Is Nothing Then
-            Return HandleInfoResult(Of String).createNotOKResult(EMHandleResult.exception, "无效的数据配置")
+            Return HandleInfoResult(Of String).createNotOKResult(EMHandleResult.handleFail, "无效的数据配置")
         End If
         If (mRalteRiaConfig.mDataConfig Is Nothing) OrElse (mRalteRiaConfig.mDataConfig.Count <= 0) Then
-            Return HandleInfoResult(Of String).createNotOKResult(EMHandleResult.exception, "数据配置字段为空")
+            Return HandleInfoResult(Of String).createNotOKResult(EMHandleResult.handleFail, "数据配置字段为空")
         Else
             Dim aCommandBuilder As New Text.StringBuilder
             Dim aIsFirstItem As Boolean = True
@@ -232,10 +232,10 @@ Public Class ProtocolJSW
     ''' <remarks></remarks>
     Protected Overrides Function sendCommandBase(pSendData As PacketProtocolBase) As HandleResult
         If MyHub.mHalt Then
-            Return HandleResult.createNotOKResult(EMHandleResult.halt, "系统已停止")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "系统已停止")
         End If
         If pSendData Is Nothing Then
-            Return HandleResult.createNotOKResult(EMHandleResult.exception, "发送命令包为空")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "发送命令包为空")
         End If
         ' Only PacketJSWRequest is accepted; another packet type throws here, outside the Try.
         Dim aData As PacketJSWRequest = pSendData
@@ -252,7 +252,7 @@ Public Class ProtocolJSW
             End Try
             Try
                 Dim aPackIsOK = aData.pack()
-                If aPackIsOK.mResult <> EMHandleResult.ok Then
+                If aPackIsOK.mResult <> EMHandleResult.handleOK Then
                     Return aPackIsOK.getSelf()
                 End If
                 mIOAdapter.sendData(aData.mBuffer)
@@ -260,7 +260,7 @@ Public Class ProtocolJSW
                 Return HandleResult.mOKResult
             Catch ex As Exception
                 MyHub.mLogHelper.writeError(ex, "")
-                Return HandleResult.createNotOKResult(EMHandleResult.exception, ex.Message)
+                Return HandleResult.createNotOKResult(EMHandleResult.handleFail, ex.Message)
             End Try
         End If
     End Function
@@ -340,7 +340,7 @@ Public Class ProtocolJSW
         End If
         For Each aRecieve In aRecieveList
             ' Frames the parser rejected are skipped; the others are still handled.
-            If aRecieve.mResult <> EMHandleResult.ok Then Continue For
+            If aRecieve.mResult <> EMHandleResult.handleOK Then Continue For
             handleReceivedMessage(aRecieve.mValue)
         Next
     End Sub
@@ -361,12 +361,12 @@ Public Class ProtocolJSW
                 aCommand = _SentCommandData
                 Dim aParseResult = aResponse.parse(pFrame)
                 ' Only an exception result drops the frame; other results go on to matching.
-                If aParseResult.mResult = EMHandleResult.exception Then
+                If aParseResult.mResult = EMHandleResult.handleFail Then
                     MyHub.mLogHelper.writerDebug("handleReceivedMessage.1:" & aParseResult.mValue, System.Diagnostics.TraceEventType.Warning)
                     Return
                 End If
                 ' On a key mismatch the request stays pending for a later reply.
-                If aCommand.compareAnswer(aResponse).mResult <> EMHandleResult.ok Then
+                If aCommand.compareAnswer(aResponse).mResult <> EMHandleResult.handleOK Then
                     Return
                 End If
                 aCommand.mResponse = aResponse
@@ -382,7 +382,7 @@ Public Class ProtocolJSW
         If Not aCommand Is Nothing Then
             '标记收到命令
             Dim aResult = receiveData(aResponse)
-            If aResult.mResult <> EMHandleResult.ok Then
+            If aResult.mResult <> EMHandleResult.handleOK Then
                 MyHub.mLogHelper.writerDebug("handleReceivedMessage.2:" & aResult.mValue, System.Diagnostics.TraceEventType.Warning)
             End If
             Dim aValue = aResponse.mBufferString
@@ -393,7 +393,7 @@ Public Class ProtocolJSW
 
     Public Function receiveData(pRalteRiaResponse As PacketJSWResponse) As HandleResult
         If mRalteRiaConfig Is Nothing Then
-            Return HandleResult.createNotOKResult(EMHandleResult.exception, "数据类不存在，无法处理接收数据")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "数据类不存在，无法处理接收数据")
         End If
         ' If the write lock is not obtained within 1000 ms, mFailResult is returned and the reply
         ' values are not stored.

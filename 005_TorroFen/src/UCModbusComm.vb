@@ -22,11 +22,11 @@ Public Class UCModbusComm
     '*********************************************************************
     Private Function run() As HandleResult
         If mModbusConfig Is Nothing Then
-            Return HandleResult.createNotOKResult(EMHandleResult.failureCommon, "协议配置对像未初始化")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "协议配置对像未初始化")
         End If
 
         If mProtocol Is Nothing Then
-            Return HandleResult.createNotOKResult(EMHandleResult.failureCommon, "没有有效协议类，无法解绑事件对像")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "没有有效协议类，无法解绑事件对像")
         End If
 
         ' mGID is overwritten from the protocol, so any value set from outside before Load is
@@ -51,7 +51,7 @@ Public Class UCModbusComm
     '*********************************************************************
     Private Function bindEvent() As HandleResult
         If mProtocol Is Nothing Then
-            Return HandleResult.createNotOKResult(EMHandleResult.failureCommon, "没有有效协议类，无法绑定事件对像")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "没有有效协议类，无法绑定事件对像")
         End If
 
         Try
@@ -60,7 +60,7 @@ Public Class UCModbusComm
             End If
 
         Catch ex As Exception
-            Return HandleResult.createNotOKResult(EMHandleResult.failureCommon, ex.Message)
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, ex.Message)
         End Try
 
         Return HandleResult.mOKResult
@@ -159,7 +159,7 @@ Public Class UCModbusComm
             End If
 
         Catch ex As Exception
-            Return HandleResult.createNotOKResult(EMHandleResult.failureCommon, ex.Message)
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, ex.Message)
         End Try
 
         Return HandleResult.mOKResult

@@ -23,11 +23,11 @@ Public Class UCRalteRiaComm
     ''' <remarks></remarks>
     Private Function run() As HandleResult
         If mRalteRiaConfig Is Nothing Then
-            Return HandleResult.createNotOKResult(EMHandleResult.argumentError, "数据对像未赋值")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "数据对像未赋值")
         End If
 
         If mProtocol Is Nothing Then
-            Return HandleResult.createNotOKResult(EMHandleResult.argumentError, "没有有效协议类，无法解绑事件对像")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "没有有效协议类，无法解绑事件对像")
         Else
             ' commIO keeps only packets whose comm config carries this GID.
             mGID = mProtocol.mGID
@@ -50,7 +50,7 @@ Public Class UCRalteRiaComm
 
     Private Function bindEvent() As HandleResult
         If mProtocol Is Nothing Then
-            Return HandleResult.createNotOKResult(EMHandleResult.argumentError, "没有有效协议类，无法绑定事件对像")
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "没有有效协议类，无法绑定事件对像")
         End If
 
         Try
@@ -63,7 +63,7 @@ Public Class UCRalteRiaComm
             End If
 
         Catch ex As Exception
-            Return HandleResult.createNotOKResult(EMHandleResult.argumentError, ex.Message)
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, ex.Message)
 
         End Try
 
@@ -150,7 +150,7 @@ Public Class UCRalteRiaComm
                 RemoveHandler MyHub.mEvent.eCommIO, AddressOf commIO
             End If
         Catch ex As Exception
-            Return HandleResult.createNotOKResult(EMHandleResult.argumentError, ex.Message)
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, ex.Message)
         End Try
 
         Return HandleResult.mOKResult

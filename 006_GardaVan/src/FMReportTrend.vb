@@ -18,7 +18,7 @@ Public Class FMReportTrend
 
     Private Sub FMReportTrend_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Dim xConfig = ConfigJSONBase(Of ConfigRalteRia).readSortedList("ComListConfig.js")
-        If xConfig.mResult <> EMHandleResult.OK Then
+        If xConfig.mResult <> EMHandleResult.handleOK Then
             MsgBox("读取生产线配置出现错误：" & xConfig.mInfo, MsgBoxStyle.OkOnly, Text)
             Close()
             Return
@@ -27,7 +27,7 @@ Public Class FMReportTrend
 
         mConnectionManager = New ConnectionManager
         Dim xResult = mConnectionManager.init(My.Settings.myConnectionString1)
-        If xResult.mResult <> EMHandleResult.OK Then
+        If xResult.mResult <> EMHandleResult.handleOK Then
             MsgBox(xResult.mValue, MsgBoxStyle.OkOnly, Text)
             Close()
             Return

@@ -40,11 +40,11 @@ Public Class UCOneTrend
     '从数据库中获取最新的数据
     Public Function getNewData() As HandleInfoResult(Of TwoParameter(Of Date, Single))
         If mLine Is Nothing Then
-            Return HandleInfoResult(Of TwoParameter(Of Date, Single)).createNotOKResult(EMHandleResult.EM_Fail, "请选持要显示的生产线")
+            Return HandleInfoResult(Of TwoParameter(Of Date, Single)).createNotOKResult(EMHandleResult.handleFail, "请选持要显示的生产线")
         End If
 
         If mDataItem Is Nothing Then
-            Return HandleInfoResult(Of TwoParameter(Of Date, Single)).createNotOKResult(EMHandleResult.EM_Fail, "请选持要显示的数据项")
+            Return HandleInfoResult(Of TwoParameter(Of Date, Single)).createNotOKResult(EMHandleResult.handleFail, "请选持要显示的数据项")
         End If
 
         Try
@@ -65,24 +65,24 @@ Public Class UCOneTrend
                     ' A DBNull in either column makes the conversion throw, which is returned as
                     ' the read error below.
                     Dim xResult = New TwoParameter(Of Date, Single)(CDate(.Item("fSaveTime")), CSng(.Item("f" & mDataItem.dataAddress)))
-                    Return New HandleInfoResult(Of TwoParameter(Of Date, Single))(EMHandleResult.EM_OK, xResult)
+                    Return New HandleInfoResult(Of TwoParameter(Of Date, Single))(EMHandleResult.handleOK, xResult)
                 Else
-                    Return HandleInfoResult(Of TwoParameter(Of Date, Single)).createNotOKResult(EMHandleResult.EM_Fail, "未读取到数据")
+                    Return HandleInfoResult(Of TwoParameter(Of Date, Single)).createNotOKResult(EMHandleResult.handleFail, "未读取到数据")
                 End If
             End With
         Catch ex As Exception
-            Return HandleInfoResult(Of TwoParameter(Of Date, Single)).createNotOKResult(EMHandleResult.EM_Fail, "读取数据库出现错误：" & ex.Message)
+            Return HandleInfoResult(Of TwoParameter(Of Date, Single)).createNotOKResult(EMHandleResult.handleFail, "读取数据库出现错误：" & ex.Message)
         End Try
     End Function
 
     '从数据库中获取最新的指定数量的数据
     Public Function getHistoryData() As HandleInfoResult(Of System.Collections.Generic.List(Of TwoParameter(Of Date, Single)))
         If mLine Is Nothing Then
-            Return HandleInfoResult(Of List(Of TwoParameter(Of Date, Single))).createNotOKResult(EMHandleResult.EM_Fail, "请选持要显示的生产线")
+            Return HandleInfoResult(Of List(Of TwoParameter(Of Date, Single))).createNotOKResult(EMHandleResult.handleFail, "请选持要显示的生产线")
         End If
 
         If mDataItem Is Nothing Then
-            Return HandleInfoResult(Of List(Of TwoParameter(Of Date, Single))).createNotOKResult(EMHandleResult.EM_Fail, "请选持要显示的数据项")
+            Return HandleInfoResult(Of List(Of TwoParameter(Of Date, Single))).createNotOKResult(EMHandleResult.handleFail, "请选持要显示的数据项")
         End If
 
         Dim xMoleInterval As Integer = xInterval.Value
@@ -108,13 +108,13 @@ Public Class UCOneTrend
                     For Each xRow As DataRow In xDataTable.Rows
                         xResult.Add(New TwoParameter(Of Date, Single)(CDate(xRow("fSaveTime")), CSng(xRow("f" & mDataItem.dataAddress))))
                     Next
-                    Return New HandleInfoResult(Of List(Of TwoParameter(Of Date, Single)))(EMHandleResult.EM_OK, xResult)
+                    Return New HandleInfoResult(Of List(Of TwoParameter(Of Date, Single)))(EMHandleResult.handleOK, xResult)
                 Else
-                    Return HandleInfoResult(Of List(Of TwoParameter(Of Date, Single))).createNotOKResult(EMHandleResult.EM_Fail, "未读取到数据")
+                    Return HandleInfoResult(Of List(Of TwoParameter(Of Date, Single))).createNotOKResult(EMHandleResult.handleFail, "未读取到数据")
                 End If
             End With
         Catch ex As Exception
-            Return HandleInfoResult(Of List(Of TwoParameter(Of Date, Single))).createNotOKResult(EMHandleResult.EM_Fail, "读取数据库出现错误：" & ex.Message)
+            Return HandleInfoResult(Of List(Of TwoParameter(Of Date, Single))).createNotOKResult(EMHandleResult.handleFail, "读取数据库出现错误：" & ex.Message)
         End Try
     End Function
 
@@ -217,7 +217,7 @@ Public Class UCOneTrend
         Try
             xCircular.Visible = True : xCircular.Start()
             If mDataItem Is Nothing Then
-                Return HandleResult.createNotOKResult(EMHandleResult.EM_Fail, "未选择要显示的数据项")
+                Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "未选择要显示的数据项")
             End If
 
 
@@ -241,7 +241,7 @@ Public Class UCOneTrend
             '获取历史趋势数据
             Dim xResult = getHistoryData()
 
-            If xResult.mResult = EMHandleResult.EM_OK Then
+            If xResult.mResult = EMHandleResult.handleOK Then
                 mTrendList = xResult.mValue
             Else
                 ' A failed history read empties the list, so the chart does not keep the previous
@@ -260,7 +260,7 @@ Public Class UCOneTrend
 
             Return HandleResult.mOKResult
         Catch ex As Exception
-            showHelp(ex.Message, EMHandleResult.EM_Fail)
+            showHelp(ex.Message, EMHandleResult.handleFail)
         Finally
             xCircular.Stop() : xCircular.Visible = False
         End Try
@@ -272,7 +272,7 @@ Public Class UCOneTrend
         If Not pOnlyShow Then
             '获取新数据
             Dim xValue = getNewData()
-            If xValue.mResult <> EMHandleResult.EM_OK Then
+            If xValue.mResult <> EMHandleResult.handleOK Then
                 Return HandleResult.createNotOKResult(xValue.mResult, xValue.mInfo)
             End If
 
@@ -345,13 +345,13 @@ Public Class UCOneTrend
         mLoad = False
 
         Dim xResult = init()
-        If xResult.mResult <> EMHandleResult.EM_OK Then
+        If xResult.mResult <> EMHandleResult.handleOK Then
             xHelp.Text = xResult.mValue
         End If
         xResult = Nothing
 
         Dim xResult1 = run()
-        If xResult1.mResult <> EMHandleResult.EM_OK Then
+        If xResult1.mResult <> EMHandleResult.handleOK Then
             MsgBox("图表启动出现错误：" & xResult1.mValue, MsgBoxStyle.OkOnly, My.Application.Info.Title)
         End If
 
@@ -375,7 +375,7 @@ Public Class UCOneTrend
         Try
             xTimer1.Start()
         Catch ex As Exception
-            Return HandleResult.createNotOKResult(EMHandleResult.EM_Fail, ex.Message)
+            Return HandleResult.createNotOKResult(EMHandleResult.handleFail, ex.Message)
         End Try
 
         Return HandleResult.mOKResult
@@ -396,7 +396,7 @@ Public Class UCOneTrend
         xMinValue.Text = "---"
 
 
-        showHelp("", EMHandleResult.EM_OK)
+        showHelp("", EMHandleResult.handleOK)
 
         If mTrendList IsNot Nothing AndAlso mTrendList.Count > 0 Then
             mTrendList.Clear()
@@ -422,13 +422,13 @@ Public Class UCOneTrend
             Try
 
                 Dim xResult = showChart()
-                If xResult.mResult <> EMHandleResult.EM_OK Then
+                If xResult.mResult <> EMHandleResult.handleOK Then
                     showHelp(xResult.mValue, xResult.mResult)
                 End If
                 xResult = Nothing
 
             Catch ex As Exception
-                showHelp("定时器执行错误：" & ex.Message, EMHandleResult.EM_Fail)
+                showHelp("定时器执行错误：" & ex.Message, EMHandleResult.handleFail)
             Finally
                 ' Set even when the read failed, so a failure waits a full interval before the
                 ' next try.
@@ -464,9 +464,9 @@ Public Class UCOneTrend
         xHelp.Text = pMessage
         ' Failures show in dark red, OK in the default caption color, any other status in orange.
         Select Case pStatus
-            Case EMHandleResult.EM_Fail
+            Case EMHandleResult.handleFail
                 xHelp.ForeColor = System.Drawing.Color.FromKnownColor(KnownColor.DarkRed)
-            Case EMHandleResult.EM_OK
+            Case EMHandleResult.handleOK
                 xHelp.ForeColor = System.Drawing.Color.FromKnownColor(KnownColor.ActiveCaptionText)
             Case Else
                 xHelp.ForeColor = System.Drawing.Color.FromKnownColor(KnownColor.DarkOrange)
@@ -482,7 +482,7 @@ Public Class UCOneTrend
 
                 showChart(True)
             Catch ex As Exception
-                showHelp("定时器执行错误：" & ex.Message, EMHandleResult.EM_Fail)
+                showHelp("定时器执行错误：" & ex.Message, EMHandleResult.handleFail)
             Finally
                 ' Changing the interval restarts the waiting period from now.
                 _lastTime = Date.Now

@@ -135,10 +135,10 @@ namespace Lorvinix.Tests
             {
                 for (int i = 1; i <= 5; i++)
                 {
-                    Assert.Equal(EMHandleResult.Success, tArmor.insertAndSubmit(new ArmorRow() { Id = i, Name = "R" + i, Speed = i * 10 }).mResult);
+                    Assert.Equal(EMHandleResult.handleOK, tArmor.insertAndSubmit(new ArmorRow() { Id = i, Name = "R" + i, Speed = i * 10 }).mResult);
                 }
                 // the same key again is refused before the database is asked to insert
-                Assert.Equal(EMHandleResult.Fail, tArmor.insertAndSubmit(new ArmorRow() { Id = 2, Name = "dup" }).mResult);
+                Assert.Equal(EMHandleResult.handleFail, tArmor.insertAndSubmit(new ArmorRow() { Id = 2, Name = "dup" }).mResult);
 
                 tArmor.mCondition.Id = 3;
                 ArmorRow tRow = tArmor.mFunctions.getOneByKey();
@@ -147,9 +147,9 @@ namespace Lorvinix.Tests
                 Assert.Equal(new[] { 4, 5 }, tArmor.mFunctions.getListByCondition("fast").Select(p => p.Id).OrderBy(p => p));
 
                 tRow.Name = "changed";
-                Assert.Equal(EMHandleResult.Success, tArmor.updateAndSubmit(tRow).mResult);
+                Assert.Equal(EMHandleResult.handleOK, tArmor.updateAndSubmit(tRow).mResult);
                 Assert.Equal("changed", tArmor.mFunctions.getOneByKey().Name);
-                Assert.Equal(EMHandleResult.Success, tArmor.deleteAndSubmit(tRow).mResult);
+                Assert.Equal(EMHandleResult.handleOK, tArmor.deleteAndSubmit(tRow).mResult);
                 Assert.Null(tArmor.mFunctions.getOneByKey());
 
                 tArmor.clearCondition();
@@ -170,15 +170,15 @@ namespace Lorvinix.Tests
                     tArmor.insertAndSubmit(new ArmorRow() { Id = i, Name = "R" + i, Speed = i * 10 });
                 }
                 tArmor.mDisableDelete = true;
-                Assert.Equal(EMHandleResult.Error, tArmor.mFunctions.deleteAll(true).mResult);
+                Assert.Equal(EMHandleResult.handleFail, tArmor.mFunctions.deleteAll(true).mResult);
                 Assert.Equal(3, tArmor.mFunctions.getAllList().Count);
                 tArmor.mDisableDelete = false;
 
                 tArmor.mCondition.Speed = 20;
                 Assert.Single(tArmor.mFunctions.getListByCondition("fast"));
-                Assert.Equal(EMHandleResult.Success, tArmor.mFunctions.deleteAll().mResult);
+                Assert.Equal(EMHandleResult.handleOK, tArmor.mFunctions.deleteAll().mResult);
                 Assert.Empty(tArmor.mFunctions.getAllList());
-                Assert.Equal(EMHandleResult.Fail, tArmor.mFunctions.deleteAll().mResult);
+                Assert.Equal(EMHandleResult.handleFail, tArmor.mFunctions.deleteAll().mResult);
             }
         }
 
@@ -192,7 +192,7 @@ namespace Lorvinix.Tests
                 var tList = new DBList<ArmorRow>();
                 tList.Add(new ArmorRow() { Id = 1, Name = "again" });
                 tList.ForEach(p => p.setInsertNotEvent(true));
-                Assert.Equal(EMHandleResult.Fail, tArmor.submit(tList).mResult);
+                Assert.Equal(EMHandleResult.handleFail, tArmor.submit(tList).mResult);
 
                 Assert.Throws<DBProxyException>(() => tArmor.insertAndCallLink(new ArmorRow() { Id = 1, Name = "again" }));
                 Assert.Throws<DBProxyException>(() => tArmor.insertAllAndCallLink(new System.Collections.Generic.List<ArmorRow>() { new ArmorRow() { Id = 1, Name = "again" } }));
@@ -212,11 +212,11 @@ namespace Lorvinix.Tests
                     tArmor.execSql("DROP TABLE [ArmorJoinChild]");
                 }
                 tArmor.execSql("CREATE TABLE [ArmorJoinChild]([Id] [int] NOT NULL PRIMARY KEY, [Note] [nvarchar](20) NULL)");
-                Assert.Equal(EMHandleResult.Success, tArmor.insertAndSubmit(new JoinChild() { Id = 1, Title = "old", Note = "n" }).mResult);
+                Assert.Equal(EMHandleResult.handleOK, tArmor.insertAndSubmit(new JoinChild() { Id = 1, Title = "old", Note = "n" }).mResult);
                 tArmor.mCondition.Id = 1;
                 JoinChild tRow = tArmor.mFunctions.getOneByKey();
                 tRow.Title = "new";
-                Assert.Equal(EMHandleResult.Success, tArmor.updateAndSubmit(tRow).mResult);
+                Assert.Equal(EMHandleResult.handleOK, tArmor.updateAndSubmit(tRow).mResult);
                 Assert.Equal("new", tArmor.mFunctions.getOneByKey().Title);
             }
         }

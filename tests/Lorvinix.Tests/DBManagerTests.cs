@@ -36,25 +36,25 @@ namespace Lorvinix.Tests
             var tManager = new SQLDBManager(Conn);
             string tDb = unique("LxMgr");
             var tCreated = tManager.createDB(tDb, "CREATE TABLE [Kept]([Id] [int] NOT NULL)\r\nINSERT INTO [Kept]([Id]) VALUES (7)");
-            Assert.True(tCreated.mResult == EMHandleResult.sucessful, tCreated.mValue);
+            Assert.True(tCreated.mResult == EMHandleResult.handleOK, tCreated.mValue);
             Assert.Contains(tDb, tManager.getDatabaseList().Cast<string>());
             // test.sh's script creates CommDataCache before any other, so it has id 5, the first
             // a user database gets
             Assert.Contains("CommDataCache", tManager.getDatabaseList().Cast<string>());
-            Assert.Equal(EMHandleResult.faile, tManager.createDB(tDb, null).mResult);
+            Assert.Equal(EMHandleResult.handleFail, tManager.createDB(tDb, null).mResult);
 
             string tBackup = Path.Combine(Path.GetTempPath(), tDb + ".bak");
             var tBackedUp = tManager.backUpDatabase(tDb, tBackup);
-            Assert.True(tBackedUp.mResult == EMHandleResult.sucessful, tBackedUp.mValue);
+            Assert.True(tBackedUp.mResult == EMHandleResult.handleOK, tBackedUp.mValue);
             Assert.True(File.Exists(tBackup));
 
             SqlConnection.ClearAllPools(); // pooled sessions in the database would refuse the detach
             var tDetached = tManager.detachDatabase(tDb);
-            Assert.True(tDetached.mResult == EMHandleResult.sucessful, tDetached.mValue);
+            Assert.True(tDetached.mResult == EMHandleResult.handleOK, tDetached.mValue);
             Assert.DoesNotContain(tDb, tManager.getDatabaseList().Cast<string>());
             string tFile = tManager.getDefaultDBPath() + "\\" + tDb;
             var tAttached = tManager.attachDatabase(tDb, tFile + ".MDF", tFile + "_Log.LDF");
-            Assert.True(tAttached.mResult == EMHandleResult.sucessful, tAttached.mValue);
+            Assert.True(tAttached.mResult == EMHandleResult.handleOK, tAttached.mValue);
             // the script ran in the new database, and its row came back with the attach
             using (var tAgent = new SqlAgent(new SqlConnectionStringBuilder(Conn) { InitialCatalog = tDb }.ConnectionString))
             {
@@ -87,7 +87,7 @@ namespace Lorvinix.Tests
         {
             var tManager = new SQLDBManager(Conn);
             string tDb = unique("LxKill");
-            Assert.Equal(EMHandleResult.sucessful, tManager.createDB(tDb, "CREATE TABLE [Kept]([Id] [int] NOT NULL)").mResult);
+            Assert.Equal(EMHandleResult.handleOK, tManager.createDB(tDb, "CREATE TABLE [Kept]([Id] [int] NOT NULL)").mResult);
             SqlConnection.ClearAllPools(); // createDB's pooled session would be a second one
             string tInDb = new SqlConnectionStringBuilder(Conn) { InitialCatalog = tDb, Pooling = false }.ConnectionString;
             foreach (Action tKill in new Action[] { () => tManager.killDBProcess(tDb), () => SqlManager.getOne.killDBProcess(Conn, tDb) })
@@ -128,7 +128,7 @@ namespace Lorvinix.Tests
                 tTable.Rows.Add(2, DBNull.Value);
                 using (var tHelper = new Lorvinix.DBProxy.XSDHelper.XSDHelper(tTable))
                 {
-                    Assert.Equal(EMHandleResult.sucessful, tHelper.copyToTable("ArmorXsdRow", Conn).mResult);
+                    Assert.Equal(EMHandleResult.handleOK, tHelper.copyToTable("ArmorXsdRow", Conn).mResult);
                 }
                 var tRows = tArmor.mFunctions.getAllList().OrderBy(p => p.Id).ToList();
                 Assert.Equal(new[] { 1, 2 }, tRows.Select(p => p.Id));

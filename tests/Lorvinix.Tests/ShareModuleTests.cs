@@ -46,15 +46,5 @@ namespace Lorvinix.Tests
             Assert.True(new ValueObject<double>("x", 1).CompareTo(new ValueObject<double>("y", 1.4)) < 0);
             Assert.True(new ValueObject<double>("x", 3e9).CompareTo(new ValueObject<double>("y", 0)) > 0);
         }
-
-        [Fact]
-        public void ResultNamesShareTheirOutcome()
-        {
-            Assert.Equal(EMHandleResult.handleOK, EMHandleResult.parseOK);
-            Assert.Equal(EMHandleResult.OK, HandleResult.mOKResult.mResult);
-            Assert.Equal(EMHandleResult.handleFail, EMHandleResult.parseError);
-            Assert.NotEqual(EMHandleResult.handleOK, EMHandleResult.partOK);
-            Assert.NotEqual(EMHandleResult.handleFail, EMHandleResult.partOK);
-        }
     }
 }

@@ -8,10 +8,10 @@ Public Class BelreMexTests
             xLine.mDataConfig.Add(New ConfigRalteRiaCommItem With {.dataAddress = "0340", .mDataType = EMModubsDataType.Float, .mModbusAddress = 1, .mValue = 5})
             xList.Add(xCode, xLine)
         Next
-        Assert.Equal(EMHandleResult.ok, ConfigJSONBase(Of ConfigRalteRia).writeSortedList(xList, xFile).mResult)
+        Assert.Equal(EMHandleResult.handleOK, ConfigJSONBase(Of ConfigRalteRia).writeSortedList(xList, xFile).mResult)
         Dim xRead = ConfigJSONBase(Of ConfigRalteRia).readSortedList(xFile)
         File.Delete(xFile)
-        Assert.Equal(EMHandleResult.ok, xRead.mResult)
+        Assert.Equal(EMHandleResult.handleOK, xRead.mResult)
         Assert.Equal({"1#", "2#"}, xRead.mValue.Keys)
         Dim xLine2 = xRead.mValue("2#")
         Assert.Equal(xList("2#").mGID, xLine2.mGID)
@@ -23,7 +23,7 @@ Public Class BelreMexTests
     <Fact>
     Public Sub ConfigJSONBase_MissingFileIsNotOK()
         Dim xRead = ConfigJSONBase(Of ConfigRalteRia).readSortedList("NoSuchComList.js")
-        Assert.NotEqual(EMHandleResult.ok, xRead.mResult)
+        Assert.NotEqual(EMHandleResult.handleOK, xRead.mResult)
         Assert.Contains("NoSuchComList.js", xRead.mInfo)
     End Sub
 
@@ -33,12 +33,12 @@ Public Class BelreMexTests
         File.WriteAllText(xFile, "{""mName"":""Modbus"",""mDeviceAddress"":""127.0.0.1"",""mCommPort"":15020,""mCellAddress"":1}")
         Dim xRead = ConfigModbusTcpServer.read(xFile)
         File.Delete(xFile)
-        Assert.Equal(EMHandleResult.ok, xRead.mResult)
+        Assert.Equal(EMHandleResult.handleOK, xRead.mResult)
         Assert.Equal(EMCommDevProtocol.ModbusTcpServer, xRead.mValue.mProtocolType)
         Assert.Equal(15020, xRead.mValue.mCommPort)
         Assert.Equal(New Byte() {127, 0, 0, 1}, xRead.mValue.getIPByte().mValue)
         xRead.mValue.mDeviceAddress = "127.0.0.300"
-        Assert.NotEqual(EMHandleResult.ok, xRead.mValue.getIPByte().mResult)
+        Assert.NotEqual(EMHandleResult.handleOK, xRead.mValue.getIPByte().mResult)
     End Sub
 
     ''' <summary>
@@ -53,7 +53,7 @@ Public Class BelreMexTests
         File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigDBConnection.cFileName))
         Try
             Using xManager As New ConnectionManager
-                Assert.Equal(EMHandleResult.ok, xManager.init(xString).mResult)
+                Assert.Equal(EMHandleResult.handleOK, xManager.init(xString).mResult)
                 Assert.True(xManager.mOK)
             End Using
             Assert.Equal(xString, ConfigDBConnection.read().mValue.mConnectionString)

@@ -31,9 +31,9 @@ Public Class GardaVanTests
         FMReportTrend.mSanJinConfigData = New SortedList(Of String, ConfigRalteRia) From {{pLine.lineCode, pLine}}
         File.Delete(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigDBConnection.cFileName))
         FMReportTrend.mConnectionManager = New ConnectionManager
-        Assert.Equal(EMHandleResult.ok, FMReportTrend.mConnectionManager.init(cs).mResult)
+        Assert.Equal(EMHandleResult.handleOK, FMReportTrend.mConnectionManager.init(cs).mResult)
         Dim xTrend As New UCOneTrend
-        Assert.Equal(EMHandleResult.ok, xTrend.init().mResult)
+        Assert.Equal(EMHandleResult.handleOK, xTrend.init().mResult)
         Return xTrend
     End Function
 
@@ -44,7 +44,7 @@ Public Class GardaVanTests
             Assert.Same(xLine.mDataConfig(0), xTrend.mDataItem)
             ' The window is 500 s at the slider's 1 s: the row 10000 s old stays out.
             Dim xHistory = xTrend.getHistoryData()
-            Assert.Equal(EMHandleResult.ok, xHistory.mResult)
+            Assert.Equal(EMHandleResult.handleOK, xHistory.mResult)
             Assert.Equal({3.0F, 2.0F}, xHistory.mValue.Select(Function(p) p.mValue2).OrderByDescending(Function(v) v))
 
             Assert.Equal("未读取到数据", xTrend.getNewData().mInfo)
@@ -54,7 +54,7 @@ Public Class GardaVanTests
                 cmd.ExecuteNonQuery()
             End Using
             Dim xNew = xTrend.getNewData()
-            Assert.Equal(EMHandleResult.ok, xNew.mResult)
+            Assert.Equal(EMHandleResult.handleOK, xNew.mResult)
             Assert.Equal(7.5F, xNew.mValue.mValue2)
         End Using
     End Sub
@@ -64,7 +64,7 @@ Public Class GardaVanTests
         Using xTrend = startTrend(lineWithRows())
             Assert.Equal("未读取到数据", xTrend.getHistoryData().mInfo)
             xTrend.mDataItem = Nothing
-            Assert.Equal(EMHandleResult.EM_Fail, xTrend.getHistoryData().mResult)
+            Assert.Equal(EMHandleResult.handleFail, xTrend.getHistoryData().mResult)
             Assert.Equal("请选持要显示的数据项", xTrend.getNewData().mInfo)
         End Using
     End Sub

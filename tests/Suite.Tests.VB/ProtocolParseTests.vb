@@ -15,7 +15,7 @@ Public Class ProtocolParseTests
     Public Sub TwoFramesInOneChunk_BytesBeforeStxDropped()
         Dim res = jswParse().handleMessage(New Byte() {65, 66, 13}.Concat(Frame1).Concat(Frame2).ToArray())
         Assert.Equal(2, res.Count)
-        Assert.True(res.All(Function(r) r.mResult = EMHandleResult.ok))
+        Assert.True(res.All(Function(r) r.mResult = EMHandleResult.handleOK))
         Assert.Equal(Frame1, res(0).mValue)
         Assert.Equal(Frame2, res(1).mValue)
     End Sub
@@ -40,9 +40,9 @@ Public Class ProtocolParseTests
         Dim p = New ProtocolParse({2}, {3}, 4, pCheck)
         Dim res = p.handleMessage(good.Concat(bad).ToArray())
         Assert.Equal(2, res.Count)
-        Assert.Equal(EMHandleResult.ok, res(0).mResult)
+        Assert.Equal(EMHandleResult.handleOK, res(0).mResult)
         Assert.Equal(good, res(0).mValue)
-        Assert.Equal(EMHandleResult.parseError, res(1).mResult)
+        Assert.Equal(EMHandleResult.handleFail, res(1).mResult)
     End Sub
 
     <Fact>
@@ -50,7 +50,7 @@ Public Class ProtocolParseTests
         ' Read ten holding registers from 0 at unit 1, CRC C5 CD.
         Dim request As Byte() = {1, 3, 0, 0, 0, 10, &HC5, &HCD}
         Dim res = New ProtocolParse(EMParseType.modbusRequest).handleMessage(request)
-        Assert.Equal(EMHandleResult.ok, Assert.Single(res).mResult)
+        Assert.Equal(EMHandleResult.handleOK, Assert.Single(res).mResult)
         Assert.Equal(request, res(0).mValue)
     End Sub
 

@@ -33,7 +33,7 @@ Public Class TorroFenTests
         Dim protocol As New ProtocolJSW(cfg)
         Try
             protocol.init()
-            Assert.Equal(EMHandleResult.ok, protocol.run().mResult)
+            Assert.Equal(EMHandleResult.handleOK, protocol.run().mResult)
             Assert.True(waitUntil(Function() values(cfg).All(Function(v) v.HasValue), 15000))
             Assert.Equal(New Decimal?() {215.5D, 1200D, -70000D}, values(cfg))
         Finally
@@ -136,16 +136,16 @@ Public Class TorroFenTests
         Next
         IO.File.Delete(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigDBConnection.cFileName))
         MyHub.mConnectionManager = New ConnectionManager
-        Assert.Equal(EMHandleResult.ok, MyHub.mConnectionManager.init(cs).mResult)
+        Assert.Equal(EMHandleResult.handleOK, MyHub.mConnectionManager.init(cs).mResult)
         MyHub.mSanJinConfigData = New SortedList(Of String, ConfigRalteRia) From {
             {"1#", line("", tables(0), item("0340", EMModubsDataType.Float, 1, 215.5D), item("0342", EMModubsDataType.UInt16, 3, 1200))},
             {"2#", line("", tables(1), item("0340", EMModubsDataType.Float, 1, 3.5D), item("0342", EMModubsDataType.UInt16, 3, 7))}}
         Using writer As New DBWriter
-            Assert.Equal(EMHandleResult.ok, writer.init().mResult)
+            Assert.Equal(EMHandleResult.handleOK, writer.init().mResult)
             writer.run()
             ' The first tick purges.
             Assert.True(waitUntil(Function() rows(cs, tables(1)).Count = 1))
-            Assert.Equal(EMHandleResult.ok, writer.write().mResult)
+            Assert.Equal(EMHandleResult.handleOK, writer.write().mResult)
         End Using
         Assert.Equal({"2,", "215.5,1200"}, rows(cs, tables(0)))
         Assert.Equal({"2,", "3.5,7"}, rows(cs, tables(1)))
@@ -165,7 +165,7 @@ Public Class TorroFenTests
         Dim xRequest As New PacketJSWRequest("R", "4,0340")
         xRequest.pack()
         Dim xParsed As New PacketJSWRequest
-        Assert.Equal(EMHandleResult.ok, xParsed.parse(Text.Encoding.ASCII.GetString(xRequest.mBuffer)).mResult)
+        Assert.Equal(EMHandleResult.handleOK, xParsed.parse(Text.Encoding.ASCII.GetString(xRequest.mBuffer)).mResult)
         Assert.Equal("R", xParsed.mCommandKey)
     End Sub
 
@@ -224,7 +224,7 @@ Public Class TorroFenTests
                 xFree.Stop()
                 Dim xChannel As New ModbusProtocolTcp(Nothing, xConfig)
                 xChannels.Add(xChannel)
-                Assert.Equal(EMHandleResult.ok, xChannel.init().mResult)
+                Assert.Equal(EMHandleResult.handleOK, xChannel.init().mResult)
                 xChannel.run()
                 Assert.True(waitUntil(Function()
                                           Try
@@ -248,9 +248,9 @@ Public Class TorroFenTests
     Public Sub ModbusExportInitialisesAgainAfterDispose()
         Dim xExport As New ModbusExport
         Try
-            Assert.Equal(EMHandleResult.ok, xExport.init().mResult)
+            Assert.Equal(EMHandleResult.handleOK, xExport.init().mResult)
             xExport.Dispose()
-            Assert.Equal(EMHandleResult.ok, xExport.init().mResult)
+            Assert.Equal(EMHandleResult.handleOK, xExport.init().mResult)
             Assert.Single(xExport.mProtocolList)
         Finally
             xExport.Dispose()

@@ -385,11 +385,11 @@ namespace Lorvinix.DBProxy
         /// <summary>Fail when there is no field to set</summary>
         public HandleResult<string> createUpdate(bool pSecond)
         {
-            if (parameters.Count == 0) return new HandleResult<string>(EMHandleResult.Fail, "没有需要更新的字段");
+            if (parameters.Count == 0) return new HandleResult<string>(EMHandleResult.handleFail, "没有需要更新的字段");
             mCmdParams.Clear();
             var lSets = string.Join(", ", parameters.Values.Select(p => p.mField + " = " + writeValue(p)).ToList());
             var lSql = "UPDATE " + (pSecond ? mySecondObjectName : objectName) + " SET " + lSets + createWhere(pSecond);
-            return new HandleResult<string>(EMHandleResult.Success, lSql);
+            return new HandleResult<string>(EMHandleResult.handleOK, lSql);
         }
 
         public string createDelete()
@@ -452,7 +452,7 @@ namespace Lorvinix.DBProxy
         {
             pCommand.CommandText = pSql;
             bindParameters(pCommand);
-            return new HandleResult<int>(EMHandleResult.sucessful, pCommand.ExecuteNonQuery());
+            return new HandleResult<int>(EMHandleResult.handleOK, pCommand.ExecuteNonQuery());
         }
 
         /// <summary>
@@ -535,7 +535,7 @@ namespace Lorvinix.DBProxy
 
         private void runUpdate(HandleResult<string> pSql)
         {
-            if (pSql.mResult != EMHandleResult.Success)
+            if (pSql.mResult != EMHandleResult.handleOK)
             {
                 info = pSql.mValue;
                 affectedRecord = 0;

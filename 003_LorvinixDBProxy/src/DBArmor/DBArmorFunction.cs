@@ -454,7 +454,7 @@ namespace Lorvinix.DBProxy.DBArmor
             if (mMgr.mDBAgent.mJoinParent)
             {
                 mMgr.mDBAgent.clearParameter();
-                if (mMgr.createParameterFromDataForParentClass(pEntity, true).mResult == EMHandleResult.OK)
+                if (mMgr.createParameterFromDataForParentClass(pEntity, true).mResult == EMHandleResult.handleOK)
                 {
                     mMgr.mDBAgent.insertSecond(pReturnIdentity);
                 }
@@ -465,7 +465,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 }
 
                 mMgr.mDBAgent.clearParameter();
-                if (mMgr.createParameterFromDataForSubClass(pEntity, true).mResult == EMHandleResult.OK)
+                if (mMgr.createParameterFromDataForSubClass(pEntity, true).mResult == EMHandleResult.handleOK)
                 {
                     mMgr.mDBAgent.insert(pReturnIdentity);
                 }
@@ -494,7 +494,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 mMgr.mDBAgent.clearParameter();
                 // Parameter building returns a result other than OK when it has nothing to insert,
                 // and then no SQL runs.
-                if (mMgr.createParameterFromData(pEntity, true).mResult == EMHandleResult.OK)
+                if (mMgr.createParameterFromData(pEntity, true).mResult == EMHandleResult.handleOK)
                 {
                     mMgr.mDBAgent.insert(pReturnIdentity);
                     if (pRaiseEvent)
@@ -523,7 +523,7 @@ namespace Lorvinix.DBProxy.DBArmor
         public HandleResult<string> createInsertSql(T pEntity)
         {
             // Errors are returned as a result here and are not thrown as they are in insertByKey.
-            if (mMgr.mIsDBView || mMgr.mDisableInsert) { return new HandleResult<string>(EMHandleResult.Error, "对像是视图或者对像禁止写入"); }
+            if (mMgr.mIsDBView || mMgr.mDisableInsert) { return new HandleResult<string>(EMHandleResult.handleFail, "对像是视图或者对像禁止写入"); }
             StringBuilder sql = new StringBuilder();
             // No condition is needed for an insert. Clearing keeps stale filters out of the
             // generated text.
@@ -532,7 +532,7 @@ namespace Lorvinix.DBProxy.DBArmor
             {
                 mMgr.mDBAgent.clearParameter();
                 HandleResult<string> result = mMgr.createParameterFromDataForParentClass(pEntity, true);
-                if (result.mResult == EMHandleResult.OK)
+                if (result.mResult == EMHandleResult.handleOK)
                 {
                     // The parent statement is built with createInsert(true) and comes before the
                     // child statement, in the same order insertByKey runs them.
@@ -545,7 +545,7 @@ namespace Lorvinix.DBProxy.DBArmor
 
                 mMgr.mDBAgent.clearParameter();
                 result = mMgr.createParameterFromDataForSubClass(pEntity, true);
-                if (result.mResult == EMHandleResult.OK)
+                if (result.mResult == EMHandleResult.handleOK)
                 {
                     sql.AppendLine(mMgr.mDBAgent.createInsert(false));
                 }
@@ -558,7 +558,7 @@ namespace Lorvinix.DBProxy.DBArmor
             {
                 mMgr.mDBAgent.clearParameter();
                 HandleResult<string> result = mMgr.createParameterFromData(pEntity, true);
-                if (result.mResult == EMHandleResult.OK)
+                if (result.mResult == EMHandleResult.handleOK)
                 {
                     sql.AppendLine(mMgr.mDBAgent.createInsert(false));
                 }
@@ -568,7 +568,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 }
             }
             // A successful build returns Success, while the parameter builders report OK.
-            return new HandleResult<string>(EMHandleResult.Success, sql.ToString());
+            return new HandleResult<string>(EMHandleResult.handleOK, sql.ToString());
         }
 
         /// <summary>
@@ -588,14 +588,14 @@ namespace Lorvinix.DBProxy.DBArmor
                 mMgr.mDBAgent.clearParameter();
                 // The child table is updated first, then the parent. Only when neither has a
                 // changed column does the method return false without updating.
-                bool tChildChanged = mMgr.createParameterFromDataForSubClass(pEntity, false).mResult == EMHandleResult.OK;
+                bool tChildChanged = mMgr.createParameterFromDataForSubClass(pEntity, false).mResult == EMHandleResult.handleOK;
                 if (tChildChanged)
                 {
                     mMgr.mDBAgent.update();
                 }
 
                 mMgr.mDBAgent.clearParameter();
-                if (mMgr.createParameterFromDataForParentClass(pEntity, false).mResult == EMHandleResult.OK)
+                if (mMgr.createParameterFromDataForParentClass(pEntity, false).mResult == EMHandleResult.handleOK)
                 {
                     mMgr.mDBAgent.updateSecond();
                 }
@@ -618,7 +618,7 @@ namespace Lorvinix.DBProxy.DBArmor
             else
             {
                 mMgr.mDBAgent.clearParameter();
-                if (mMgr.createParameterFromData(pEntity, false).mResult == EMHandleResult.OK)
+                if (mMgr.createParameterFromData(pEntity, false).mResult == EMHandleResult.handleOK)
                 {
                     mMgr.mDBAgent.update();
                     if (pRaiseEvent)
@@ -779,15 +779,15 @@ namespace Lorvinix.DBProxy.DBArmor
                     // Conditions left on the agent by an earlier query are cleared first, so every
                     // row is deleted; a table with no rows gives Fail with info.
                     mMgr.mDBAgent.clearCondition();
-                    if (!deleteByCondition(null)) { return new HandleResult<string>(EMHandleResult.Fail, mMgr.info); }
+                    if (!deleteByCondition(null)) { return new HandleResult<string>(EMHandleResult.handleFail, mMgr.info); }
                 }
-                return new HandleResult<string>(EMHandleResult.Success);
+                return new HandleResult<string>(EMHandleResult.handleOK);
             }
             catch (Exception e)
             {
                 // Any exception, including a refused delete, is returned as an Error result
                 // carrying its message.
-                return new HandleResult<string>(EMHandleResult.Error, e.Message);
+                return new HandleResult<string>(EMHandleResult.handleFail, e.Message);
             }
         }
         #endregion //数据修改操作

@@ -387,7 +387,7 @@ namespace Lorvinix.DBProxy.DBArmor
                             HandleResult<string> trel1 = paraseParentClass(tType.BaseType);
                             // If the base class carries no DBTable attribute, the join is silently
                             // not set up and the entity is treated as a single table.
-                            if (trel1.mResult == EMHandleResult.Success)
+                            if (trel1.mResult == EMHandleResult.handleOK)
                             {
                                 mDBAgent.setJoin(ta.mJoinParent, trel1.mValue, ta.mJoinTarget);
                                 // Key fields are registered with the agent only in join mode,
@@ -427,10 +427,10 @@ namespace Lorvinix.DBProxy.DBArmor
                     // Local variable shadows the mTableName property, so the instance table name
                     // is not changed here.
                     string mTableName = ta.mTableName;
-                    return new HandleResult<string>(EMHandleResult.Success, mTableName);
+                    return new HandleResult<string>(EMHandleResult.handleOK, mTableName);
                 }
             }
-            return new HandleResult<string>(EMHandleResult.Fail);
+            return new HandleResult<string>(EMHandleResult.handleFail);
 
         }
         #region Tran method
@@ -541,7 +541,7 @@ namespace Lorvinix.DBProxy.DBArmor
             // is left unchanged.
             if (mDebugMode) // 调试期间，数据不入库
             {
-                return new HandleInfoResult<int>(EMHandleResult.Success, 1);
+                return new HandleInfoResult<int>(EMHandleResult.handleOK, 1);
             }
 
             // The row state decides the statement. Unchanged or Detached entities return Invalid
@@ -553,30 +553,30 @@ namespace Lorvinix.DBProxy.DBArmor
                     // committed, so a retry sees the same row state.
                     if (!mFunctions.insertByKey(pEntity, pRaiseEvent, pNotCheckKeyExist, false))
                     {
-                        return new HandleInfoResult<int>(EMHandleResult.Fail, info);
+                        return new HandleInfoResult<int>(EMHandleResult.handleFail, info);
                     }
                     commitStateChanged(pEntity);
                     break;
                 case DataRowState.Deleted:
                     if (!mFunctions.deleteByKey(pEntity, pRaiseEvent))
                     {
-                        return new HandleInfoResult<int>(EMHandleResult.Fail, info);
+                        return new HandleInfoResult<int>(EMHandleResult.handleFail, info);
                     }
                     commitStateChanged(pEntity);
                     break;
                 case DataRowState.Modified:
                     if (!mFunctions.updateByKey(pEntity, pRaiseEvent))
                     {
-                        return new HandleInfoResult<int>(EMHandleResult.Fail, info);
+                        return new HandleInfoResult<int>(EMHandleResult.handleFail, info);
                     }
                     commitStateChanged(pEntity);
                     break;
                 default:
-                    return new HandleInfoResult<int>(EMHandleResult.Invalid, 0);
+                    return new HandleInfoResult<int>(EMHandleResult.handleFail, 0);
             }
             // affectedRecord is whatever the agent recorded for the last execution, not a count
             // summed here.
-            return new HandleInfoResult<int>(EMHandleResult.Success, mDBAgent.affectedRecord);
+            return new HandleInfoResult<int>(EMHandleResult.handleOK, mDBAgent.affectedRecord);
         }
         /// <summary>
         ///  method need to do nothing.insert target entity to database  and auto commit&rollback  
@@ -611,7 +611,7 @@ namespace Lorvinix.DBProxy.DBArmor
             }
             if (mDebugMode) // 调试期间，数据不入库
             {
-                return new HandleInfoResult<int>(EMHandleResult.Success, 1);
+                return new HandleInfoResult<int>(EMHandleResult.handleOK, 1);
             }
             EntityBase tBase = (EntityBase)pEntity;
             // The state is forced to Added whatever it was before. On a failed result
@@ -619,7 +619,7 @@ namespace Lorvinix.DBProxy.DBArmor
             // restore.
             tBase.mRowState = DataRowState.Added;
             HandleInfoResult<int> tResult = submitInternal(pEntity, pRaiseEvent, pNotCheckKeyExist);
-            if (tResult.mResult != EMHandleResult.Success)
+            if (tResult.mResult != EMHandleResult.handleOK)
             {
                 tBase.rollbackChanged();
             }
@@ -645,10 +645,10 @@ namespace Lorvinix.DBProxy.DBArmor
             pEntitys.ForEach(p => p.setInsertNotEvent(true));
             if (mDebugMode) // 调试期间，数据不入库
             {
-                return new HandleInfoResult<int>(EMHandleResult.Success, pEntitys.Count);
+                return new HandleInfoResult<int>(EMHandleResult.handleOK, pEntitys.Count);
             }
             HandleInfoResult<int> tResult = submit(pEntitys);
-            if (tResult.mResult != EMHandleResult.Success)
+            if (tResult.mResult != EMHandleResult.handleOK)
             {
                 // Rollback covers every entity in the list, including ones the batch already
                 // skipped.
@@ -687,12 +687,12 @@ namespace Lorvinix.DBProxy.DBArmor
             }
             if (mDebugMode) // 调试期间，数据不入库
             {
-                return new HandleInfoResult<int>(EMHandleResult.Success, 1);
+                return new HandleInfoResult<int>(EMHandleResult.handleOK, 1);
             }
             EntityBase tBase = (EntityBase)pEntity;
             tBase.mRowState = DataRowState.Modified;
             HandleInfoResult<int> tResult = submitInternal(pEntity, pRaiseEvent);
-            if (tResult.mResult != EMHandleResult.Success)
+            if (tResult.mResult != EMHandleResult.handleOK)
             {
                 tBase.rollbackChanged();
             }
@@ -715,12 +715,12 @@ namespace Lorvinix.DBProxy.DBArmor
             }
             if (mDebugMode) // 调试期间，数据不入库
             {
-                return new HandleInfoResult<int>(EMHandleResult.Success, pEntitys.Count);
+                return new HandleInfoResult<int>(EMHandleResult.handleOK, pEntitys.Count);
             }
             // The false argument is passed for every entity before the shared batch submit.
             pEntitys.ForEach(p => p.setUpdateNotEvent(false));
             HandleInfoResult<int> tResult = submit(pEntitys);
-            if (tResult.mResult != EMHandleResult.Success)
+            if (tResult.mResult != EMHandleResult.handleOK)
             {
                 pEntitys.ForEach(p => rollbackStateChanged(p));
             }
@@ -762,11 +762,11 @@ namespace Lorvinix.DBProxy.DBArmor
             tBase.mRowState = DataRowState.Deleted;
             if (mDebugMode) // 调试期间，数据不入库
             {
-                return new HandleInfoResult<int>(EMHandleResult.Success, 1);
+                return new HandleInfoResult<int>(EMHandleResult.handleOK, 1);
             }
             HandleInfoResult<int> tResult = submitInternal(pEntity, pRaiseEvent);
 
-            if (tResult.mResult != EMHandleResult.Success)
+            if (tResult.mResult != EMHandleResult.handleOK)
             {
                 tBase.rollbackChanged();
             }
@@ -799,11 +799,11 @@ namespace Lorvinix.DBProxy.DBArmor
             }
             if (mDebugMode) // 调试期间，数据不入库
             {
-                return new HandleInfoResult<int>(EMHandleResult.Success, pEntitys.Count);
+                return new HandleInfoResult<int>(EMHandleResult.handleOK, pEntitys.Count);
             }
             pEntitys.ForEach(p => p.setDeleteNotEvent());
             HandleInfoResult<int> tResult = submitInternal(pEntitys, pRaiseEvent);
-            if (tResult.mResult != EMHandleResult.Success)
+            if (tResult.mResult != EMHandleResult.handleOK)
             {
                 pEntitys.ForEach(p => rollbackStateChanged(p));
             }
@@ -835,7 +835,7 @@ namespace Lorvinix.DBProxy.DBArmor
             // here. With pRaiseEvent true, listeners are notified twice: once by the inner submit
             // and once here.
             HandleInfoResult<int> tResult = submit(pList);
-            if (tResult.mResult != EMHandleResult.Success)
+            if (tResult.mResult != EMHandleResult.handleOK)
             {
                 return tResult;
             }
@@ -849,7 +849,7 @@ namespace Lorvinix.DBProxy.DBArmor
                     eAutoDataChanged(this, new DADataAutoChangedEventArgs(pState));
                 }
             }
-            return new HandleInfoResult<int>(EMHandleResult.Success, mDBAgent.affectedRecord);
+            return new HandleInfoResult<int>(EMHandleResult.handleOK, mDBAgent.affectedRecord);
         }
         /// <summary>
         /// submit entity collection to database
@@ -902,7 +902,7 @@ namespace Lorvinix.DBProxy.DBArmor
                         // already exists.
                         if (mDBAgent.mJoinParent)
                         {
-                            if (createParameterFromDataForParentClass(tData, true).mResult == EMHandleResult.Valid)
+                            if (createParameterFromDataForParentClass(tData, true).mResult == EMHandleResult.handleOK)
                             {
                                 mDBAgent.addSqlString(mDBAgent.createInsert(true), tNotBeginNew);
                                 flag = true;
@@ -915,7 +915,7 @@ namespace Lorvinix.DBProxy.DBArmor
                             mDBAgent.clearElement();
                             // The sub-class insert also carries key fields declared on the base
                             // class, which link the two rows.
-                            if (createParameterFromDataForSubClass(tData, true).mResult == EMHandleResult.Valid)
+                            if (createParameterFromDataForSubClass(tData, true).mResult == EMHandleResult.handleOK)
                             {
                                 mDBAgent.addSqlString(mDBAgent.createInsert(false), tNotBeginNew);
                                 flag = true;
@@ -927,7 +927,7 @@ namespace Lorvinix.DBProxy.DBArmor
                         }
                         else
                         {
-                            if (createParameterFromData(tData, true).mResult == EMHandleResult.Valid)
+                            if (createParameterFromData(tData, true).mResult == EMHandleResult.handleOK)
                             {
                                 mDBAgent.addSqlString(mDBAgent.createInsert(false), tNotBeginNew);
                                 flag = true;
@@ -978,13 +978,13 @@ namespace Lorvinix.DBProxy.DBArmor
                             addKeyCondition(tData);
                             // Invalid means no field qualified, e.g. all unchanged under
                             // mUseOriginalValue, so no statement is queued for that table.
-                            if (tRel.mResult == EMHandleResult.Valid)
+                            if (tRel.mResult == EMHandleResult.handleOK)
                             {
                                 HandleResult<string> tRel1 = mDBAgent.createUpdate(false);
                                 // If the update statement cannot be built, the rest of this entity
                                 // is skipped. This includes the parent-table update and the batch
                                 // counter check below.
-                                if (tRel1.mResult != EMHandleResult.Success)
+                                if (tRel1.mResult != EMHandleResult.handleOK)
                                 {
                                     continue;
                                 }
@@ -997,10 +997,10 @@ namespace Lorvinix.DBProxy.DBArmor
                             mDBAgent.clearElement();
                             tRel = createParameterFromDataForParentClass(tData, false);
                             addKeyCondition(tData);
-                            if (tRel.mResult == EMHandleResult.Valid)
+                            if (tRel.mResult == EMHandleResult.handleOK)
                             {
                                 HandleResult<string> tRel1 = mDBAgent.createUpdate(true);
-                                if (tRel1.mResult != EMHandleResult.Success)
+                                if (tRel1.mResult != EMHandleResult.handleOK)
                                 {
                                     continue;
                                 }
@@ -1016,10 +1016,10 @@ namespace Lorvinix.DBProxy.DBArmor
                             // The key condition is added before the parameters. Key fields are
                             // excluded from the SET list in update mode.
                             addKeyCondition(tData);
-                            if (createParameterFromData(tData, false).mResult == EMHandleResult.Valid)
+                            if (createParameterFromData(tData, false).mResult == EMHandleResult.handleOK)
                             {
                                 HandleResult<string> tRel1 = mDBAgent.createUpdate(false);
-                                if (tRel1.mResult != EMHandleResult.Success)
+                                if (tRel1.mResult != EMHandleResult.handleOK)
                                 {
                                     continue;
                                 }
@@ -1067,7 +1067,7 @@ namespace Lorvinix.DBProxy.DBArmor
                     {
                         // On a failed execution, no entity state is committed and no event is
                         // raised. The caller must roll back or retry.
-                        return new HandleInfoResult<int>(EMHandleResult.Fail, ex.Message);
+                        return new HandleInfoResult<int>(EMHandleResult.handleFail, ex.Message);
                     }
                 }
             }
@@ -1079,7 +1079,7 @@ namespace Lorvinix.DBProxy.DBArmor
                     eAutoDataChanged(this, new DADataAutoChangedEventArgs(tComprehensiveState));
                 }
             }
-            return new HandleInfoResult<int>(EMHandleResult.Success, mDBAgent.affectedRecord);
+            return new HandleInfoResult<int>(EMHandleResult.handleOK, mDBAgent.affectedRecord);
         }
         /// <summary>
         ///  filter method for delete action
@@ -1565,7 +1565,7 @@ namespace Lorvinix.DBProxy.DBArmor
         {
             // Invalid is returned unless at least one parameter ends up on the agent. Callers use
             // this to skip statements with nothing to write.
-            HandleResult<string> tRel = new HandleResult<string>(EMHandleResult.Invalid);
+            HandleResult<string> tRel = new HandleResult<string>(EMHandleResult.handleFail);
             Type type = typeof(T);
             PropertyInfo[] pros = type.GetProperties();
             if (pros == null || pros.Length == 0)
@@ -1638,7 +1638,7 @@ namespace Lorvinix.DBProxy.DBArmor
             // from before this call would also make the result Valid.
             if (mDBAgent.parameters != null && mDBAgent.parameters.Count > 0)
             {
-                tRel.mResult = EMHandleResult.Valid;
+                tRel.mResult = EMHandleResult.handleOK;
             }
             return tRel;
         }
@@ -1651,7 +1651,7 @@ namespace Lorvinix.DBProxy.DBArmor
         /// <returns>method result and error message</returns>
         internal HandleResult<string> createParameterFromDataForSubClass(T pData, bool pInsert)
         {
-            HandleResult<string> tRel = new HandleResult<string>(EMHandleResult.Invalid);
+            HandleResult<string> tRel = new HandleResult<string>(EMHandleResult.handleFail);
             Type tTypeInfo = typeof(T);
             PropertyInfo[] pros = tTypeInfo.GetProperties();
             if (pros == null || pros.Length == 0)
@@ -1714,7 +1714,7 @@ namespace Lorvinix.DBProxy.DBArmor
             }
             if (mDBAgent.parameters != null && mDBAgent.parameters.Count > 0)
             {
-                tRel.mResult = EMHandleResult.Valid;
+                tRel.mResult = EMHandleResult.handleOK;
             }
             return tRel;
         }
@@ -1726,7 +1726,7 @@ namespace Lorvinix.DBProxy.DBArmor
         /// <returns>method result and error message</returns>
         internal HandleResult<string> createParameterFromDataForParentClass(T pData, bool pInsert)
         {
-            HandleResult<string> tRel = new HandleResult<string>(EMHandleResult.Invalid);
+            HandleResult<string> tRel = new HandleResult<string>(EMHandleResult.handleFail);
             Type tTypeInfo = typeof(T);
             PropertyInfo[] pros = tTypeInfo.GetProperties();
             if (pros == null || pros.Length == 0)
@@ -1786,7 +1786,7 @@ namespace Lorvinix.DBProxy.DBArmor
             }
             if (mDBAgent.parameters != null && mDBAgent.parameters.Count > 0)
             {
-                tRel.mResult = EMHandleResult.Valid;
+                tRel.mResult = EMHandleResult.handleOK;
             }
             return tRel;
         }
@@ -2435,7 +2435,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 callLinkInsert(pData, mTran);
                 // A failed insert throws, so the catch below rolls back the link inserts.
                 HandleInfoResult<int> tResult = this.insertAndSubmitInternal(pData, false, pNotCheckKeyExist);
-                if (tResult.mResult != EMHandleResult.Success)
+                if (tResult.mResult != EMHandleResult.handleOK)
                 {
                     throw new DBProxyException(tResult.mInfo);
                 }
@@ -2482,7 +2482,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 // Here links run after the batch insert, unlike the single insert where they run
                 // before.
                 HandleInfoResult<int> tResult = insertAllAndSubmit(pEntitys);
-                if (tResult.mResult != EMHandleResult.Success)
+                if (tResult.mResult != EMHandleResult.handleOK)
                 {
                     throw new DBProxyException(tResult.mInfo);
                 }
@@ -2528,7 +2528,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 }
                 callLinkUpdate(pData, mTran);
                 HandleInfoResult<int> tResult = updateAndSubmitInternal(pData, false);
-                if (tResult.mResult != EMHandleResult.Success)
+                if (tResult.mResult != EMHandleResult.handleOK)
                 {
                     throw new DBProxyException(tResult.mInfo);
                 }
@@ -2565,7 +2565,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 string tErroMsg = callLinkDeleteCheck(pData, null);
                 if (!string.IsNullOrEmpty(tErroMsg))
                 {
-                    return new HandleInfoResult<int>(EMHandleResult.Invalid, tErroMsg);
+                    return new HandleInfoResult<int>(EMHandleResult.handleFail, tErroMsg);
                 }
                 if (pTran == null)
                 {
@@ -2580,7 +2580,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 // deleteAndSubmit raises its own change events as well as the Deleted event raised
                 // below after commit.
                 HandleInfoResult<int> tRel= deleteAndSubmit(pData);
-                if (tRel.mResult == EMHandleResult.Success)
+                if (tRel.mResult == EMHandleResult.handleOK)
                 {
                     if (pTran == null)
                     {

@@ -127,7 +127,7 @@ namespace Lorvinix.DBProxy.DBManager
                 lAgent.objectName = "sysdatabases";
                 if (lAgent.getCount() > 0)
                 {
-                    return new HandleResult<String>(EMHandleResult.faile, "The current database already exists");
+                    return new HandleResult<String>(EMHandleResult.handleFail, "The current database already exists");
                 }
                 reportProgress(20);
 
@@ -140,7 +140,7 @@ namespace Lorvinix.DBProxy.DBManager
                     pDBPath = getDefaultDBPath();
                     if (string.IsNullOrEmpty(pDBPath))
                     {
-                        return new HandleResult<string>(EMHandleResult.faile, "Unable to read from the database installation path");
+                        return new HandleResult<string>(EMHandleResult.handleFail, "Unable to read from the database installation path");
                     }
                 }
                 reportProgress(20);
@@ -155,7 +155,7 @@ namespace Lorvinix.DBProxy.DBManager
 
                 lAgent.executeNonQuery(lstrSql);
                 reportProgress(1);
-                return new HandleResult<string>(EMHandleResult.sucessful);
+                return new HandleResult<string>(EMHandleResult.handleOK);
             }
             finally
             {
@@ -194,11 +194,11 @@ namespace Lorvinix.DBProxy.DBManager
                     reportProgress(1);
                     lAgent.executeNonQuery(buidStr.ToString());
                     reportProgress(1);
-                    return new HandleResult<string>(EMHandleResult.sucessful);
+                    return new HandleResult<string>(EMHandleResult.handleOK);
                 }
                 catch (Exception ex)
                 {
-                    return new HandleResult<string>(EMHandleResult.faile, ex.Message);
+                    return new HandleResult<string>(EMHandleResult.handleFail, ex.Message);
                 }
             }
         }
@@ -218,11 +218,11 @@ namespace Lorvinix.DBProxy.DBManager
                     // The second argument 'true' skips updating statistics before the detach.
                     lAgent.executeNonQuery(String.Format(@"EXEC sp_detach_db '{0}','true'", escapeText(pDatabaseName)));
                     reportProgress(100);
-                    return new HandleResult<string>(EMHandleResult.sucessful);
+                    return new HandleResult<string>(EMHandleResult.handleOK);
                 }
                 catch (Exception ex)
                 {
-                    return new HandleResult<string>(EMHandleResult.faile, ex.Message);
+                    return new HandleResult<string>(EMHandleResult.handleFail, ex.Message);
                 }
             }
         }
@@ -362,7 +362,7 @@ namespace Lorvinix.DBProxy.DBManager
             try
             {
                 HandleResult<string> lre = createEmptyDB(dbName);
-                if (lre.mResult == EMHandleResult.sucessful)
+                if (lre.mResult == EMHandleResult.handleOK)
                 {
                     if (String.IsNullOrEmpty(strSql))
                     {
@@ -371,14 +371,14 @@ namespace Lorvinix.DBProxy.DBManager
                     try
                     {
                         executeSql(dbName, strSql);
-                        return new HandleResult<string>(EMHandleResult.sucessful);
+                        return new HandleResult<string>(EMHandleResult.handleOK);
                     }
                     catch (Exception ex)
                     {
                         // If the script fails, the just-created database is dropped so that a
                         // retry does not hit "already exists". The drop result is not checked.
                         removeDB(dbName);
-                        return new HandleResult<string>(EMHandleResult.faile, ex.Message);
+                        return new HandleResult<string>(EMHandleResult.handleFail, ex.Message);
                     }
                 }
                 else
@@ -406,7 +406,7 @@ namespace Lorvinix.DBProxy.DBManager
                     lAgent.objectName = "sysdatabases";
                     if (lAgent.getCount() <= 0)
                     {
-                        return new HandleResult<string>(EMHandleResult.faile, "The current database is not exist");
+                        return new HandleResult<string>(EMHandleResult.handleFail, "The current database is not exist");
                     }
                     lAgent.clearCondition();
                     lAgent.clearParameter();
@@ -416,11 +416,11 @@ namespace Lorvinix.DBProxy.DBManager
                     lAgent.addSqlString(strSql);
                     lAgent.executeSqlString(true);
 
-                    return new HandleResult<string>(EMHandleResult.sucessful);
+                    return new HandleResult<string>(EMHandleResult.handleOK);
                 }
                 catch (Exception ex)
                 {
-                    return new HandleResult<string>(EMHandleResult.faile, ex.Message);
+                    return new HandleResult<string>(EMHandleResult.handleFail, ex.Message);
                 }
                 finally
                 {
@@ -509,7 +509,7 @@ namespace Lorvinix.DBProxy.DBManager
                 {
                     if (pBackupFile == null || pBackupFile.Length == 0)
                     {
-                        return new HandleResult<string>(EMHandleResult.faile, "Please set the backup directory");
+                        return new HandleResult<string>(EMHandleResult.handleFail, "Please set the backup directory");
                     }
                     reportProgress(20);
                     var lsql = "BACKUP DATABASE [" + escapeName(pDbName) + "]";
@@ -519,11 +519,11 @@ namespace Lorvinix.DBProxy.DBManager
                     lsql = lsql + " WITH FORMAT;";
                     lAgent.mCommandTimeout = 900; //加长执行超时时间到15分钟。
                     lAgent.executeNonQuery(lsql);
-                    return new HandleResult<string>(EMHandleResult.sucessful);
+                    return new HandleResult<string>(EMHandleResult.handleOK);
                 }
                 catch (Exception ex)
                 {
-                    return new HandleResult<string>(EMHandleResult.faile, ex.Message);
+                    return new HandleResult<string>(EMHandleResult.handleFail, ex.Message);
                 }
                 finally
                 {

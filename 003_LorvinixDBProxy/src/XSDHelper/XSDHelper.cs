@@ -18,7 +18,7 @@ namespace Lorvinix.DBProxy.XSDHelper
         /// </summary>
         public HandleResult<string> copyToTable(string pTableName, String pObjectConnectionString)
         {
-            var lOKResult = new HandleResult<string>(EMHandleResult.sucessful);
+            var lOKResult = new HandleResult<string>(EMHandleResult.handleOK);
             if (mTable == null || mTable.Rows.Count <= 0)
             {
                 return lOKResult;
