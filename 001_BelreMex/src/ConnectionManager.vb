@@ -70,7 +70,7 @@ Public Class ConnectionManager
                      Me._DBConfig.mConnectionString = xFormConnectionConfig.myConnectionBuilder.ConnectionString
                      Continue While
                   Else
-                     ' Cancelling returns Failure without writing the config and leaves mOK False.
+                     ' Cancelling returns handleFail without writing the config and leaves mOK False.
                      Return HandleResult.createNotOKResult(EMHandleResult.handleFail, "用户取消数据库连接配置!")
                   End If
                End Using

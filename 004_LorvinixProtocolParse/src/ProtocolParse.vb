@@ -242,7 +242,7 @@ Public Class ProtocolParse
             _ReceivedBuffer.AddRange(pMessage)
 
             ' The limit covers everything buffered, partial frames included. On overflow all
-            ' of it is dropped and a single parseError is returned.
+            ' of it is dropped and a single handleFail is returned.
             If _ReceivedBuffer.Count > mReceiveBufferSize Then
                 _ReceivedBuffer.Clear()
                 _result.Add(HandleInfoResult(Of Byte()).createNotOKResult(EMHandleResult.handleFail, "通讯接收缓冲溢出"))
@@ -266,7 +266,7 @@ Public Class ProtocolParse
                     If _ReceivedBuffer.Count < mMessageMinLength Then Exit Do
 
                     ' Error patterns are matched only at the start of the buffer. On a match
-                    ' the whole buffer, not just one frame, is reported as parseError with its
+                    ' the whole buffer, not just one frame, is reported as handleFail with its
                     ' ASCII text in mInfo, and then cleared.
                     Dim _handleInfoResult = New HandleInfoResult(Of Byte())(EMHandleResult.handleFail)
                     _handleInfoResult.mInfo = System.Text.Encoding.ASCII.GetString(_ReceivedBuffer.ToArray())

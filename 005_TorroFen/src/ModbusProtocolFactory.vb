@@ -10,7 +10,7 @@ Imports System.Net.Sockets
 ''' <remarks></remarks>
 Public Class ModbusProtocolFactory
     Public Function make(pParent As ModbusExport, pConfig As ConfigModbusServer) As HandleInfoResult(Of ModbusProtocolBase)
-        ' Only ModbusTcpServer is supported, and any other type returns Failure, which init skips.
+        ' Only ModbusTcpServer is supported, and any other type returns handleFail, which init skips.
         ' The CType throws if the configuration object is not a ConfigModbusTcpServer.
         If pConfig.mProtocolType = EMCommDevProtocol.ModbusTcpServer Then
             Return New HandleInfoResult(Of ModbusProtocolBase)(EMHandleResult.handleOK, New ModbusProtocolTcp(pParent, CType(pConfig, ConfigModbusTcpServer)))

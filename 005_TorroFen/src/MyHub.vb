@@ -51,7 +51,7 @@ Module MyHub
                 lHR = Nothing
             End If
         Catch mExcep As Exception
-            ' Exceptions become an unknownError result, so init does not throw.
+            ' Exceptions become a handleFail result, so init does not throw.
             Return Lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.handleFail, "初始化错误：" & mExcep.Message)
         End Try
 
@@ -60,7 +60,7 @@ Module MyHub
 
     ''' <summary>
     ''' Requires a successful init. Otherwise mDBWriter is Nothing, and the resulting exception is
-    ''' returned as unknownError.
+    ''' returned as handleFail.
     ''' </summary>
     Public Function run() As Lorvinix.ShareModule.HandleResult
 

@@ -567,7 +567,6 @@ namespace Lorvinix.DBProxy.DBArmor
                     return result;
                 }
             }
-            // A successful build returns Success, while the parameter builders report OK.
             return new HandleResult<string>(EMHandleResult.handleOK, sql.ToString());
         }
 

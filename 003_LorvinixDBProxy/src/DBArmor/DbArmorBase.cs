@@ -544,7 +544,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 return new HandleInfoResult<int>(EMHandleResult.handleOK, 1);
             }
 
-            // The row state decides the statement. Unchanged or Detached entities return Invalid
+            // The row state decides the statement. Unchanged or Detached entities return handleFail
             // with zero rows and never reach the database.
             switch (pEntity.mRowState)
             {   // 主要还是通过实体状态来处理
@@ -2561,7 +2561,7 @@ namespace Lorvinix.DBProxy.DBArmor
             {
                 searchLink();
                 // The delete check runs before any transaction begins and is passed null. A
-                // refusal returns Invalid without touching the database.
+                // refusal returns handleFail without touching the database.
                 string tErroMsg = callLinkDeleteCheck(pData, null);
                 if (!string.IsNullOrEmpty(tErroMsg))
                 {
