@@ -8,7 +8,7 @@ gcc -shared -fPIC -o stubs/serial/libptyserial.so stubs/serial/ptyserial.c -ldl
 dotnet build -nologo -v q stubs/SqlServer/SqlServerStandIn.csproj
 sqldata="$(mktemp -d)"
 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServerStandIn.dll --port 14330 --data "$sqldata" \
-  --sa-password 'Suite#Test1' --script 005_TorroFen/src/CommDataCache.sql &
+  --sa-password 'Suite#Test1' --script TorroFen/src/CommDataCache.sql &
 sqlpid=$!
 trap 'kill $sqlpid 2>/dev/null || true; rm -rf "$sqldata"' EXIT
 for i in $(seq 150); do (echo > /dev/tcp/127.0.0.1/14330) 2>/dev/null && break; sleep 0.2; done

@@ -6,7 +6,7 @@
 # Modbus TCP 127.0.0.1:5020 (src/ModbusTcpServer.js).
 set -eu
 root="$(cd "$(dirname "$0")/.." && pwd)"
-bin="$root/005_TorroFen/src/bin/Debug/net48"
+bin="$root/TorroFen/src/bin/Debug/net48"
 if [ "${1:-}" = --program ]; then
   cd "$bin"
   LD_PRELOAD="$root/stubs/serial/libptyserial.so" mono TorroFen.exe || true
@@ -15,7 +15,7 @@ if [ "${1:-}" = --program ]; then
   exit 0
 fi
 cd "$root"
-dotnet build -nologo -v q 005_TorroFen/src/TorroFen.vbproj
+dotnet build -nologo -v q TorroFen/src/TorroFen.vbproj
 dotnet build -nologo -v q stubs/SqlServer/SqlServerStandIn.csproj
 dotnet build -nologo -v q stubs/Meter/Meter.csproj
 gcc -shared -fPIC -o stubs/serial/libptyserial.so stubs/serial/ptyserial.c -ldl
@@ -23,7 +23,7 @@ gcc -shared -fPIC -o stubs/serial/libptyserial.so stubs/serial/ptyserial.c -ldl
 pids=()
 trap 'kill "${pids[@]}" 2>/dev/null || true' EXIT
 dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServerStandIn.dll --port 14330 --data "$(mktemp -d)" \
-  --sa-password 'Suite#Test1' --script 005_TorroFen/src/CommDataCache.sql &
+  --sa-password 'Suite#Test1' --script TorroFen/src/CommDataCache.sql &
 pids+=($!)
 for i in 0 1; do
   rm -f /tmp/ttyLine$i /tmp/ttyDev$i
@@ -39,5 +39,5 @@ meter=stubs/Meter/bin/Debug/net10.0/Meter.dll
 dotnet $meter /tmp/ttyDev0 0340=215.5 0342=1200 0344=-70000 & pids+=($!)
 dotnet $meter /tmp/ttyDev1 0350=-12 0352=3.25 0354=4000000000 & pids+=($!)
 
-self="$root/005_TorroFen/run.sh"
+self="$root/TorroFen/run.sh"
 if [ -n "${DISPLAY:-}" ]; then bash "$self" --program; else xvfb-run -a bash "$self" --program; fi
