@@ -247,12 +247,11 @@ namespace Lorvinix.ShareModule
                 myIndex = null;
             }
 
-            System.Reflection.PropertyInfo myPropertyInfo = pInfo;
             // A null pValue clears a nullable target; the conversions below would make it 0 or
             // false.
             if (pValue == null && Nullable.GetUnderlyingType(pInfo.PropertyType) != null)
             {
-                myPropertyInfo.SetValue(pDataObject, null, myIndex);
+                pInfo.SetValue(pDataObject, null, myIndex);
             }
             else if (pInfo.PropertyType == typeof(double) || pInfo.PropertyType == typeof(double?))
             {
@@ -262,40 +261,39 @@ namespace Lorvinix.ShareModule
             }
             else if (pInfo.PropertyType == typeof(float) || pInfo.PropertyType == typeof(float?))
             {
-                myPropertyInfo.SetValue(pDataObject, Convert.ToSingle(pValue), myIndex);
+                pInfo.SetValue(pDataObject, Convert.ToSingle(pValue), myIndex);
             }
             else if (pInfo.PropertyType == typeof(Int16) || pInfo.PropertyType == typeof(Int16?))
             {
                 // Narrow targets throw OverflowException when out of range, for example 70000 into
                 // Int16.
-                myPropertyInfo.SetValue(pDataObject, Convert.ToInt16(pValue), myIndex);
+                pInfo.SetValue(pDataObject, Convert.ToInt16(pValue), myIndex);
             }
             else if (pInfo.PropertyType == typeof(UInt16) || pInfo.PropertyType == typeof(UInt16?))
             {
-                myPropertyInfo.SetValue(pDataObject, Convert.ToUInt16(pValue), myIndex);
+                pInfo.SetValue(pDataObject, Convert.ToUInt16(pValue), myIndex);
             }
             else if (pInfo.PropertyType == typeof(UInt32) || pInfo.PropertyType == typeof(UInt32?))
             {
-                myPropertyInfo.SetValue(pDataObject, Convert.ToUInt32(pValue), myIndex);
+                pInfo.SetValue(pDataObject, Convert.ToUInt32(pValue), myIndex);
             }
             else if (pInfo.PropertyType == typeof(int) || pInfo.PropertyType == typeof(int?))
             {
-                myPropertyInfo.SetValue(pDataObject, Convert.ToInt32(pValue), myIndex);
+                pInfo.SetValue(pDataObject, Convert.ToInt32(pValue), myIndex);
             }
             else if (pInfo.PropertyType == typeof(bool) || pInfo.PropertyType == typeof(bool?))
             {
-                myPropertyInfo.SetValue(pDataObject, Convert.ToBoolean(pValue), myIndex);
+                pInfo.SetValue(pDataObject, Convert.ToBoolean(pValue), myIndex);
             }
             else if (pInfo.PropertyType == typeof(decimal) || pInfo.PropertyType == typeof(decimal?))
             {
-                myPropertyInfo.SetValue(pDataObject, System.Convert.ToDecimal(pValue), myIndex);
+                pInfo.SetValue(pDataObject, Convert.ToDecimal(pValue), myIndex);
             }
             else
             {
                 // Other types get pValue as is; SetValue throws if the type does not match.
-                myPropertyInfo.SetValue(pDataObject, pValue, myIndex);
+                pInfo.SetValue(pDataObject, pValue, myIndex);
             }
-            myPropertyInfo = null;
         }
     }
 
@@ -314,8 +312,6 @@ namespace Lorvinix.ShareModule
 
     public class SRDisplayNameAttribute : DisplayNameAttribute
     {
-        private string _NameRes;
-
         public SRDisplayNameAttribute(Type pType, string pNameRes)
             : base(SupportResource.getStringFromResByType(pType, pNameRes))
         {
@@ -398,11 +394,7 @@ namespace Lorvinix.ShareModule
 
         public override bool Equals(object obj)
         {
-            int iEqual = CompareTo(obj);
-            if (iEqual == 0)
-                return true;
-            else
-                return false;
+            return CompareTo(obj) == 0;
         }
 
         /// <summary>
@@ -415,10 +407,10 @@ namespace Lorvinix.ShareModule
             return theValue?.ToString().GetHashCode() ?? 0;
         }
 
-        public ValueObject(String text1, object value1)
+        public ValueObject(String pText, object pValue)
         {
-            text = text1;
-            theValue = value1;
+            text = pText;
+            theValue = pValue;
         }
 
         public int CompareTo(object obj)
@@ -509,11 +501,7 @@ namespace Lorvinix.ShareModule
         /// </summary>
         public bool Equals(ValueObject<T> pOther)
         {
-            int iEqual = CompareTo(pOther);
-            if (iEqual == 0)
-                return true;
-            else
-                return false;
+            return CompareTo(pOther) == 0;
         }
 
         public ValueObject()
@@ -600,7 +588,7 @@ namespace Lorvinix.ShareModule
     }
 
     /// <summary>
-    /// Values are distinct bits, though the code shown never combines them.
+    /// Values are distinct bits, though nothing combines them.
     /// </summary>
     public enum EMHandleResult
     {
