@@ -1,5 +1,3 @@
-Imports Lorvinix.ShareModule
-
 Public Class ProtocolParse
     Implements IDisposable
     Public Const STX As Int32 = 2 'STX：Start of Text，（本文开始）缩写STX，数值2H，解释为本文开始。
