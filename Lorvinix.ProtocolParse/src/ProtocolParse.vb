@@ -193,8 +193,6 @@ Public Class ProtocolParse
         End Set
     End Property
 
-    Private _DataCount As Int32
-
 
     ''' <summary>
     ''' The check length follows from the type: 2 bytes for CRC and sum, 1 for the gauge
