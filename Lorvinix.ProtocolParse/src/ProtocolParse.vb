@@ -440,7 +440,7 @@ Public Class ProtocolParse
     '/// 获取接收到的帧的总字节长度
     '/// </summary>
     '/// <returns></returns>
-    Private Function calcReceiveLength(pEndPos As Int32) As Object
+    Private Function calcReceiveLength(pEndPos As Int32) As Int32
         Dim _result As Int32 = pEndPos
         If Not mMessageEndBytes Is Nothing AndAlso mMessageEndBytes.Count > 0 Then
             _result = _result + mMessageEndBytes.Length
