@@ -781,8 +781,8 @@ Public Class ProtocolParse
 
         ElseIf mCheckType = EMCheckType.andCheck Then
             'and检查出现错误
-            Dim _enrafcrc = getAndCode(_data.ToArray())
-            If BinaryHelper.isEqual(_res.ToArray(), _enrafcrc) = True Then
+            Dim _andCode = getAndCode(_data.ToArray())
+            If BinaryHelper.isEqual(_res.ToArray(), _andCode) = True Then
                 _result.mResult = EMHandleResult.handleOK
             Else
                 _result.mResult = EMHandleResult.handleFail
@@ -790,8 +790,8 @@ Public Class ProtocolParse
             End If
         ElseIf mCheckType = EMCheckType.enrafCheck Then
             'Enr@f
-            Dim _enrafcrc = getEnrafCCode(_data.ToArray())
-            If BinaryHelper.isEqual(_res.ToArray(), _enrafcrc) = True Then
+            Dim _enrafCode = getEnrafCCode(_data.ToArray())
+            If BinaryHelper.isEqual(_res.ToArray(), _enrafCode) = True Then
                 _result.mResult = EMHandleResult.handleOK
             Else
                 _result.mResult = EMHandleResult.handleFail
