@@ -766,13 +766,13 @@ Public Class ProtocolParse
         ' The check bytes are the last mCheckByteLength bytes of the frame. Everything before
         ' them, begin and end markers included, is what the check is computed over.
         Dim _data = pFrame.GetRange(0, pFrame.Count - mCheckByteLength)
-        Dim _res = pFrame.GetRange(pFrame.Count - mCheckByteLength, mCheckByteLength)
+        Dim _checkBytes = pFrame.GetRange(pFrame.Count - mCheckByteLength, mCheckByteLength)
 
 
         If mCheckType = EMCheckType.crcCheck Then
             'CRC检查出现错误
             Dim _crc = getCRCCode(_data.ToArray())
-            If BinaryHelper.isEqual(_res.ToArray(), _crc) = True Then
+            If BinaryHelper.isEqual(_checkBytes.ToArray(), _crc) = True Then
                 _result.mResult = EMHandleResult.handleOK
             Else
                 _result.mResult = EMHandleResult.handleFail
@@ -782,7 +782,7 @@ Public Class ProtocolParse
         ElseIf mCheckType = EMCheckType.andCheck Then
             'and检查出现错误
             Dim _andCode = getAndCode(_data.ToArray())
-            If BinaryHelper.isEqual(_res.ToArray(), _andCode) = True Then
+            If BinaryHelper.isEqual(_checkBytes.ToArray(), _andCode) = True Then
                 _result.mResult = EMHandleResult.handleOK
             Else
                 _result.mResult = EMHandleResult.handleFail
@@ -791,7 +791,7 @@ Public Class ProtocolParse
         ElseIf mCheckType = EMCheckType.enrafCheck Then
             'Enr@f
             Dim _enrafCode = getEnrafCCode(_data.ToArray())
-            If BinaryHelper.isEqual(_res.ToArray(), _enrafCode) = True Then
+            If BinaryHelper.isEqual(_checkBytes.ToArray(), _enrafCode) = True Then
                 _result.mResult = EMHandleResult.handleOK
             Else
                 _result.mResult = EMHandleResult.handleFail
