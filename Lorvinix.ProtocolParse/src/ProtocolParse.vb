@@ -685,13 +685,13 @@ Public Class ProtocolParse
         _result.mValue = _ReceivedBuffer.GetRange(0, 8).ToArray()
 
         Dim _crc = getCRCCode(_ReceivedBuffer.GetRange(0, 6).ToArray())
-        Dim _orc(1) As Byte
-        _orc(0) = _result.mValue(6)
-        _orc(1) = _result.mValue(7)
+        Dim _receivedCrc(1) As Byte
+        _receivedCrc(0) = _result.mValue(6)
+        _receivedCrc(1) = _result.mValue(7)
 
         ' On a mismatch only the first byte is dropped, so a frame starting one byte later can
         ' still be found. The loop then exits, and that retry happens on the next call.
-        If BinaryHelper.Equals(_crc, _orc) Then
+        If BinaryHelper.Equals(_crc, _receivedCrc) Then
             _ReceivedBuffer.RemoveRange(0, 8)
 
             _result.mResult = EMHandleResult.handleOK
