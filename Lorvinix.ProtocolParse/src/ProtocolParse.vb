@@ -922,9 +922,9 @@ Public Class ProtocolParse
             _result = CUShort((CInt(_result) + _bt) And &HFFFF)
         Next
 
-        Dim _resulBytes = BitConverter.GetBytes(_result)
-        Array.Reverse(_resulBytes)
-        Return _resulBytes
+        Dim _resultBytes = BitConverter.GetBytes(_result)
+        Array.Reverse(_resultBytes)
+        Return _resultBytes
     End Function
 
 #Region "IDisposable Support"
