@@ -367,10 +367,10 @@ Public Class ProtocolParse
                     ' Another begin marker between index 1 and the end marker means the frame
                     ' at 0 was cut short. Drop it and resync on the later begin.
                     If needCheckBeginAgain() Then
-                        Dim _tmp = searchBegin(1, _endPos)
+                        Dim _laterBeginPos = searchBegin(1, _endPos)
 
-                        If _tmp > 0 Then
-                            _ReceivedBuffer.RemoveRange(0, _tmp)
+                        If _laterBeginPos > 0 Then
+                            _ReceivedBuffer.RemoveRange(0, _laterBeginPos)
                             Continue Do
                         End If
                     End If
@@ -397,10 +397,10 @@ Public Class ProtocolParse
                         Return _result '没有包尾
                     End If
                     If needCheckBeginAgain() Then
-                        Dim _tmp = searchBegin(1, _endPos)
+                        Dim _laterBeginPos = searchBegin(1, _endPos)
 
-                        If _tmp > 0 Then
-                            _ReceivedBuffer.RemoveRange(0, _tmp)
+                        If _laterBeginPos > 0 Then
+                            _ReceivedBuffer.RemoveRange(0, _laterBeginPos)
                             Continue Do
                         End If
                     End If
