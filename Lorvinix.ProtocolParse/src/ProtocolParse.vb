@@ -604,7 +604,7 @@ Public Class ProtocolParse
             ' Patterns are tried in the order they were added, and the first one matching at
             ' the start wins.
             For Each _resultBytes As Byte() In mResultBytesList
-                _index = searcResultSecond(_resultBytes, pOffset)
+                _index = searchResultSecond(_resultBytes, pOffset)
 
                 If _index >= 0 Then
                     Return New HandleResult(Of Byte())(EMHandleResult.handleOK, _resultBytes)
@@ -621,7 +621,7 @@ Public Class ProtocolParse
     '/// <param name="pResultBytes"></param>
     '/// <param name="pOffset"></param>
     '/// <returns></returns>
-    Private Function searcResultSecond(
+    Private Function searchResultSecond(
                                        pResultBytes As Byte(),
                                         Optional ByVal pOffset As Int32 = 0
                                         ) As Int32
