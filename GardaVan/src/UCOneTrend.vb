@@ -53,7 +53,7 @@ Public Class UCOneTrend
                 .objectName = mLine.mTableName
                 .mTopAmount = 1
                 ' The column name is "f" plus the data address. The same name must be used when
-                ' reading it back at 411.
+                ' reading it back below.
                 .addSelect("f" & mDataItem.dataAddress)
                 .addSelect("fSaveTime")
                 .clearCondition()
@@ -156,7 +156,7 @@ Public Class UCOneTrend
             If FMReportTrend.mSanJinConfigData.ContainsKey(pLine) Then
                 mLine = FMReportTrend.mSanJinConfigData(pLine)
                 ' Sorts the shared list in place by mShowIndex. The combo items are then added in
-                ' list order, so an index from mDataConfig at 511 is also a combo index.
+                ' list order, so an index from mDataConfig below is also a combo index.
                 mLine.mDataConfig.Sort(Function(p1, p2) p1.mShowIndex.CompareTo(p2.mShowIndex))
                 For Each xConfig In mLine.mDataConfig
                     Dim xValueObject = New ValueObject(Of String)
@@ -192,7 +192,7 @@ Public Class UCOneTrend
                     ' The item this panel leaves is free again for the other panels' defaults.
                     If mDataItem IsNot Nothing Then mDataItem.mShowing = False
                     mDataItem = xData
-                    ' Marks the item as shown in the shared config. The default search at 511
+                    ' Marks the item as shown in the shared config. The default search above
                     ' skips it, so another panel built from the same config picks a different
                     ' default.
                     mDataItem.mShowing = True
