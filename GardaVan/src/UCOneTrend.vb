@@ -85,12 +85,12 @@ Public Class UCOneTrend
             Return HandleInfoResult(Of List(Of TwoParameter(Of Date, Single))).createNotOKResult(EMHandleResult.handleFail, "请选持要显示的数据项")
         End If
 
-        Dim xMoleInterval As Integer = xInterval.Value
+        Dim xSampleInterval As Integer = xInterval.Value
         ' The history window is the sampling interval times 500 seconds, matching the 500-point
         ' cap in showChart. With an interval of 2 the window is 1000 s, and the fID modulo
         ' condition keeps only rows whose fID is divisible by 2.
-        Dim xInt = New TimeSpan(0, 0, xMoleInterval * 500)
-        Dim xTime = Date.Now.Subtract(xInt)
+        Dim xWindow = New TimeSpan(0, 0, xSampleInterval * 500)
+        Dim xTime = Date.Now.Subtract(xWindow)
 
         Try
             With _DA
@@ -100,7 +100,7 @@ Public Class UCOneTrend
                 .addSelect("fSaveTime")
                 .clearCondition()
                 .addCondition2("fSaveTime", CompareType.CT_大于, xTime, "时间")
-                .addModCondition("fID", xMoleInterval, 0, LogicType.LT_等于, "间隔")
+                .addModCondition("fID", xSampleInterval, 0, LogicType.LT_等于, "间隔")
 
                 Dim xDataTable = .select
                 If xDataTable IsNot Nothing AndAlso xDataTable.Rows.Count > 0 Then
