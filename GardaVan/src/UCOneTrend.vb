@@ -182,16 +182,16 @@ Public Class UCOneTrend
 
     Private Sub xData_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles xData.SelectedIndexChanged
         If xData.SelectedItem IsNot Nothing Then
-            Dim xDataSet = CType(xData.SelectedItem, ValueObject(Of String))
-            If xDataSet IsNot Nothing Then
-                Dim xLine As String = xDataSet.mUDData
+            Dim xSelected = CType(xData.SelectedItem, ValueObject(Of String))
+            If xSelected IsNot Nothing Then
+                Dim xLine As String = xSelected.mUDData
                 If FMReportTrend.mSanJinConfigData.ContainsKey(xLine) Then
                     ' Matches on mShowIndex, so with duplicate indexes the first matching item is
                     ' used.
-                    Dim xData As ConfigRalteRiaCommItem = FMReportTrend.mSanJinConfigData(xLine).mDataConfig.Find(Function(p) p.mShowIndex = xDataSet.mValue)
+                    Dim xItem As ConfigRalteRiaCommItem = FMReportTrend.mSanJinConfigData(xLine).mDataConfig.Find(Function(p) p.mShowIndex = xSelected.mValue)
                     ' The item this panel leaves is free again for the other panels' defaults.
                     If mDataItem IsNot Nothing Then mDataItem.mShowing = False
-                    mDataItem = xData
+                    mDataItem = xItem
                     ' Marks the item as shown in the shared config. The default search above
                     ' skips it, so another panel built from the same config picks a different
                     ' default.
