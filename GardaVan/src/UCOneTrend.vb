@@ -250,7 +250,6 @@ Public Class UCOneTrend
                     mTrendList.Clear()
                 End If
             End If
-            xResult = Nothing
 
             If mTrendList IsNot Nothing AndAlso mTrendList.Count > 0 Then
                 For Each xValue In mTrendList
@@ -278,8 +277,6 @@ Public Class UCOneTrend
 
             '添加到曲线中
             xChart.Series("Series1").Points.AddXY(xValue.mValue.mValue1, xValue.mValue.mValue2)
-
-            xValue = Nothing
         End If
 
         '删除最前面的数据
@@ -348,14 +345,11 @@ Public Class UCOneTrend
         If xResult.mResult <> EMHandleResult.handleOK Then
             xHelp.Text = xResult.mValue
         End If
-        xResult = Nothing
 
         Dim xResult1 = run()
         If xResult1.mResult <> EMHandleResult.handleOK Then
             MsgBox("图表启动出现错误：" & xResult1.mValue, MsgBoxStyle.OkOnly, My.Application.Info.Title)
         End If
-
-        xResult1 = Nothing
 
         mLoad = True
     End Sub
@@ -425,7 +419,6 @@ Public Class UCOneTrend
                 If xResult.mResult <> EMHandleResult.handleOK Then
                     showHelp(xResult.mValue, xResult.mResult)
                 End If
-                xResult = Nothing
 
             Catch ex As Exception
                 showHelp("定时器执行错误：" & ex.Message, EMHandleResult.handleFail)
