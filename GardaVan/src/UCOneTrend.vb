@@ -141,8 +141,7 @@ Public Class UCOneTrend
 
     Private Sub xProductLine_SelectedIndexChanged(sender As System.Object, e As System.EventArgs) Handles xProductLine.SelectedIndexChanged
         If xProductLine.SelectedItem IsNot Nothing Then
-            Dim xValue As String = Convert.ToString(xProductLine.SelectedItem)
-            initDataCombox(xValue)
+            initDataCombox(Convert.ToString(xProductLine.SelectedItem))
         End If
     End Sub
 
@@ -310,7 +309,7 @@ Public Class UCOneTrend
         xRValue.Text = Math.Round(xR, 2)
 
         ' The middle line sits halfway between min and max: min 100 and max 120 give 110.
-        Dim xMiddle As Double = CDbl(xR / 2) + xMin
+        Dim xMiddle As Double = xR / 2 + xMin
         xChart.Annotations("xLineMiddle").Y = xMiddle
 
 
