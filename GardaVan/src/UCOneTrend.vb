@@ -15,7 +15,7 @@ Public Class UCOneTrend
     ''' Stays False during Load, so selection events raised by initControl do not call reset before
     ''' init and run have finished. Slider changes are ignored until then too.
     ''' </summary>
-    Public mLoad As Boolean
+    Public mLoaded As Boolean
 
     '使用的生产线配置
     Public Property mLine As ConfigRalteRia
@@ -196,7 +196,7 @@ Public Class UCOneTrend
                     ' default.
                     mDataItem.mShowing = True
 
-                    If mLoad Then
+                    If mLoaded Then
                         '重置
                         reset()
                     End If
@@ -338,7 +338,7 @@ Public Class UCOneTrend
 #Region "控件事件"
 
     Private Sub UCOneTrend_Load(sender As System.Object, e As System.EventArgs) Handles MyBase.Load
-        mLoad = False
+        mLoaded = False
 
         Dim xResult = init()
         If xResult.mResult <> EMHandleResult.handleOK Then
@@ -350,7 +350,7 @@ Public Class UCOneTrend
             MsgBox("图表启动出现错误：" & xResult1.mValue, MsgBoxStyle.OkOnly, My.Application.Info.Title)
         End If
 
-        mLoad = True
+        mLoaded = True
     End Sub
 
 #Region "启动、暂 停、重置"
@@ -467,7 +467,7 @@ Public Class UCOneTrend
 
     Private Sub xInterval_ValueChanged(sender As System.Object, e As System.EventArgs) Handles xInterval.ValueChanged
         xInterval.Text = CStr(xInterval.Value) & "秒"
-        If mLoad AndAlso _lock.WaitOne(400) Then
+        If mLoaded AndAlso _lock.WaitOne(400) Then
             Try
                 '重新显注释
                 initChart()
