@@ -14,7 +14,7 @@ Public Class ConnectionManager
    Public mSyncSlaveDatabase As Boolean = False
    Public mOneWaySynchronization As Boolean = False
    Public Const cDefaultDatabasePath As String = "|DataDirectory|"
-   Public _DBConfig As ConfigDBConnection
+   Public mDBConfig As ConfigDBConnection
    Public mOK As Boolean = False
    Private mTempDBFile As String = String.Empty
    Private _DBLock As Boolean = False
@@ -30,12 +30,12 @@ Public Class ConnectionManager
       ' including the default, is written back at the end.
       Dim resultConfig = ConfigDBConnection.read()
       If resultConfig.mResult = EMHandleResult.handleOK Then
-         Me._DBConfig = resultConfig.mValue
-         Me._DBConfig.mOldConnectionString = Me._DBConfig.mConnectionString
+         Me.mDBConfig = resultConfig.mValue
+         Me.mDBConfig.mOldConnectionString = Me.mDBConfig.mConnectionString
       Else
-         Me._DBConfig = New ConfigDBConnection
-         Me._DBConfig.mConnectionString = pDefaultConnection
-         Me._DBConfig.mOldConnectionString = String.Empty
+         Me.mDBConfig = New ConfigDBConnection
+         Me.mDBConfig.mConnectionString = pDefaultConnection
+         Me.mDBConfig.mOldConnectionString = String.Empty
       End If
       resultConfig = Nothing
       Using xConnection As New SqlConnection
@@ -43,11 +43,11 @@ Public Class ConnectionManager
          ' and falls straight through to the dialog.
          While Not xConnection.State = ConnectionState.Open
             Try
-               If Me._DBConfig.mConnectionString <> String.Empty Then
-                  xConnection.ConnectionString = Me._DBConfig.mConnectionString
+               If Me.mDBConfig.mConnectionString <> String.Empty Then
+                  xConnection.ConnectionString = Me.mDBConfig.mConnectionString
                   ' Seeds the dialog with the current string. The SqlExpress defaults above are
                   ' shown only while the string is empty.
-                  xTempDBConnectionBuilder.ConnectionString = Me._DBConfig.mConnectionString
+                  xTempDBConnectionBuilder.ConnectionString = Me.mDBConfig.mConnectionString
                   xConnection.Open()
                End If
             Catch ex As SqlException
@@ -67,7 +67,7 @@ Public Class ConnectionManager
                Using xFormConnectionConfig As New DlgConnectionConfig
                   xFormConnectionConfig.myConnectionBuilder = xTempDBConnectionBuilder
                   If xFormConnectionConfig.ShowDialog = DialogResult.OK Then
-                     Me._DBConfig.mConnectionString = xFormConnectionConfig.myConnectionBuilder.ConnectionString
+                     Me.mDBConfig.mConnectionString = xFormConnectionConfig.myConnectionBuilder.ConnectionString
                      Continue While
                   Else
                      ' Cancelling returns handleFail without writing the config and leaves mOK False.
@@ -81,8 +81,8 @@ Public Class ConnectionManager
       End Using
       ' Writes the config only when the string changed, so an unchanged startup does not rewrite
       ' the file.
-      If Me._DBConfig.mOldConnectionString <> Me._DBConfig.mConnectionString Then
-         Me._DBConfig.write()
+      If Me.mDBConfig.mOldConnectionString <> Me.mDBConfig.mConnectionString Then
+         Me.mDBConfig.write()
       End If
       mOK = True
       Return HandleResult.mOKResult
@@ -110,7 +110,7 @@ Public Class ConnectionManager
    ''' </summary>
    Public ReadOnly Property mainConnection As SqlConnection
       Get
-         Dim xConnectionString As String = _DBConfig.mConnectionString
+         Dim xConnectionString As String = mDBConfig.mConnectionString
          If String.IsNullOrEmpty(xConnectionString) Then
             Return Nothing
          Else
@@ -120,7 +120,7 @@ Public Class ConnectionManager
    End Property
    Public ReadOnly Property mainConnectionString As String
       Get
-         Return _DBConfig.mConnectionString
+         Return mDBConfig.mConnectionString
       End Get
    End Property
    Public ReadOnly Property backupViewConnection As SqlConnection
@@ -132,7 +132,7 @@ Public Class ConnectionManager
       Get
          ' Keeps the server and credentials of the main string. AttachDBFilename is dropped so
          ' that InitialCatalog alone picks the backup view database.
-         Dim xConnectionBuilder = New SqlConnectionStringBuilder(_DBConfig.mConnectionString)
+         Dim xConnectionBuilder = New SqlConnectionStringBuilder(mDBConfig.mConnectionString)
          If xConnectionBuilder.ContainsKey("AttachDBFilename") Then
             xConnectionBuilder.Remove("AttachDBFilename")
          End If
@@ -166,7 +166,7 @@ Public Class ConnectionManager
       ' Only the config reference is released, because no connection is held.
       If Me.disposedValue = False Then
 
-         Me._DBConfig = Nothing
+         Me.mDBConfig = Nothing
       End If
       Me.disposedValue = True
    End Sub
