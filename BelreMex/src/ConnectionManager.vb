@@ -37,7 +37,6 @@ Public Class ConnectionManager
          Me.mDBConfig.mConnectionString = pDefaultConnection
          Me.mDBConfig.mOldConnectionString = String.Empty
       End If
-      resultConfig = Nothing
       Using xConnection As New SqlConnection
          ' Loops until Open succeeds or the user cancels the dialog. An empty string skips Open
          ' and falls straight through to the dialog.

@@ -82,7 +82,6 @@ Public Class DlgConnectionConfig
             TabControl1.SelectTab(TabPage2)
         End If
         chkUserInstance.Checked = scs.UserInstance
-        scs = Nothing
         checkControl(Me, e)
     End Sub
 
@@ -182,7 +181,7 @@ Public Class DlgConnectionConfig
             Else
                 Exit Sub
             End If
-            Dim databaseName As String = txtDatabase.Text.ToString
+            Dim databaseName As String = txtDatabase.Text
             If databaseName.Length = 0 Or databaseMdf.Length = 0 Or databaseLdf.Length = 0 Then
                 MsgBox("设置信息不全,无法附加数据库", MsgBoxStyle.OkOnly, My.Application.Info.Title)
                 Exit Sub
