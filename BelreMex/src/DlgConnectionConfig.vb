@@ -139,7 +139,7 @@ Public Class DlgConnectionConfig
                 m_connectionOK = True
             End If
             Return True
-        Catch ex2 As Exception
+        Catch ex As Exception
             m_connectionOK = False
             Return False
         Finally
@@ -219,8 +219,8 @@ Public Class DlgConnectionConfig
             Try
                 oCommand.ExecuteNonQuery()
                 MsgBox("数据库" & databaseName & "已成功附加,您可以直接连接此数据库")
-            Catch ex2 As Exception
-                MsgBox("附加数据库时出现错误" & ex2.Message, MsgBoxStyle.OkOnly, My.Application.Info.Title)
+            Catch ex As Exception
+                MsgBox("附加数据库时出现错误" & ex.Message, MsgBoxStyle.OkOnly, My.Application.Info.Title)
             Finally
                 oCommand.Dispose()
                 oConnection.Dispose()
