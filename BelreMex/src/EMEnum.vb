@@ -28,7 +28,7 @@ End Enum
 ''' <remarks></remarks>
 Public Enum EMModubsDataType
     ''' <summary>
-    ''' Values double from &amp;H1 to &amp;H1000, one bit per type; the names without em are the same types.
+    ''' Values double from &amp;H1 to &amp;H1000, one bit per type; Int16 to Double below are other names for em types, DISCRET_INPUT to PLCF types of their own.
     ''' </summary>
     emInt16 = &H1                 '.net :Int16
     emUInt16 = &H2
