@@ -42,9 +42,8 @@ namespace Lorvinix.DBProxy
         {
             if (connectionString.Length > 0)
             {
-                var lstrConnectionString = connectionString;
                 connection = new tConnection();
-                connection.ConnectionString = lstrConnectionString;
+                connection.ConnectionString = connectionString;
             }
             else
             {
@@ -76,7 +75,7 @@ namespace Lorvinix.DBProxy
                 // This is true only when the method opened its own transaction, so that it commits
                 // or rolls back only what it started. A transaction held in _dbTran is left for
                 // its owner to finish.
-                bool lUseOrginalTransaction = false;
+                bool lOwnTransaction = false;
                 if (_dbTran != null)
                 {
                     dbCommand.Transaction = _dbTran as tTransaction;
@@ -88,7 +87,7 @@ namespace Lorvinix.DBProxy
                     if (!disableTran)
                     {
                         dbCommand.Transaction = dbCommand.Connection.BeginTransaction();
-                        lUseOrginalTransaction = true;
+                        lOwnTransaction = true;
                     }
                 }
                 dbCommand.CommandType = CommandType.Text;
@@ -122,7 +121,7 @@ namespace Lorvinix.DBProxy
                             mSqlListRWLock.ExitWriteLock();
                         }
                     }
-                    if (lUseOrginalTransaction && dbCommand.Transaction != null)
+                    if (lOwnTransaction && dbCommand.Transaction != null)
                     {
                         dbCommand.Transaction.Commit();
                     }
@@ -132,7 +131,7 @@ namespace Lorvinix.DBProxy
                 {
                     // The rollback covers only the transaction opened here. Any error, including
                     // one from the commit itself, is rethrown wrapped with the failing SQL text.
-                    if (lUseOrginalTransaction && dbCommand.Transaction != null)
+                    if (lOwnTransaction && dbCommand.Transaction != null)
                     {
                         dbCommand.Transaction.Rollback();
                     }
@@ -253,9 +252,9 @@ namespace Lorvinix.DBProxy
             }
             try
             {
-                var lo = executeSqlStringInternel(strSql, dbc);
-                if (lo.mResult == EMHandleResult.handleOK)
-                    affectedRecord = lo.mValue;
+                var lResult = executeSqlStringInternel(strSql, dbc);
+                if (lResult.mResult == EMHandleResult.handleOK)
+                    affectedRecord = lResult.mValue;
                 info = "执行成功,影响语句为" + affectedRecord.ToString() + "条";
             }
             catch (Exception ex)
@@ -310,9 +309,7 @@ namespace Lorvinix.DBProxy
             }
             try
             {
-                object retValue;
-                retValue = dbc.ExecuteScalar();
-                return retValue;
+                return dbc.ExecuteScalar();
             }
             finally
             {
