@@ -17,11 +17,11 @@ namespace Lorvinix.DBProxy.DBArmor
     public class DbArmorBase<T> : IDisposable, IDBLink where T : EntityBase, new()
     {
 
+        private T _Condition;
         /// <summary>
         /// Second condition entity; addDefindCondition reads it as the upper bound of a Between or
         /// NotBetween condition, with mCondition as the lower bound.
         /// </summary>
-        private T _Condition1;
         private T _ConditionFellow;
         private T _DefaultData;
         protected DBList<T> mDefaultList;
@@ -106,11 +106,11 @@ namespace Lorvinix.DBProxy.DBArmor
             get
             {
                 // Created lazily so condition values can be set without first creating an entity.
-                if (_Condition1 == null)
+                if (_Condition == null)
                 {
-                    _Condition1 = getEmptyData();
+                    _Condition = getEmptyData();
                 }
-                return _Condition1;
+                return _Condition;
             }
         }
         /// <summary>
@@ -2147,9 +2147,9 @@ namespace Lorvinix.DBProxy.DBArmor
                     {
                         _LinkObject.Clear();
                     }
-                    if (_Condition1 != null)
+                    if (_Condition != null)
                     {
-                        _Condition1.Dispose();
+                        _Condition.Dispose();
                     }
                     if (_ConditionFellow != null)
                     {
@@ -2174,7 +2174,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 _LinkObject = null;
                 mStatistics = null;
                 mOutput = null;
-                _Condition1 = null;
+                _Condition = null;
                 _ConditionFellow = null;
             }
             finally
