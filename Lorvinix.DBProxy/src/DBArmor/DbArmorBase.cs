@@ -613,15 +613,14 @@ namespace Lorvinix.DBProxy.DBArmor
             {
                 return new HandleInfoResult<int>(EMHandleResult.handleOK, 1);
             }
-            EntityBase tBase = (EntityBase)pEntity;
             // The state is forced to Added whatever it was before. On a failed result
             // rollbackChanged restores it. An exception thrown by submitInternal skips that
             // restore.
-            tBase.mRowState = DataRowState.Added;
+            pEntity.mRowState = DataRowState.Added;
             HandleInfoResult<int> tResult = submitInternal(pEntity, pRaiseEvent, pNotCheckKeyExist);
             if (tResult.mResult != EMHandleResult.handleOK)
             {
-                tBase.rollbackChanged();
+                pEntity.rollbackChanged();
             }
             return tResult;
         }
@@ -689,12 +688,11 @@ namespace Lorvinix.DBProxy.DBArmor
             {
                 return new HandleInfoResult<int>(EMHandleResult.handleOK, 1);
             }
-            EntityBase tBase = (EntityBase)pEntity;
-            tBase.mRowState = DataRowState.Modified;
+            pEntity.mRowState = DataRowState.Modified;
             HandleInfoResult<int> tResult = submitInternal(pEntity, pRaiseEvent);
             if (tResult.mResult != EMHandleResult.handleOK)
             {
-                tBase.rollbackChanged();
+                pEntity.rollbackChanged();
             }
             return tResult;
         }
@@ -756,10 +754,9 @@ namespace Lorvinix.DBProxy.DBArmor
                 throw new DBProxyException("本方法只支持从EntityBase继承的实体类");
 
             }
-            EntityBase tBase = (EntityBase)pEntity;
             // The state is set before the debug check, so in debug mode the entity stays marked
             // Deleted although nothing was removed.
-            tBase.mRowState = DataRowState.Deleted;
+            pEntity.mRowState = DataRowState.Deleted;
             if (mDebugMode) // 调试期间，数据不入库
             {
                 return new HandleInfoResult<int>(EMHandleResult.handleOK, 1);
@@ -768,7 +765,7 @@ namespace Lorvinix.DBProxy.DBArmor
 
             if (tResult.mResult != EMHandleResult.handleOK)
             {
-                tBase.rollbackChanged();
+                pEntity.rollbackChanged();
             }
 
             return tResult;
@@ -883,11 +880,10 @@ namespace Lorvinix.DBProxy.DBArmor
                 {
                     throw new DBProxyException("本方法只支持从EntityBase继承的实体类");
                 }
-                EntityBase tBase = (EntityBase)tData;
                 // Parameters and conditions are cleared per entity so values from the previous
                 // entity are not reused in this one.
                 mDBAgent.clearElement();
-                switch ((DataRowState)tBase.mRowState)
+                switch (tData.mRowState)
                 {
                     case DataRowState.Added:  // 插入操作
                         // A disabled operation skips the entity silently; its state is not
@@ -1092,7 +1088,7 @@ namespace Lorvinix.DBProxy.DBArmor
             {
                 throw new DBProxyException("本方法只支持从EntityBase继承的实体类");
             }
-            if ((DataRowState)pData.mRowState == DataRowState.Deleted)
+            if (pData.mRowState == DataRowState.Deleted)
             {
                 return true;
             }
@@ -1850,7 +1846,7 @@ namespace Lorvinix.DBProxy.DBArmor
             {
                 // The original snapshot is a separate entity loaded with the same values. Later
                 // updates compare against it to skip unchanged fields.
-                tResult._OriginalData = (EntityBase)getEmptyData();
+                tResult._OriginalData = getEmptyData();
             }
             Type tTypeInfo = typeof(T);
             PropertyInfo[] pros = tTypeInfo.GetProperties();
@@ -1890,7 +1886,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 tResult = getEmptyData(flag);
                 if (mUseOriginalValue)
                 {
-                    tResult._OriginalData = (EntityBase)getEmptyData(flag);
+                    tResult._OriginalData = getEmptyData(flag);
                 }
 
                 tTypeInfo = typeof(T);
@@ -2026,7 +2022,7 @@ namespace Lorvinix.DBProxy.DBArmor
             T tResult = getEmptyData();
             if (mUseOriginalValue)
             {
-                tResult._OriginalData = (EntityBase)getEmptyData();
+                tResult._OriginalData = getEmptyData();
             }
             Type tTypeInfo = typeof(T);
             PropertyInfo[] pros = tTypeInfo.GetProperties();
