@@ -424,10 +424,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 if (attrs.Length > 0)
                 {
                     DBTableAttribute ta = attrs[0] as DBTableAttribute;
-                    // Local variable shadows the mTableName property, so the instance table name
-                    // is not changed here.
-                    string mTableName = ta.mTableName;
-                    return new HandleResult<string>(EMHandleResult.handleOK, mTableName);
+                    return new HandleResult<string>(EMHandleResult.handleOK, ta.mTableName);
                 }
             }
             return new HandleResult<string>(EMHandleResult.handleFail);
@@ -826,12 +823,12 @@ namespace Lorvinix.DBProxy.DBArmor
         {
             // The list and its combined state are read before submission, because recycle may
             // reset the DBList contents.
-            List<T> pList = pEntitys.getSubmitList();
-            DataRowState pState = pEntitys.getComprehensiveDataRowState();
+            List<T> tList = pEntitys.getSubmitList();
+            DataRowState tState = pEntitys.getComprehensiveDataRowState();
             // A failed batch is returned as it is, with the list untouched and no event raised
             // here. With pRaiseEvent true, listeners are notified twice: once by the inner submit
             // and once here.
-            HandleInfoResult<int> tResult = submit(pList);
+            HandleInfoResult<int> tResult = submit(tList);
             if (tResult.mResult != EMHandleResult.handleOK)
             {
                 return tResult;
@@ -843,7 +840,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 {
                     // Combined state of the whole list, e.g. Added | Deleted when the list held
                     // both inserts and deletes.
-                    eAutoDataChanged(this, new DADataAutoChangedEventArgs(pState));
+                    eAutoDataChanged(this, new DADataAutoChangedEventArgs(tState));
                 }
             }
             return new HandleInfoResult<int>(EMHandleResult.handleOK, mDBAgent.affectedRecord);
@@ -868,7 +865,7 @@ namespace Lorvinix.DBProxy.DBArmor
             {
                 throw new DBProxyException("视图类的对像不支持此操作");
             }
-            bool flag = false;
+            bool tQueued = false;
             bool tNotBeginNew = false;
             int tUnCommitRows = 0;
             DataRowState tComprehensiveState = DataRowState.Unchanged;
@@ -901,7 +898,7 @@ namespace Lorvinix.DBProxy.DBArmor
                             if (createParameterFromDataForParentClass(tData, true).mResult == EMHandleResult.handleOK)
                             {
                                 mDBAgent.addSqlString(mDBAgent.createInsert(true), tNotBeginNew);
-                                flag = true;
+                                tQueued = true;
                                 tNotBeginNew = false;
                                 tUnCommitRows++;
                                 tComprehensiveState |= DataRowState.Added;
@@ -914,7 +911,7 @@ namespace Lorvinix.DBProxy.DBArmor
                             if (createParameterFromDataForSubClass(tData, true).mResult == EMHandleResult.handleOK)
                             {
                                 mDBAgent.addSqlString(mDBAgent.createInsert(false), tNotBeginNew);
-                                flag = true;
+                                tQueued = true;
                                 tNotBeginNew = false;
                                 tUnCommitRows++;
                                 tComprehensiveState |= DataRowState.Added;
@@ -926,7 +923,7 @@ namespace Lorvinix.DBProxy.DBArmor
                             if (createParameterFromData(tData, true).mResult == EMHandleResult.handleOK)
                             {
                                 mDBAgent.addSqlString(mDBAgent.createInsert(false), tNotBeginNew);
-                                flag = true;
+                                tQueued = true;
                                 tNotBeginNew = false;
                                 tUnCommitRows++;
                                 tComprehensiveState |= DataRowState.Added;
@@ -953,7 +950,7 @@ namespace Lorvinix.DBProxy.DBArmor
                             // added above.
                             mDBAgent.addSqlString(mDBAgent.createDeleteSecondTable(), tNotBeginNew);
                         }
-                        flag = true;
+                        tQueued = true;
                         tNotBeginNew = false;
                         tUnCommitRows++;
                         // One deleted entity counts as one queued row even when two delete
@@ -985,7 +982,7 @@ namespace Lorvinix.DBProxy.DBArmor
                                     continue;
                                 }
                                 mDBAgent.addSqlString(tRel1.mValue, tNotBeginNew);
-                                flag = true;
+                                tQueued = true;
                                 tNotBeginNew = false;
                                 tUnCommitRows++;
                                 tComprehensiveState |= DataRowState.Modified;
@@ -1001,7 +998,7 @@ namespace Lorvinix.DBProxy.DBArmor
                                     continue;
                                 }
                                 mDBAgent.addSqlString(tRel1.mValue, tNotBeginNew);
-                                flag = true;
+                                tQueued = true;
                                 tNotBeginNew = false;
                                 tUnCommitRows++;
                                 tComprehensiveState |= DataRowState.Modified;
@@ -1020,7 +1017,7 @@ namespace Lorvinix.DBProxy.DBArmor
                                     continue;
                                 }
                                 mDBAgent.addSqlString(tRel1.mValue, tNotBeginNew);
-                                flag = true;
+                                tQueued = true;
                                 tNotBeginNew = false;
                                 tUnCommitRows++;
                                 tComprehensiveState |= DataRowState.Modified;
@@ -1041,7 +1038,7 @@ namespace Lorvinix.DBProxy.DBArmor
             }
             // When nothing was queued, e.g. all entities Unchanged or all writes disabled, nothing
             // executes. affectedRecord keeps its previous value.
-            if (flag)
+            if (tQueued)
             {
                 if (mDebugMode)
                 {
@@ -1854,7 +1851,7 @@ namespace Lorvinix.DBProxy.DBArmor
             {
                 throw new Exception("数据类型不对,无法从数据库读取值");
             }
-            object flag = null;
+            object tCreatorValue = null;
             foreach (PropertyInfo pinfo in pros)
             {
                 // First pass: the first property marked DBDataCreator decides which creator value
@@ -1873,7 +1870,7 @@ namespace Lorvinix.DBProxy.DBArmor
                     {
                         break;
                     }
-                    flag = reader.GetValue(reader.GetOrdinal(fieldName));
+                    tCreatorValue = reader.GetValue(reader.GetOrdinal(fieldName));
                     break;
 
                 }
@@ -1881,12 +1878,12 @@ namespace Lorvinix.DBProxy.DBArmor
             }
             // A non-null creator value re-creates the entity (and its snapshot) through
             // getEmptyData, which overrides can use to return a subtype.
-            if (flag != null)
+            if (tCreatorValue != null)
             {
-                tResult = getEmptyData(flag);
+                tResult = getEmptyData(tCreatorValue);
                 if (mUseOriginalValue)
                 {
-                    tResult._OriginalData = getEmptyData(flag);
+                    tResult._OriginalData = getEmptyData(tCreatorValue);
                 }
 
                 tTypeInfo = typeof(T);
