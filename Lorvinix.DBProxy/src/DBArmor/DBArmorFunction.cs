@@ -784,7 +784,7 @@ namespace Lorvinix.DBProxy.DBArmor
             }
             catch (Exception e)
             {
-                // Any exception, including a refused delete, is returned as an Error result
+                // Any exception, including a refused delete, is returned as a handleFail result
                 // carrying its message.
                 return new HandleResult<string>(EMHandleResult.handleFail, e.Message);
             }

@@ -969,7 +969,7 @@ namespace Lorvinix.DBProxy.DBArmor
                             // parent table, each with its own key condition.
                             HandleResult<string> tRel = createParameterFromDataForSubClass(tData, false);
                             addKeyCondition(tData);
-                            // Invalid means no field qualified, e.g. all unchanged under
+                            // handleFail means no field qualified, e.g. all unchanged under
                             // mUseOriginalValue, so no statement is queued for that table.
                             if (tRel.mResult == EMHandleResult.handleOK)
                             {
@@ -1556,7 +1556,7 @@ namespace Lorvinix.DBProxy.DBArmor
         /// <returns>method result and error message</returns>
         internal HandleResult<string> createParameterFromData(T pData, bool pInsert)
         {
-            // Invalid is returned unless at least one parameter ends up on the agent. Callers use
+            // handleFail is returned unless at least one parameter ends up on the agent. Callers use
             // this to skip statements with nothing to write.
             HandleResult<string> tRel = new HandleResult<string>(EMHandleResult.handleFail);
             Type type = typeof(T);
@@ -1628,7 +1628,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 }
             }
             // The agent's parameter count is checked, not a local count, so parameters left over
-            // from before this call would also make the result Valid.
+            // from before this call would also make the result handleOK.
             if (mDBAgent.parameters != null && mDBAgent.parameters.Count > 0)
             {
                 tRel.mResult = EMHandleResult.handleOK;
