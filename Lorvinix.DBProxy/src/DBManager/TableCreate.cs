@@ -35,7 +35,7 @@ namespace Lorvinix.DBProxy.DBManager
             StringBuilder createSQL = new StringBuilder();
             StringBuilder defaultValueSQL = new StringBuilder();
             StringBuilder indexSQL = new StringBuilder();
-            StringBuilder keySQl = new StringBuilder();
+            StringBuilder uniqueSQL = new StringBuilder();
             Random randMaker = new Random();
             // In script mode each setting is followed by GO for query tools. With pExecute set, a
             // blank line is written instead, because GO is not T-SQL and a single command cannot
@@ -58,9 +58,9 @@ namespace Lorvinix.DBProxy.DBManager
             // Column definitions follow in property order. Each one ends with a comma, which
             // leaves room for the constraints appended after the loop.
             createSQL.AppendFormat("CREATE TABLE [dbo].[{0}](", _table.mTableName).AppendLine();
-            List<FieldEntity> pKeys = new List<FieldEntity>();
-            List<FieldEntity> pIndex = new List<FieldEntity>();
-            List<FieldEntity> pUnique = new List<FieldEntity>();
+            List<FieldEntity> tKeys = new List<FieldEntity>();
+            List<FieldEntity> tIndex = new List<FieldEntity>();
+            List<FieldEntity> tUnique = new List<FieldEntity>();
             foreach (var p in _fields)
             {
                 //关键字 不为 null
@@ -145,18 +145,18 @@ namespace Lorvinix.DBProxy.DBManager
                 //创建唯一       
                 if (p.mUnique != null)
                 {
-                    pUnique.Add(p);
+                    tUnique.Add(p);
                 }
                 createSQL.AppendLine(",");
                 //主键
                 if (p.mDBKey != null)
                 {
-                    pKeys.Add(p);
+                    tKeys.Add(p);
                 }
                 //索引
                 if (p.mDBIndex != null)
                 {
-                    pIndex.Add(p);
+                    tIndex.Add(p);
                 }
                 //填充默认值
                 if (p.mFieldAttr._AllowNull == false && !p.mFieldAttr.mAutoIdentity)
@@ -168,38 +168,38 @@ namespace Lorvinix.DBProxy.DBManager
                 }
             }
             //处理主键
-            if (pKeys.Count > 0)
+            if (tKeys.Count > 0)
             {
                 // The key name gets a random 1–99 suffix, so two runs give different constraint
                 // names. All key columns form a single composite clustered key.
                 createSQL.AppendFormat("CONSTRAINT [PK_{0}_{1}] PRIMARY KEY CLUSTERED", _table.mTableName, randMaker.Next(1, 100));
                 createSQL.AppendLine("(");
-                for (int i = 0; i < pKeys.Count; i++)
+                for (int i = 0; i < tKeys.Count; i++)
                 {
-                    createSQL.AppendFormat("[{0}] ASC", pKeys[i].mFieldName);
-                    if (i == pKeys.Count - 1) createSQL.AppendLine();
+                    createSQL.AppendFormat("[{0}] ASC", tKeys[i].mFieldName);
+                    if (i == tKeys.Count - 1) createSQL.AppendLine();
                     else createSQL.AppendLine(",");
                 }
                 createSQL.Append(")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY]");
             }
             //处理Unique
-            if (pUnique.Count > 0)
+            if (tUnique.Count > 0)
             {
                 // A comma separates the primary key from the unique constraint only when both are
                 // present.
-                if (pKeys.Count > 0) { createSQL.AppendLine(","); }
+                if (tKeys.Count > 0) { createSQL.AppendLine(","); }
                 // All unique columns form one composite constraint with a random 1–999 suffix,
                 // rather than one constraint per column.
-                keySQl.AppendFormat("CONSTRAINT [UQ__{0}__{1}] UNIQUE NONCLUSTERED  ", _table.mTableName, randMaker.Next(1, 1000));
-                keySQl.AppendLine("(");
-                for (int i = 0; i < pUnique.Count; i++)
+                uniqueSQL.AppendFormat("CONSTRAINT [UQ__{0}__{1}] UNIQUE NONCLUSTERED  ", _table.mTableName, randMaker.Next(1, 1000));
+                uniqueSQL.AppendLine("(");
+                for (int i = 0; i < tUnique.Count; i++)
                 {
-                    keySQl.AppendFormat("[{0}] ASC", pUnique[i].mFieldName);
-                    if (i == pUnique.Count - 1) keySQl.AppendLine();
-                    else keySQl.AppendLine(",");
+                    uniqueSQL.AppendFormat("[{0}] ASC", tUnique[i].mFieldName);
+                    if (i == tUnique.Count - 1) uniqueSQL.AppendLine();
+                    else uniqueSQL.AppendLine(",");
                 }
-                keySQl.AppendFormat(")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY]");
-                createSQL.AppendLine(keySQl.ToString());
+                uniqueSQL.AppendFormat(")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY]");
+                createSQL.AppendLine(uniqueSQL.ToString());
             }
             else
             {
@@ -219,7 +219,7 @@ namespace Lorvinix.DBProxy.DBManager
             createSQL.AppendLine(defaultValueSQL.ToString());
             // All indexed columns go into one composite nonclustered index. Each column's ASC or
             // DESC comes from its own attribute.
-            if (pIndex.Count > 0)
+            if (tIndex.Count > 0)
             {
                 if (pExecute == false)
                     indexSQL.AppendLine("GO");
@@ -229,10 +229,10 @@ namespace Lorvinix.DBProxy.DBManager
                 // randMaker.
                 indexSQL.AppendFormat("CREATE NONCLUSTERED INDEX [IX_{0}_{1}] ON [dbo].[{0}] ", _table.mTableName, new Random().Next(1, 100));
                 indexSQL.AppendLine("(");
-                for (int i = 0; i < pIndex.Count; i++)
+                for (int i = 0; i < tIndex.Count; i++)
                 {
-                    indexSQL.AppendFormat("[{0}] {1}", pIndex[i].mFieldName, pIndex[i].mDBIndex.mASC ? "ASC" : "DESC");
-                    if (i == pIndex.Count - 1) indexSQL.AppendLine();
+                    indexSQL.AppendFormat("[{0}] {1}", tIndex[i].mFieldName, tIndex[i].mDBIndex.mASC ? "ASC" : "DESC");
+                    if (i == tIndex.Count - 1) indexSQL.AppendLine();
                     else indexSQL.AppendLine(",");
                 }
                 indexSQL.AppendFormat(")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, SORT_IN_TEMPDB = OFF, IGNORE_DUP_KEY = OFF, DROP_EXISTING = OFF, ONLINE = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY]");
@@ -428,7 +428,7 @@ namespace Lorvinix.DBProxy.DBManager
             return getSqlFieldByType(pField.mFieldInfo.PropertyType, false);
         }
 
-        private string getSqlFieldByType(Type pType, bool pUseBeta = false)
+        private string getSqlFieldByType(Type pType, bool pNeedPrecision = false)
         {
             //处理枚举
             if (pType.IsEnum)
@@ -467,11 +467,11 @@ namespace Lorvinix.DBProxy.DBManager
             }
             if (pType == typeof(Double))
             {
-                return pUseBeta ? "money" : "float";
+                return pNeedPrecision ? "money" : "float";
             }
             if (pType == typeof(Single))
             {
-                return pUseBeta ? "smallmoney" : "real";
+                return pNeedPrecision ? "smallmoney" : "real";
             }
             if (pType == typeof(Int16))
             {
@@ -487,9 +487,9 @@ namespace Lorvinix.DBProxy.DBManager
             }
             if (pType == typeof(Decimal))
             {
-                // decimal takes the precision and scale the column definition adds; pUseBeta
+                // decimal takes the precision and scale the column definition adds; pNeedPrecision
                 // gives money, which takes none.
-                return pUseBeta ? "money" : "decimal";
+                return pNeedPrecision ? "money" : "decimal";
             }
             // Any type not listed above falls back to nvarchar.
             return "nvarchar";
