@@ -97,7 +97,6 @@ namespace Lorvinix.DBProxy.DBManager
         {
             SqlConnectionStringBuilder connBuilder = new SqlConnectionStringBuilder(mConnString);
             connBuilder.InitialCatalog = "master";
-            ;
             using (SqlAgent lAgent = new SqlAgent(connBuilder.ConnectionString))
             {
                 lAgent.addCondition2("name", CompareType.Equal, "master");
@@ -234,10 +233,9 @@ namespace Lorvinix.DBProxy.DBManager
         /// </summary>
         void reportProgress(int pChanged = 1)
         {
-            var pChanged1 = Convert.ToInt32( pChanged *  mProgressAll/ 100.0);
             if (eProgressAdd != null)
             {
-                eProgressAdd.Invoke(this, new ProgressChangedEventArgs(pChanged1));
+                eProgressAdd.Invoke(this, new ProgressChangedEventArgs(Convert.ToInt32( pChanged *  mProgressAll/ 100.0)));
             }
         }
 
@@ -278,7 +276,7 @@ namespace Lorvinix.DBProxy.DBManager
                 {
                     conn.Open();
                     conn.ChangeDatabase("master");
-                    SqlCommand lDbCmd = new SqlCommand(); ;
+                    SqlCommand lDbCmd = new SqlCommand();
                     lDbCmd.Connection = conn;
                     lDbCmd.CommandText = "SELECT Count(spid) FROM sysprocesses ,sysdatabases WHERE sysprocesses.dbid=sysdatabases.dbid AND sysdatabases.Name=@dbName";
                     lDbCmd.Parameters.AddWithValue("@dbName", (object)dbName ?? DBNull.Value);
@@ -361,12 +359,12 @@ namespace Lorvinix.DBProxy.DBManager
             reportProgress(1);
             try
             {
-                HandleResult<string> lre = createEmptyDB(dbName);
-                if (lre.mResult == EMHandleResult.handleOK)
+                HandleResult<string> lResult = createEmptyDB(dbName);
+                if (lResult.mResult == EMHandleResult.handleOK)
                 {
                     if (String.IsNullOrEmpty(strSql))
                     {
-                        return lre;
+                        return lResult;
                     }
                     try
                     {
@@ -383,7 +381,7 @@ namespace Lorvinix.DBProxy.DBManager
                 }
                 else
                 {
-                    return lre;
+                    return lResult;
                 }
             }
             finally
@@ -458,7 +456,7 @@ namespace Lorvinix.DBProxy.DBManager
             reportProgress(1);
             using (SqlAgent lAgent = new SqlAgent(masterConnectionString))
             {
-                ArrayList DBList = new ArrayList();
+                ArrayList lDatabaseList = new ArrayList();
                 try
                 {
                     reportProgress(1);
@@ -471,10 +469,10 @@ namespace Lorvinix.DBProxy.DBManager
                     {
                         while (lDataReader.Read())
                         {
-                            DBList.Add(lDataReader.GetString(0));
+                            lDatabaseList.Add(lDataReader.GetString(0));
                         }
                     }
-                    return DBList;
+                    return lDatabaseList;
                 }
                 finally
                 {
@@ -513,7 +511,7 @@ namespace Lorvinix.DBProxy.DBManager
                     }
                     reportProgress(20);
                     var lsql = "BACKUP DATABASE [" + escapeName(pDbName) + "]";
-                    lsql = lsql + " TO DISK= '" + escapeText(pBackupFile) + "'"; ;
+                    lsql = lsql + " TO DISK= '" + escapeText(pBackupFile) + "'";
                     // FORMAT overwrites any existing media set in the file instead of appending a
                     // new backup set.
                     lsql = lsql + " WITH FORMAT;";
