@@ -2136,9 +2136,9 @@ namespace Lorvinix.DBProxy.DBArmor
                 if (pDisposing)
                 {
                     if(mDBAgent!=null)  mDBAgent.Dispose();
-                    if (_LinkObject != null)
+                    if (_LinkTypes != null)
                     {
-                        _LinkObject.Clear();
+                        _LinkTypes.Clear();
                     }
                     if (_Condition != null)
                     {
@@ -2164,7 +2164,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 _DefaultData = null;
                 mFunctions = null;
                 mDBAgent = null;
-                _LinkObject = null;
+                _LinkTypes = null;
                 mStatistics = null;
                 mOutput = null;
                 _Condition = null;
@@ -2181,16 +2181,16 @@ namespace Lorvinix.DBProxy.DBArmor
 
         #region Link
         private List<object> _SearchObject;
-        private List<Type> _LinkObject;
+        private List<Type> _LinkTypes;
         private bool _disposed;
         protected void searchLink()
         {
-            // The scan runs once per instance and its result is cached in _LinkObject.
-            if (_LinkObject != null)
+            // The scan runs once per instance and its result is cached in _LinkTypes.
+            if (_LinkTypes != null)
             {
                 return;
             }
-            _LinkObject = new List<Type>();
+            _LinkTypes = new List<Type>();
             List<Assembly> tAssembly = new List<Assembly>();
             // The entry, concrete-type, base-type and caller-object assemblies are scanned, each
             // only once. GetEntryAssembly can be null in some hosts, and searchAssembly ignores
@@ -2255,16 +2255,16 @@ namespace Lorvinix.DBProxy.DBArmor
                             // type or its direct base type. Each type is recorded once.
                             if (da.mLinkType == GetType())
                             {
-                                if (_LinkObject.Contains(tp))
+                                if (_LinkTypes.Contains(tp))
                                 {
                                     continue;
                                 }
-                                _LinkObject.Add(tp);
+                                _LinkTypes.Add(tp);
                                 break;
                             }
-                            else if (da.mLinkType == GetType().BaseType && !_LinkObject.Contains(tp))
+                            else if (da.mLinkType == GetType().BaseType && !_LinkTypes.Contains(tp))
                             {
-                                _LinkObject.Add(tp);
+                                _LinkTypes.Add(tp);
                                 break;
                             }
 
@@ -2275,62 +2275,62 @@ namespace Lorvinix.DBProxy.DBArmor
         }
         protected void callLinkInsert(object pLinkData, IDbTransaction pTrans)
         {
-            if (_LinkObject == null || _LinkObject.Count <= 0)
+            if (_LinkTypes == null || _LinkTypes.Count <= 0)
             {
                 return;
             }
-            foreach (Type type in _LinkObject)
+            foreach (Type type in _LinkTypes)
             {
 
                 // A new link instance is created per call and disposed in finally, so link classes
                 // need a public parameterless constructor and must keep no state between calls.
-                IDBLink pLinkClass = Activator.CreateInstance(type) as IDBLink;
+                IDBLink tLink = Activator.CreateInstance(type) as IDBLink;
                 try
                 {
-                    pLinkClass.linkInsert(this, pLinkData, pTrans);
+                    tLink.linkInsert(this, pLinkData, pTrans);
                 }
                 finally
                 {
-                    pLinkClass.Dispose();
+                    tLink.Dispose();
                 }
             }
         }
         protected void callLinkUpdate(object pLinkData, IDbTransaction pTrans)
         {
-            if (_LinkObject == null || _LinkObject.Count <= 0)
+            if (_LinkTypes == null || _LinkTypes.Count <= 0)
             {
                 return;
             }
-            foreach (Type type in _LinkObject)
+            foreach (Type type in _LinkTypes)
             {
-                IDBLink pLinkClass = Activator.CreateInstance(type) as IDBLink;
+                IDBLink tLink = Activator.CreateInstance(type) as IDBLink;
                 try
                 {
-                    pLinkClass.linkUpdate(this, pLinkData, pTrans);
+                    tLink.linkUpdate(this, pLinkData, pTrans);
                 }
                 finally
                 {
-                    pLinkClass.Dispose();
+                    tLink.Dispose();
                 }
 
             }
         }
         protected void callLinkDelete(object pLinkData, IDbTransaction pTrans)
         {
-            if (_LinkObject == null || _LinkObject.Count <= 0)
+            if (_LinkTypes == null || _LinkTypes.Count <= 0)
             {
                 return;
             }
-            foreach (Type type in _LinkObject)
+            foreach (Type type in _LinkTypes)
             {
-                IDBLink pLinkClass = Activator.CreateInstance(type) as IDBLink;
+                IDBLink tLink = Activator.CreateInstance(type) as IDBLink;
                 try
                 {
-                    pLinkClass.linkDelete(this, pLinkData, pTrans);
+                    tLink.linkDelete(this, pLinkData, pTrans);
                 }
                 finally
                 {
-                    pLinkClass.Dispose();
+                    tLink.Dispose();
                 }
 
             }
@@ -2338,37 +2338,37 @@ namespace Lorvinix.DBProxy.DBArmor
         public void callLinkSelect(object pLinkData, IDbTransaction pTrans = null)
         {
             searchLink();
-            if (_LinkObject == null || _LinkObject.Count <= 0)
+            if (_LinkTypes == null || _LinkTypes.Count <= 0)
             {
                 return;
             }
-            foreach (Type type in _LinkObject)
+            foreach (Type type in _LinkTypes)
             {
-                IDBLink pLinkClass = Activator.CreateInstance(type) as IDBLink;
+                IDBLink tLink = Activator.CreateInstance(type) as IDBLink;
                 try
                 {
-                    pLinkClass.linkSelect(this, pLinkData, pTrans);
+                    tLink.linkSelect(this, pLinkData, pTrans);
                 }
                 finally
                 {
-                    pLinkClass.Dispose();
+                    tLink.Dispose();
                 }
             }
         }
         protected string callLinkDeleteCheck(object pLinkData, IDbTransaction pTrans)
         {
-            if (_LinkObject == null || _LinkObject.Count <= 0)
+            if (_LinkTypes == null || _LinkTypes.Count <= 0)
             {
                 return string.Empty;
             }
-            foreach (Type type in _LinkObject)
+            foreach (Type type in _LinkTypes)
             {
-                IDBLink pLinkClass = Activator.CreateInstance(type) as IDBLink;
+                IDBLink tLink = Activator.CreateInstance(type) as IDBLink;
                 try
                 {
                     // The first non-empty message stops the check and is returned; later link
                     // types are not consulted.
-                    string tMsg = pLinkClass.linkDeleteCheck(this, pLinkData, pTrans);
+                    string tMsg = tLink.linkDeleteCheck(this, pLinkData, pTrans);
                     if (!string.IsNullOrEmpty(tMsg))
                     {
                         return tMsg;
@@ -2376,7 +2376,7 @@ namespace Lorvinix.DBProxy.DBArmor
                 }
                 finally
                 {
-                    pLinkClass.Dispose();
+                    tLink.Dispose();
                 }
             }
             return string.Empty;
