@@ -310,23 +310,23 @@ namespace Lorvinix.DBProxy.DBArmor
         /// <summary>
         /// These properties only pass through the agent's paging state from the most recent flip.
         /// </summary>
-        public bool pageBof//[bool:readOnly]
+        public bool pageBof
         {
             get { return mMgr.mDBAgent.pageBof; }
         }
-        public bool pageEof//[bool:readOnly]
+        public bool pageEof
         {
             get { return mMgr.mDBAgent.pageEof; }
         }
-        public int currentPageSize//[int:readOnly]
+        public int currentPageSize
         {
             get { return mMgr.mDBAgent.currentPageSize; }
         }
-        public int pageCount//[int:readOnly]
+        public int pageCount
         {
             get { return mMgr.mDBAgent.pageCount; }
         }
-        public int pageIndex//[int:readOnly]
+        public int pageIndex
         {
             get { return mMgr.mDBAgent.pageNow; }
         }
@@ -790,6 +790,6 @@ namespace Lorvinix.DBProxy.DBArmor
             }
         }
         #endregion //数据修改操作
-        #endregion 基彋方法
+        #endregion 快捷且高度封装方法
     }
 }
