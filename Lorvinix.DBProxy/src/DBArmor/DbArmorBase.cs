@@ -149,7 +149,7 @@ namespace Lorvinix.DBProxy.DBArmor
         /// created default data.when created use pState assigned state to default data
         /// </summary>
         /// <param name="pState">date state</param>
-        /// <param name="pCreaterType">user defind type.this parameter send to EntityBase.onCreateByFlag when call getEmptyDate method</param>
+        /// <param name="pCreaterType">user defined type, passed to getEmptyData</param>
         public void createDefaultData(DataRowState pState, object pCreaterType = null)
         {
             // Replaces any default entity already held, so values set on the old one are
@@ -160,7 +160,7 @@ namespace Lorvinix.DBProxy.DBArmor
         /// <summary>
         /// created default data.when created use soft will auto assigne state to default data
         /// </summary>
-        /// <param name="pCreaterType">user defind type.this parameter send to EntityBase.onCreateByFlag when call getEmptyDate method</param>
+        /// <param name="pCreaterType">user defined type, passed to getEmptyData</param>
         public void createDefaultData(object pCreaterType = null)
         {
             _DefaultData = getEmptyData(pCreaterType);
@@ -1348,11 +1348,9 @@ namespace Lorvinix.DBProxy.DBArmor
                     DBFieldAttribute fa = Attribute.GetCustomAttribute(pinfo, typeof(DBFieldAttribute)) as DBFieldAttribute;
                     if (fa != null)
                     {
-                        string fieldName = getFieldName(pinfo, fa);
-                        
                         // Only the first key field is used, so composite keys are not fully
                         // selected here.
-                        mDBAgent.addKeySelect(fieldName);
+                        mDBAgent.addKeySelect(getFieldName(pinfo, fa));
                         return;
                     }
                 }
@@ -1377,8 +1375,7 @@ namespace Lorvinix.DBProxy.DBArmor
                     DBFieldAttribute fa = Attribute.GetCustomAttribute(pinfo, typeof(DBFieldAttribute)) as DBFieldAttribute;
                     if (fa != null)
                     {
-                        string fieldName = getFieldName(pinfo, fa);
-                        mDBAgent.addKeyField(fieldName);
+                        mDBAgent.addKeyField(getFieldName(pinfo, fa));
 
                     }
                 }
