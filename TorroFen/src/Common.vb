@@ -1,7 +1,4 @@
-Imports Lorvinix.UI
-Imports MySharedModule
 Imports Lorvinix.ShareModule
-Imports Lorvinix.model
 #Region "Enum"
 
 ''' <summary>

@@ -3,7 +3,6 @@ Imports System.Diagnostics
 Imports Lorvinix.ShareModule
 Imports Modbus.Device
 Imports Modbus.Data
-Imports Modbus.Util
 Imports Modbus
 Imports Lorvinix.DBProxy
 Imports BelreMex

@@ -1,7 +1,6 @@
 Imports Lorvinix.ShareModule
 Imports BelreMex
 Imports TorroFen.ProtocolBase
-Imports TorroFen.Gauge
 
 ''' <summary>
 ''' Base for all gauges. Each instance owns one GaugeData, created in the constructor. mAddress,

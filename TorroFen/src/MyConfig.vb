@@ -1,5 +1,3 @@
-Imports TorroFen.Gauge
-
 Public Class MyConfig
 #Region "当前串口的通讯设置; 对应2束光纤转1口串行接口"
     Public mConfigComm As Config_CIU

@@ -1,6 +1,4 @@
-Imports TorroFen.Gauge
 Imports Lorvinix.ShareModule
-Imports Lorvinix.ProtocolParse.RalteRia
 Imports Lorvinix.ProtocolParse
 
 ''' <summary>

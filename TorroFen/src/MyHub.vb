@@ -1,5 +1,4 @@
 Imports BelreMex
-Imports Lorvinix.ProtocolParse.RalteRia
 Imports Modbus.Data
 Imports System.IO.Ports
 Imports Lorvinix.ShareModule

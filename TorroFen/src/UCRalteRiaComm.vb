@@ -1,6 +1,5 @@
 Imports BelreMex
 Imports Lorvinix.ShareModule
-Imports MySharedModule
 Imports System.Threading
 Public Class UCRalteRiaComm
 
