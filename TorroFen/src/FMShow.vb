@@ -453,8 +453,8 @@ Public Class FMShow
     Public Shared Function GetBytes(ByVal pSingle As Single) As Byte()
         Return BitConverter.GetBytes(pSingle)
     End Function
-    Public Shared Function GetBytes(ByVal pSingle As UInt16) As Byte()
-        Return BitConverter.GetBytes(pSingle)
+    Public Shared Function GetBytes(ByVal pUInt16 As UInt16) As Byte()
+        Return BitConverter.GetBytes(pUInt16)
     End Function
 
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick

@@ -15,12 +15,12 @@ Public Class ModbusBinaryWriter
     ''' Closing this BinaryWriter also closes the stream given to the constructor, so the caller
     ''' must not use that stream after Dispose.
     ''' </summary>
-    Private _wirter As System.IO.BinaryWriter
+    Private _writer As System.IO.BinaryWriter
     Private _Lock As New Object
     Sub New(pStream As System.IO.Stream)
         ' The encoding only affects string and char writes; Write(Byte()) copies the bytes to the
         ' stream unchanged.
-        _wirter = New System.IO.BinaryWriter(pStream, Text.Encoding.Default)
+        _writer = New System.IO.BinaryWriter(pStream, Text.Encoding.Default)
     End Sub
     ''' <summary>
     ''' 写入流方法
@@ -30,7 +30,7 @@ Public Class ModbusBinaryWriter
     Public Sub Write(pBytes As Byte())
         ' The lock keeps byte arrays from concurrent callers from interleaving in the stream.
         SyncLock _Lock
-            _wirter.Write(pBytes)
+            _writer.Write(pBytes)
         End SyncLock
     End Sub
 #Region "IDisposable Support"
@@ -40,10 +40,10 @@ Public Class ModbusBinaryWriter
     Protected Overridable Sub Dispose(disposing As Boolean)
         ' Repeated Dispose calls do nothing after the first.
         If Not Me.disposedValue Then
-            If Not _wirter Is Nothing Then
-                _wirter.Close()
+            If Not _writer Is Nothing Then
+                _writer.Close()
             End If
-            _wirter = Nothing
+            _writer = Nothing
         End If
         Me.disposedValue = True
     End Sub
@@ -126,9 +126,9 @@ Public Class ModbusBinaryConverter
     Public Shared Function getBytes(pDouble As Double) As Byte()
         Return BitConverter.GetBytes(pDouble)
     End Function
-    Public Shared Function GetUInts(pSingle As Double) As UInt16()
+    Public Shared Function GetUInts(pDouble As Double) As UInt16()
         ' A Double gives 8 bytes, so the result is four words with the lowest-order word first.
-        Return New List(Of UInt16)(bytesConvertToUint16(BitConverter.GetBytes(pSingle))).ToArray
+        Return New List(Of UInt16)(bytesConvertToUint16(BitConverter.GetBytes(pDouble))).ToArray
     End Function
 
     ''' <summary>
@@ -141,8 +141,8 @@ Public Class ModbusBinaryConverter
         Return BitConverter.GetBytes(pInt32)
     End Function
 
-    Public Shared Function GetUInts(pSingle As Int32) As UInt16()
-        Return New List(Of UInt16)(bytesConvertToUint16(BitConverter.GetBytes(pSingle))).ToArray
+    Public Shared Function GetUInts(pInt32 As Int32) As UInt16()
+        Return New List(Of UInt16)(bytesConvertToUint16(BitConverter.GetBytes(pInt32))).ToArray
     End Function
     ''' <summary>
     ''' 得到uInt32的byte
@@ -153,8 +153,8 @@ Public Class ModbusBinaryConverter
     Public Shared Function getBytes(pUInt32 As UInt32) As Byte()
         Return BitConverter.GetBytes(pUInt32)
     End Function
-    Public Shared Function GetUInts(pSingle As UInt32) As UInt16()
-        Return New List(Of UInt16)(bytesConvertToUint16(BitConverter.GetBytes(pSingle))).ToArray
+    Public Shared Function GetUInts(pUInt32 As UInt32) As UInt16()
+        Return New List(Of UInt16)(bytesConvertToUint16(BitConverter.GetBytes(pUInt32))).ToArray
     End Function
 
     ''' <summary>
