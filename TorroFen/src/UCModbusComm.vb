@@ -8,7 +8,7 @@ Public Class UCModbusComm
     ''' mModbusConfig and mProtocol must be set before Load. The result of run is discarded, so if
     ''' either is missing the labels keep their designer text.
     ''' </summary>
-    Private Sub UCRalteRiaComm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub UCModbusComm_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         run()
     End Sub
 
@@ -168,7 +168,7 @@ Public Class UCModbusComm
     ''' <summary>
     ''' Unhooking from the hub stops it from calling commIO on a disposed control.
     ''' </summary>
-    Private Sub UCRalteRiaComm_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
+    Private Sub UCModbusComm_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
         removeEvent()
         mProtocol = Nothing
         mModbusConfig = Nothing
