@@ -66,7 +66,7 @@ Public Class ProtocolJSW
     End Property
     Private _BCCCheckErrorCount As Integer = 0
 
-    Private mMyCommand As String
+    Private _commandArgs As String
 
 #End Region
 
@@ -130,10 +130,10 @@ Public Class ProtocolJSW
 
         ' The command is built once and cached. Config changes after the first successful run do
         ' not alter it.
-        If String.IsNullOrEmpty(mMyCommand) Then
+        If String.IsNullOrEmpty(_commandArgs) Then
             Dim aResult = createCommandByConfig()
             If aResult.mResult = EMHandleResult.handleOK Then
-                mMyCommand = aResult.mValue
+                _commandArgs = aResult.mValue
             Else
                 Return HandleResult.createNotOKResult(aResult.mResult, aResult.mInfo)
             End If
@@ -188,12 +188,11 @@ Public Class ProtocolJSW
     ''' <remarks></remarks>
     Public Overrides Sub heartBeat()
         ' Called on each polling cycle. It sends one read request for all configured points.
-        sendCommadByConfig()
+        sendCommandByConfig()
     End Sub
-    Private Function sendCommadByConfig() As HandleResult
+    Private Function sendCommandByConfig() As HandleResult
         Dim aPacket As PacketJSWRequest = Nothing
-        Dim aCfg As ConfigRalteRia = mRalteRiaConfig
-        aPacket = New PacketJSWRequest(mMyCommand, mRalteRiaConfig)
+        aPacket = New PacketJSWRequest(_commandArgs, mRalteRiaConfig)
         sendCommandBase(aPacket)
         MyHub.mEvent.raiseCommIOEvent(EMCommMessageClass.send, aPacket, "")
     End Function
@@ -334,14 +333,14 @@ Public Class ProtocolJSW
         If pMessage Is Nothing OrElse pMessage.Length = 0 Then
             Exit Sub
         End If
-        Dim aRecieveList = _protocolParse.handleMessage(pMessage)
-        If aRecieveList Is Nothing OrElse aRecieveList.Count <= 0 Then
+        Dim aReceiveList = _protocolParse.handleMessage(pMessage)
+        If aReceiveList Is Nothing OrElse aReceiveList.Count <= 0 Then
             Exit Sub
         End If
-        For Each aRecieve In aRecieveList
+        For Each aReceive In aReceiveList
             ' Frames the parser rejected are skipped; the others are still handled.
-            If aRecieve.mResult <> EMHandleResult.handleOK Then Continue For
-            handleReceivedMessage(aRecieve.mValue)
+            If aReceive.mResult <> EMHandleResult.handleOK Then Continue For
+            handleReceivedMessage(aReceive.mValue)
         Next
     End Sub
 
@@ -385,7 +384,6 @@ Public Class ProtocolJSW
             If aResult.mResult <> EMHandleResult.handleOK Then
                 MyHub.mLogHelper.writerDebug("handleReceivedMessage.2:" & aResult.mValue, System.Diagnostics.TraceEventType.Warning)
             End If
-            Dim aValue = aResponse.mBufferString
             raiseCommandReceivedEvent(aResponse)
             MyHub.mEvent.raiseCommIOEvent(EMCommMessageClass.receive, aResponse, "")
         End If
