@@ -183,15 +183,15 @@ Public MustInherit Class ProtocolBase
     End If
   End Function
 
-  Protected Sub raiseCommandNotReceivedEvent(ByVal pPakcet As ProtocolErrorDataEventArgs)
+  Protected Sub raiseCommandNotReceivedEvent(ByVal pEventArgs As ProtocolErrorDataEventArgs)
     ' The wait gauge is cleared before handlers run, so the next gauge can be polled.
     Me.clearWaitGauge()
-    RaiseEvent eMessageNotReceived(Me, pPakcet)
+    RaiseEvent eMessageNotReceived(Me, pEventArgs)
   End Sub
 
-  Protected Sub raiseCommandReceivedEvent(ByVal pPakcet As PacketJSWResponse)
+  Protected Sub raiseCommandReceivedEvent(ByVal pPacket As PacketJSWResponse)
     If eMessageReceivedEvent IsNot Nothing Then
-      RaiseEvent eMessageReceived(Me, New ProtocolDataEventArgs(pPakcet, Me.mRalteRiaConfig))
+      RaiseEvent eMessageReceived(Me, New ProtocolDataEventArgs(pPacket, Me.mRalteRiaConfig))
     End If
 
   End Sub
@@ -268,10 +268,10 @@ Public MustInherit Class ProtocolBase
           If checkSentCommandIsNothing() = False Then
             Return
           End If
-          Dim pTotalSeconds As TimeSpan = Date.Now.Subtract(_lastBeatTime)
+          Dim pSinceLastBeat As TimeSpan = Date.Now.Subtract(_lastBeatTime)
           ' _lastBeatTime moves only when heartBeat actually runs. Beats are therefore at least
           ' cycleInterval ms apart, however often the timer fires.
-          If pTotalSeconds.TotalMilliseconds < cycleInterval Then Return
+          If pSinceLastBeat.TotalMilliseconds < cycleInterval Then Return
           _lastBeatTime = Date.Now
           heartBeat()
         Finally
