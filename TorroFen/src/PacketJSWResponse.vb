@@ -30,7 +30,7 @@ Public Class PacketJSWResponse
             ' Takes the text after the first "D" up to the end-of-text character, or to the
             ' frame's end if none follows. With no "D" the text is empty, and its single empty
             ' field fails conversion below.
-            mResultValue = String.Concat(pFrame.SkipWhile(Function(p) p <> Chr(68)).Skip(1).TakeWhile(Function(p) CChar(p) <> Chr(3)))
+            mResultValue = String.Concat(pFrame.SkipWhile(Function(p) p <> Chr(ProtocolJSW.TOR_D)).Skip(1).TakeWhile(Function(p) p <> Chr(ProtocolJSW.ETX)))
 
             Dim lValues As String() = mResultValue.Split(","c)
             For Each Value As String In lValues
