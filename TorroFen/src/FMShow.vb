@@ -351,8 +351,8 @@ Public Class FMShow
         End If
         pHandle = Nothing
 
-        pModbusExport = New ModbusExport
-        Dim pHandleModbus As HandleResult = pModbusExport.init
+        _modbusExport = New ModbusExport
+        Dim pHandleModbus As HandleResult = _modbusExport.init
         If pHandleModbus.mResult <> EMHandleResult.handleOK Then
             Return pHandleModbus.getSelf
         End If
@@ -364,21 +364,21 @@ Public Class FMShow
         End If
         pHandleCreate = Nothing
 
-        Dim pHandleRun As HandleResult = pModbusExport.run
+        Dim pHandleRun As HandleResult = _modbusExport.run
         If pHandleRun.mResult <> EMHandleResult.handleOK Then
             Return pHandleRun.getSelf
         End If
         pHandleRun = Nothing
 
-        For Each pConfig As ConfigModbusServer In pModbusExport.mCommConfigList
+        For Each pConfig As ConfigModbusServer In _modbusExport.mCommConfigList
             ' The switch, hidden until the server's settings are read, shows unless they disable
             ' test values.
             xSwitchUseTest.Visible = Not pConfig.mDisableTestValue
             ' Find returns Nothing when no protocol has this GID; the panel then gets no protocol.
-            createModbusUC(pConfig, pModbusExport.mProtocolList.Find(Function(p) p.mGID = pConfig.mGID))
+            createModbusUC(pConfig, _modbusExport.mProtocolList.Find(Function(p) p.mGID = pConfig.mGID))
         Next
 
-        MyHub.mModbusExport = pModbusExport
+        MyHub.mModbusExport = _modbusExport
 
         Dim pHandleR As HandleResult = startTorroFen()
         If pHandleR.mResult <> EMHandleResult.handleOK Then
@@ -407,14 +407,14 @@ Public Class FMShow
         xLabHelp.Text = pMessage
     End Sub
 
-    Private pModbusExport As ModbusExport
+    Private _modbusExport As ModbusExport
 
 
     Private Sub FMShow_Disposed(sender As Object, e As EventArgs) Handles MyBase.Disposed
-        If pModbusExport IsNot Nothing Then
-            pModbusExport.Dispose()
+        If _modbusExport IsNot Nothing Then
+            _modbusExport.Dispose()
         End If
-        pModbusExport = Nothing
+        _modbusExport = Nothing
     End Sub
 
     Private Sub Button1_Click(sender As Object, e As EventArgs)
