@@ -167,7 +167,6 @@ Public Class FMShow
                 MyHub.mLogHelper.writerDebug(pHandle.mValue, TraceEventType.Warning)
                 Continue For
             End If
-            pHandle = Nothing
 
             AddHandler pProtocol.eMessageNotReceived, AddressOf MessageNotReceived
             AddHandler pProtocol.eMessageReceived, AddressOf MessageReceived
@@ -181,7 +180,6 @@ Public Class FMShow
                 pProtocol.Dispose()
                 Continue For
             End If
-            pHandle = Nothing
 
             ' The key is the config key, which MessageReceived must match through lineCode.
             MyHub.mRalteRiaProtocolList.Add(MyHub.mSanJinConfigData.Keys(pIndex), pProtocol)
@@ -333,7 +331,6 @@ Public Class FMShow
             Application.Exit()
             Exit Sub
         End If
-        pHandle = Nothing
 
         showHelp("系统启动完成...")
 
@@ -349,26 +346,22 @@ Public Class FMShow
         If pHandle.mResult <> EMHandleResult.handleOK Then
             Return pHandle.getSelf
         End If
-        pHandle = Nothing
 
         _modbusExport = New ModbusExport
         Dim pHandleModbus As HandleResult = _modbusExport.init
         If pHandleModbus.mResult <> EMHandleResult.handleOK Then
             Return pHandleModbus.getSelf
         End If
-        pHandleModbus = Nothing
 
         Dim pHandleCreate As HandleResult = createData()
         If pHandleCreate.mResult <> EMHandleResult.handleOK Then
             Return pHandleCreate.getSelf
         End If
-        pHandleCreate = Nothing
 
         Dim pHandleRun As HandleResult = _modbusExport.run
         If pHandleRun.mResult <> EMHandleResult.handleOK Then
             Return pHandleRun.getSelf
         End If
-        pHandleRun = Nothing
 
         For Each pConfig As ConfigModbusServer In _modbusExport.mCommConfigList
             ' The switch, hidden until the server's settings are read, shows unless they disable
@@ -384,13 +377,11 @@ Public Class FMShow
         If pHandleR.mResult <> EMHandleResult.handleOK Then
             Return pHandleR.getSelf
         End If
-        pHandleR = Nothing
 
         Dim pHandleMy As HandleResult = MyHub.run
         If pHandleMy.mResult <> EMHandleResult.handleOK Then
             Return pHandleMy.getSelf
         End If
-        pHandleMy = Nothing
 
         Return HandleResult.mOKResult
     End Function
@@ -445,7 +436,6 @@ Public Class FMShow
         Else
             Return HandleResult.createNotOKResult(pHandle.mResult, pHandle.mInfo)
         End If
-        pHandle = Nothing
 
         Return initModbusData()
     End Function

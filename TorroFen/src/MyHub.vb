@@ -38,16 +38,12 @@ Module MyHub
             lHR = mConnectionManager.init(My.Settings.myConnectionString1)
             If lHR.mResult <> EMHandleResult.handleOK Then
                 Return lHR.getSelf()
-            Else
-                lHR = Nothing
             End If
 
             mDBWriter = New DBWriter
             lHR = mDBWriter.init()
             If lHR.mResult <> EMHandleResult.handleOK Then
                 Return lHR.getSelf()
-            Else
-                lHR = Nothing
             End If
         Catch mExcep As Exception
             ' Exceptions become a handleFail result, so init does not throw.
@@ -73,7 +69,6 @@ Module MyHub
             If lHR.mResult <> EMHandleResult.handleOK Then
                 Return lHR.getSelf()
             End If
-            lHR = Nothing
 
         Catch mExcep As Exception
             Return Lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.handleFail, "运行启动错误：" & mExcep.Message)
