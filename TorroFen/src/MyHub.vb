@@ -45,9 +45,9 @@ Module MyHub
             If lHR.mResult <> EMHandleResult.handleOK Then
                 Return lHR.getSelf()
             End If
-        Catch mExcep As Exception
+        Catch ex As Exception
             ' Exceptions become a handleFail result, so init does not throw.
-            Return Lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.handleFail, "初始化错误：" & mExcep.Message)
+            Return Lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.handleFail, "初始化错误：" & ex.Message)
         End Try
 
         Return HandleResult.mOKResult
@@ -70,8 +70,8 @@ Module MyHub
                 Return lHR.getSelf()
             End If
 
-        Catch mExcep As Exception
-            Return Lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.handleFail, "运行启动错误：" & mExcep.Message)
+        Catch ex As Exception
+            Return Lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.handleFail, "运行启动错误：" & ex.Message)
         End Try
 
         Return Lorvinix.ShareModule.HandleResult.mOKResult
