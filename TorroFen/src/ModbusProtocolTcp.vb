@@ -64,7 +64,7 @@ Public Class ModbusProtocolTcp
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public ReadOnly Property pTCPConfig As ConfigModbusTcpServer
+    Public ReadOnly Property mTCPConfig As ConfigModbusTcpServer
         Get
             Return CType(Me.mCommConfig, ConfigModbusTcpServer)
         End Get
@@ -76,15 +76,15 @@ Public Class ModbusProtocolTcp
             lRet = lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.handleFail, "ModbusTcp配置无效")
         Else
             ' When the configuration or address is invalid, mTcpListener stays Nothing.
-            Dim localIP As HandleInfoResult(Of Byte()) = pTCPConfig.getIPByte
+            Dim localIP As HandleInfoResult(Of Byte()) = mTCPConfig.getIPByte
             If localIP.mResult <> EMHandleResult.handleOK Then
                 lRet = lorvinix.ShareModule.HandleResult.createNotOKResult(localIP.mResult, localIP.mInfo)
             Else
 
                 ' IPAddress accepts only 4 bytes (IPv4) or 16 bytes (IPv6); any other length
                 ' throws.
-                Dim _HostAddress As IPAddress = New IPAddress(localIP.mValue)
-                mTcpListener = New TcpListener(_HostAddress, mCommConfig.mCommPort)
+                Dim lHostAddress As IPAddress = New IPAddress(localIP.mValue)
+                mTcpListener = New TcpListener(lHostAddress, mCommConfig.mCommPort)
 
                 lRet = MyBase.init
             End If
@@ -103,7 +103,7 @@ Public Class ModbusProtocolTcp
     Private Sub runThread()
         Try
             mTcpListener.Start()
-            mSlave = ModbusTcpSlave.CreateTcp(pTCPConfig.mCellAddress, mTcpListener)
+            mSlave = ModbusTcpSlave.CreateTcp(mTCPConfig.mCellAddress, mTcpListener)
             ' Requests are answered from the shared MyHub data store, not from a per-channel copy.
             mSlave.DataStore = MyHub.mModbusData
             AddHandler mSlave.DataStore.DataStoreReadFrom, AddressOf modbusRead
