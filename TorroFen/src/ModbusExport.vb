@@ -75,7 +75,7 @@ Public Class ModbusExport
     Private Sub loadData()
         '管理的Modbus网络就是一个
     End Sub
-    Public Function init() As lorvinix.ShareModule.HandleResult Implements lorvinix.ShareModule.ILifecycle.ISoldier.init
+    Public Function init() As Lorvinix.ShareModule.HandleResult Implements Lorvinix.ShareModule.ILifecycle.ISoldier.init
         Dim modbustcpconfig = ConfigModbusTcpServer.read
         If modbustcpconfig.mResult <> EMHandleResult.handleOK Then
             ' A failed configuration read is passed up with its own code and message, and no

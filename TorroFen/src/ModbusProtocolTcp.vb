@@ -73,12 +73,12 @@ Public Class ModbusProtocolTcp
     Public Overrides Function init() As HandleResult
         Dim lRet As HandleResult
         If mCommConfig Is Nothing Then
-            lRet = lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.handleFail, "ModbusTcp配置无效")
+            lRet = Lorvinix.ShareModule.HandleResult.createNotOKResult(EMHandleResult.handleFail, "ModbusTcp配置无效")
         Else
             ' When the configuration or address is invalid, mTcpListener stays Nothing.
             Dim localIP As HandleInfoResult(Of Byte()) = mTCPConfig.getIPByte
             If localIP.mResult <> EMHandleResult.handleOK Then
-                lRet = lorvinix.ShareModule.HandleResult.createNotOKResult(localIP.mResult, localIP.mInfo)
+                lRet = Lorvinix.ShareModule.HandleResult.createNotOKResult(localIP.mResult, localIP.mInfo)
             Else
 
                 ' IPAddress accepts only 4 bytes (IPv4) or 16 bytes (IPv6); any other length
