@@ -76,24 +76,24 @@ Public Class ModbusExport
         '管理的Modbus网络就是一个
     End Sub
     Public Function init() As Lorvinix.ShareModule.HandleResult Implements Lorvinix.ShareModule.ILifecycle.ISoldier.init
-        Dim modbustcpconfig = ConfigModbusTcpServer.read
-        If modbustcpconfig.mResult <> EMHandleResult.handleOK Then
+        Dim lConfigResult = ConfigModbusTcpServer.read
+        If lConfigResult.mResult <> EMHandleResult.handleOK Then
             ' A failed configuration read is passed up with its own code and message, and no
             ' protocol is created.
-            Return HandleResult.createNotOKResult(modbustcpconfig.mResult, modbustcpconfig.mInfo)
+            Return HandleResult.createNotOKResult(lConfigResult.mResult, lConfigResult.mInfo)
         End If
         '只能使用一个modbus配置
-        mCommConfigList = New List(Of ConfigModbusServer) From {modbustcpconfig.mValue}
+        mCommConfigList = New List(Of ConfigModbusServer) From {lConfigResult.mValue}
         ' Dispose drops the protocol list, so an init after it starts a new one.
         If _ProtocolList Is Nothing Then _ProtocolList = New List(Of ModbusProtocolBase)
 
-        Dim mProtocolFactory As New ModbusProtocolFactory
+        Dim lProtocolFactory As New ModbusProtocolFactory
         For Each Item In mCommConfigList
             ' Disabled channels get no protocol, so mProtocolList can stay empty and run then
             ' starts nothing.
             If Item.mDisable Then Continue For '此通道设置为不可用 
             ' A factory failure is logged and skipped, and init still returns OK.
-            Dim lRes = mProtocolFactory.make(Me, Item)
+            Dim lRes = lProtocolFactory.make(Me, Item)
             If lRes.mResult = EMHandleResult.handleOK Then
                 Dim nProtocol = lRes.mValue
                 ' Manager and configuration are assigned before init, because the TCP init reads
