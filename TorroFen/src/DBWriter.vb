@@ -39,7 +39,7 @@ Public Class DBWriter
 
     Public Function run() As HandleResult
         _Timer = New System.Timers.Timer(1000)
-        AddHandler _Timer.Elapsed, AddressOf timer_Elaspsed
+        AddHandler _Timer.Elapsed, AddressOf timer_Elapsed
         _Timer.Start()
         _CachedSQL = New List(Of String)
         _lastTime = Date.Now
@@ -48,7 +48,7 @@ Public Class DBWriter
 
     Private _Target As Integer = 1
 
-    Private Sub timer_Elaspsed(sender As Object, e As System.Timers.ElapsedEventArgs)
+    Private Sub timer_Elapsed(sender As Object, e As System.Timers.ElapsedEventArgs)
         ' Elapsed is raised on pool threads, so ticks can overlap. A tick that cannot get the lock
         ' within 100 ms caches its statements instead of executing them.
         If _lock.WaitOne(100) Then
@@ -69,9 +69,9 @@ Public Class DBWriter
                     clear()
                     _BeginCounter = 0
                 End If
-                Dim tStr = write()
-                If tStr.mResult <> EMHandleResult.handleOK Then
-                    mLogHelper.writerDebug(tStr.mValue, TraceEventType.Warning)
+                Dim lResult = write()
+                If lResult.mResult <> EMHandleResult.handleOK Then
+                    mLogHelper.writerDebug(lResult.mValue, TraceEventType.Warning)
                     If _errorCounter >= 0 Then
                         _errorCounter -= 1
                     Else
@@ -87,9 +87,9 @@ Public Class DBWriter
         End If
         ' After 100 such ticks without a lock-holding tick, further readings are not recorded.
         If _cacheCounter > 0 Then
-            Dim tStr As HandleResult = write(True)
-            If tStr.mResult <> EMHandleResult.handleOK Then
-                mLogHelper.writerDebug(tStr.mValue, TraceEventType.Warning)
+            Dim lResult As HandleResult = write(True)
+            If lResult.mResult <> EMHandleResult.handleOK Then
+                mLogHelper.writerDebug(lResult.mValue, TraceEventType.Warning)
                 If _errorCounter >= 0 Then
                     _errorCounter -= 1
                 Else
