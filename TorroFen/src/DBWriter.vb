@@ -108,28 +108,28 @@ Public Class DBWriter
         Dim mSqlAgent = New SqlAgent(mConnectionManager.mainConnectionString)
         _lastTime = Date.Now
         For Each kv As KeyValuePair(Of String, ConfigRalteRia) In mSanJinConfigData
-            Dim mVal As ConfigRalteRia = kv.Value
-            If mVal.mDataConfig Is Nothing OrElse mVal.mDataConfig.Count <= 0 OrElse [String].IsNullOrEmpty(mVal.mTableName) Then
+            Dim lConfig As ConfigRalteRia = kv.Value
+            If lConfig.mDataConfig Is Nothing OrElse lConfig.mDataConfig.Count <= 0 OrElse [String].IsNullOrEmpty(lConfig.mTableName) Then
                 Continue For
             End If
             mSqlAgent.clearParameter()
             ' An item whose lock is not obtained within one second is left out of this round.
-            If mVal.mRWLock.TryEnterReadLock(1000) Then
+            If lConfig.mRWLock.TryEnterReadLock(1000) Then
                 Try
 
-                    For Each dc As ConfigRalteRiaCommItem In mVal.mDataConfig
-                        Dim mPName As String = "f" & dc.dataAddress
+                    For Each dc As ConfigRalteRiaCommItem In lConfig.mDataConfig
+                        Dim lParamName As String = "f" & dc.dataAddress
                         ' Parameters are named by data address, so a repeated address keeps its
                         ' first value.
-                        If mSqlAgent.parameters.ContainsKey(mPName) Then
+                        If mSqlAgent.parameters.ContainsKey(lParamName) Then
                             Continue For
                         End If
-                        mSqlAgent.addParameterNumber(mPName, dc.mValue, mPName)
+                        mSqlAgent.addParameterNumber(lParamName, dc.mValue, lParamName)
                     Next
-                    Dim mSQLStr As String = mSqlAgent.createInsert(mVal.mTableName)
+                    Dim mSQLStr As String = mSqlAgent.createInsert(lConfig.mTableName)
                     mSqlAgent.addSqlString(mSQLStr)
                 Finally
-                    mVal.mRWLock.ExitReadLock()
+                    lConfig.mRWLock.ExitReadLock()
                 End Try
                 Continue For
 
@@ -168,15 +168,15 @@ Public Class DBWriter
         Dim mSqlAgent = New SqlAgent(mConnectionManager.mainConnectionString)
 
         For Each kv As KeyValuePair(Of String, ConfigRalteRia) In mSanJinConfigData
-            Dim mVal As ConfigRalteRia = kv.Value
-            If mVal.mDataConfig Is Nothing OrElse mVal.mDataConfig.Count <= 0 OrElse [String].IsNullOrEmpty(mVal.mTableName) Then
+            Dim lConfig As ConfigRalteRia = kv.Value
+            If lConfig.mDataConfig Is Nothing OrElse lConfig.mDataConfig.Count <= 0 OrElse [String].IsNullOrEmpty(lConfig.mTableName) Then
                 Continue For
             End If
             mSqlAgent.clearCondition()
             ' A purge at 12:00 keeps rows saved from 23:00 four days earlier onward, because 85
             ' hours is three days and 13 hours.
             mSqlAgent.addCondition2("fSaveTime", CompareType.mLowerThan, DateTime.Now.AddHours(-85), "时间条件")
-            Dim mSQLStr As String = mSqlAgent.createDelete(mVal.mTableName)
+            Dim mSQLStr As String = mSqlAgent.createDelete(lConfig.mTableName)
             mSqlAgent.addSqlString(mSQLStr)
         Next
         Try
