@@ -268,7 +268,6 @@ Public MustInherit Class GaugeBase
     End Sub
 
     Public Overridable Function init() As Lorvinix.ShareModule.HandleResult Implements Lorvinix.ShareModule.ILifecycle.ISoldier.init
-        Dim lDelay As New Random
         ' Clears the halt flag, so a gauge disposed earlier reports mHalt False again after init.
         _Halt = False
         Return Lorvinix.ShareModule.HandleResult.mOKResult
