@@ -26,10 +26,10 @@ Public Class EnumProvider
     ''' DisplayMember and ValueMember are set before DataSource so the first fill uses them. "text"
     ''' and "theValue" must match ValueObject member names.
     ''' </summary>
-    Public Sub bindCommPriority(ByVal _cmb As ComboBox)
-        _cmb.DisplayMember = "text"
-        _cmb.ValueMember = "theValue"
-        _cmb.DataSource = getCommPriorityList()
+    Public Sub bindCommPriority(ByVal pComboBox As ComboBox)
+        pComboBox.DisplayMember = "text"
+        pComboBox.ValueMember = "theValue"
+        pComboBox.DataSource = getCommPriorityList()
     End Sub
 
     ''' <summary>
