@@ -95,9 +95,9 @@ Public Class ValueObject
     Public Overrides Function Equals(obj As Object) As Boolean
         Return Me.CompareTo(obj) = 0
     End Function
-    Public Sub New(ByVal text1 As String, ByVal value1 As Object)
-        text = text1
-        theValue = value1
+    Public Sub New(ByVal pText As String, ByVal pValue As Object)
+        text = pText
+        theValue = pValue
     End Sub
     Public Function CompareTo(ByVal obj As Object) As Integer Implements System.IComparable.CompareTo
 

@@ -11,8 +11,8 @@ Public Class EnumProvider
 
     End Sub
 
-    Public Sub add(text1 As String, value1 As Object)
-        m_enumList.Add(New ValueObject(text1, value1))
+    Public Sub add(pText As String, pValue As Object)
+        m_enumList.Add(New ValueObject(pText, pValue))
     End Sub
 
     Public Function getCommPriorityList() As List(Of ValueObject)
