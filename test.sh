@@ -17,7 +17,9 @@ dotnet build -nologo -v q stubs/Meter/Meter.csproj
 export LD_PRELOAD="$PWD/stubs/serial/libptyserial.so"
 out="$(mktemp)"
 status=0
-xvfb-run -a dotnet test Suite.sln 2>&1 | tee "$out" || status=$?
+# -noreset: an X server that resets when its last client leaves refuses a client that comes meanwhile,
+# and Mono's Windows Forms opens the display just after a first connection closes.
+xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" dotnet test Suite.sln 2>&1 | tee "$out" || status=$?
 # One closing line for both test projects.
 sed -nE 's/.*Failed: +([0-9]+), Passed: +([0-9]+).*/\1 \2/p' "$out" |
   awk '{ f += $1; p += $2 } END { printf "%d passed, %d failed\n", p, f }'

@@ -6,4 +6,4 @@ set -eu
 root="$(cd "$(dirname "$0")/.." && pwd)"
 dotnet build -nologo -v q "$root/GardaVan/src/GardaVan.vbproj"
 cd "$root/GardaVan/src/bin/Debug/net48"
-if [ -n "${DISPLAY:-}" ]; then mono GardaVan.exe; else xvfb-run -a mono GardaVan.exe; fi
+if [ -n "${DISPLAY:-}" ]; then mono GardaVan.exe; else xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" mono GardaVan.exe; fi

@@ -40,4 +40,4 @@ dotnet $meter /tmp/ttyDev0 0340=215.5 0342=1200 0344=-70000 & pids+=($!)
 dotnet $meter /tmp/ttyDev1 0350=-12 0352=3.25 0354=4000000000 & pids+=($!)
 
 self="$root/TorroFen/run.sh"
-if [ -n "${DISPLAY:-}" ]; then bash "$self" --program; else xvfb-run -a bash "$self" --program; fi
+if [ -n "${DISPLAY:-}" ]; then bash "$self" --program; else xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" bash "$self" --program; fi
